@@ -1,12 +1,12 @@
 Imports System.IO
 Imports Excel = Microsoft.Office.Interop.Excel
 
-Partial Module AddInUndoSupport
+Partial Friend NotInheritable Class AddInUndoSupport
 
     ''' <summary>
     ''' Deletes the snapshot directory recursively. Errors are swallowed, so cleanup never throws.
     ''' </summary>
-    Private Sub CleanupSnapshot(snapshot As WorkbookUndoSnapshot)
+    Private Shared Sub CleanupSnapshot(snapshot As WorkbookUndoSnapshot)
         If snapshot Is Nothing OrElse String.IsNullOrWhiteSpace(snapshot.RootDirectory) Then
             Return
         End If
@@ -19,23 +19,23 @@ Partial Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub OnWorkbookOpen(workbook As Excel.Workbook)
+    Private Shared Sub OnWorkbookOpen(workbook As Excel.Workbook)
         InvalidateUndoSnapshot("workbook opened")
     End Sub
 
-    Private Sub OnNewWorkbook(workbook As Excel.Workbook)
+    Private Shared Sub OnNewWorkbook(workbook As Excel.Workbook)
         InvalidateUndoSnapshot("new workbook created")
     End Sub
 
-    Private Sub OnWorkbookBeforeClose(workbook As Excel.Workbook, ByRef cancel As Boolean)
+    Private Shared Sub OnWorkbookBeforeClose(workbook As Excel.Workbook, ByRef cancel As Boolean)
         InvalidateUndoSnapshot("workbook closing")
     End Sub
 
-    Private Sub OnWorkbookBeforeSave(workbook As Excel.Workbook, saveAsUi As Boolean, ByRef cancel As Boolean)
+    Private Shared Sub OnWorkbookBeforeSave(workbook As Excel.Workbook, saveAsUi As Boolean, ByRef cancel As Boolean)
         InvalidateUndoSnapshot("workbook saving")
     End Sub
 
-    Private Sub InvalidateUndoSnapshot(Optional reason As String = "")
+    Private Shared Sub InvalidateUndoSnapshot(Optional reason As String = "")
         ' Invalidation is skipped while an add-in operation is running or while an undo is being
         ' applied. Otherwise the add-in's own opens, saves and closes would discard the snapshot.
         If AddInExecutionGuard.IsBusy() OrElse IsInvalidationSuspended() Then
@@ -51,16 +51,16 @@ Partial Module AddInUndoSupport
         ClearUndoSnapshots()
     End Sub
 
-    Private Function IsInvalidationSuspended() As Boolean
+    Private Shared Function IsInvalidationSuspended() As Boolean
         ' CompareExchange with equal comparand and value is an atomic read of the counter.
         Return Threading.Interlocked.CompareExchange(_invalidationSuspendCount, 0, 0) > 0
     End Function
 
-    Private Sub SuspendInvalidation()
+    Private Shared Sub SuspendInvalidation()
         Threading.Interlocked.Increment(_invalidationSuspendCount)
     End Sub
 
-    Private Sub ResumeInvalidation()
+    Private Shared Sub ResumeInvalidation()
         ' The counter only decrements while positive, so an unmatched resume cannot drive it below
         ' zero and block later suspensions.
         If Threading.Interlocked.CompareExchange(_invalidationSuspendCount, 0, 0) > 0 Then
@@ -68,7 +68,7 @@ Partial Module AddInUndoSupport
         End If
     End Sub
 
-    Private Sub ProcessQueuedUndoRequest()
+    Private Shared Sub ProcessQueuedUndoRequest()
         ' Exchange reads the queued request and resets it to zero in one step, so each queued
         ' request is consumed at most once. When the conditions below fail, the request is
         ' dropped, not kept.
@@ -78,11 +78,11 @@ Partial Module AddInUndoSupport
         End If
     End Sub
 
-    Private Sub UndoLastSnapshot()
+    Private Shared Sub UndoLastSnapshot()
         UndoSnapshot(GetUndoSnapshot())
     End Sub
 
-    Private Sub UndoSnapshot(snapshot As WorkbookUndoSnapshot, Optional appOverride As Excel.Application = Nothing)
+    Private Shared Sub UndoSnapshot(snapshot As WorkbookUndoSnapshot, Optional appOverride As Excel.Application = Nothing)
         If snapshot Is Nothing Then
             Return
         End If
@@ -195,7 +195,7 @@ Partial Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub RestoreWorkbookFromBackup(app As Excel.Application, item As WorkbookBackupItem)
+    Private Shared Sub RestoreWorkbookFromBackup(app As Excel.Application, item As WorkbookBackupItem)
         If app Is Nothing OrElse item Is Nothing Then
             Return
         End If
@@ -231,7 +231,7 @@ Partial Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub ApplyWorkbookUndoRecords(item As WorkbookBackupItem)
+    Private Shared Sub ApplyWorkbookUndoRecords(item As WorkbookBackupItem)
         If item Is Nothing OrElse item.SourceWorkbook Is Nothing Then
             Return
         End If
@@ -256,7 +256,7 @@ Partial Module AddInUndoSupport
         Next
     End Sub
 
-    Private Function FindUndoTargetWorksheet(workbook As Excel.Workbook, worksheetRecord As WorksheetUndoRecord) As Excel.Worksheet
+    Private Shared Function FindUndoTargetWorksheet(workbook As Excel.Workbook, worksheetRecord As WorksheetUndoRecord) As Excel.Worksheet
         If workbook Is Nothing OrElse worksheetRecord Is Nothing Then
             Return Nothing
         End If
@@ -293,7 +293,7 @@ Partial Module AddInUndoSupport
         Return Nothing
     End Function
 
-    Private Function FindQuotaUndoTargetWorksheet(record As QuotaStructuralUndoRecord) As Excel.Worksheet
+    Private Shared Function FindQuotaUndoTargetWorksheet(record As QuotaStructuralUndoRecord) As Excel.Worksheet
         If record Is Nothing OrElse record.SourceWorkbook Is Nothing Then
             Return Nothing
         End If
@@ -328,7 +328,7 @@ Partial Module AddInUndoSupport
         Return Nothing
     End Function
 
-    Private Sub ApplyWorksheetUndoRecord(targetSheet As Excel.Worksheet, worksheetRecord As WorksheetUndoRecord)
+    Private Shared Sub ApplyWorksheetUndoRecord(targetSheet As Excel.Worksheet, worksheetRecord As WorksheetUndoRecord)
         If targetSheet Is Nothing OrElse worksheetRecord Is Nothing OrElse worksheetRecord.Cells Is Nothing Then
             Return
         End If
@@ -362,7 +362,7 @@ Partial Module AddInUndoSupport
         End While
     End Sub
 
-    Private Function CanBatchUndoCellRecords(previousRecord As CellUndoRecord, nextRecord As CellUndoRecord) As Boolean
+    Private Shared Function CanBatchUndoCellRecords(previousRecord As CellUndoRecord, nextRecord As CellUndoRecord) As Boolean
         If previousRecord Is Nothing OrElse nextRecord Is Nothing Then
             Return False
         End If
@@ -382,7 +382,7 @@ Partial Module AddInUndoSupport
         Return True
     End Function
 
-    Private Sub ApplyUndoCellRecordBatch(targetSheet As Excel.Worksheet, cellRecords As List(Of CellUndoRecord), startIndex As Integer, endIndex As Integer)
+    Private Shared Sub ApplyUndoCellRecordBatch(targetSheet As Excel.Worksheet, cellRecords As List(Of CellUndoRecord), startIndex As Integer, endIndex As Integer)
         If targetSheet Is Nothing OrElse cellRecords Is Nothing OrElse startIndex < 0 OrElse endIndex < startIndex OrElse endIndex >= cellRecords.Count Then
             Return
         End If
@@ -444,7 +444,7 @@ Partial Module AddInUndoSupport
     ''' Each content write swallows its own error, so the format snapshot is still applied when the
     ''' value or formula is rejected.
     ''' </summary>
-    Private Sub ApplyUndoCellRecord(targetSheet As Excel.Worksheet, cellRecord As CellUndoRecord)
+    Private Shared Sub ApplyUndoCellRecord(targetSheet As Excel.Worksheet, cellRecord As CellUndoRecord)
         If targetSheet Is Nothing OrElse cellRecord Is Nothing Then
             Return
         End If
@@ -475,7 +475,7 @@ Partial Module AddInUndoSupport
         ApplyCellFormatSnapshot(targetCell, cellRecord.FormatSnapshot)
     End Sub
 
-    Private Sub DeleteWorksheetRowForUndo(targetSheet As Excel.Worksheet, rowIndex As Integer)
+    Private Shared Sub DeleteWorksheetRowForUndo(targetSheet As Excel.Worksheet, rowIndex As Integer)
         If targetSheet Is Nothing OrElse rowIndex <= 0 Then
             Return
         End If
@@ -504,7 +504,7 @@ Partial Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub ApplyQuotaGroupingForUndo(targetSheet As Excel.Worksheet, parentRow As Integer, lastChildRow As Integer)
+    Private Shared Sub ApplyQuotaGroupingForUndo(targetSheet As Excel.Worksheet, parentRow As Integer, lastChildRow As Integer)
         ' At least one child row below the parent is required. Otherwise there is nothing to
         ' group.
         If targetSheet Is Nothing OrElse parentRow <= 0 OrElse lastChildRow <= parentRow Then
@@ -532,7 +532,7 @@ Partial Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub ClearQuotaGroupingForUndo(targetSheet As Excel.Worksheet, parentRow As Integer, groupStartRow As Integer, groupEndRow As Integer)
+    Private Shared Sub ClearQuotaGroupingForUndo(targetSheet As Excel.Worksheet, parentRow As Integer, groupStartRow As Integer, groupEndRow As Integer)
         If targetSheet Is Nothing OrElse parentRow <= 0 OrElse groupStartRow <= 0 OrElse groupEndRow < groupStartRow Then
             Return
         End If
@@ -555,7 +555,7 @@ Partial Module AddInUndoSupport
         Loop While attempt <= 8
     End Sub
 
-    Private Function GetWorksheetMaxRowOutlineLevelForUndo(targetSheet As Excel.Worksheet, startRow As Integer, endRow As Integer) As Integer
+    Private Shared Function GetWorksheetMaxRowOutlineLevelForUndo(targetSheet As Excel.Worksheet, startRow As Integer, endRow As Integer) As Integer
         If targetSheet Is Nothing OrElse startRow <= 0 OrElse endRow < startRow Then
             ' Level 1 is what Excel reports for an ungrouped row. It is also returned for invalid
             ' input or when the level cannot be read.
@@ -572,7 +572,7 @@ Partial Module AddInUndoSupport
         Return maxLevel
     End Function
 
-    Private Function GetWorksheetRowOutlineLevelForUndo(targetSheet As Excel.Worksheet, rowIndex As Integer) As Integer
+    Private Shared Function GetWorksheetRowOutlineLevelForUndo(targetSheet As Excel.Worksheet, rowIndex As Integer) As Integer
         If targetSheet Is Nothing OrElse rowIndex <= 0 Then
             Return 1
         End If
@@ -588,4 +588,4 @@ Partial Module AddInUndoSupport
         Return 1
     End Function
 
-End Module
+End Class

@@ -4,8 +4,8 @@ Imports System.Runtime.CompilerServices
 Imports Microsoft.Office.Interop.Excel
 Imports Excel = Microsoft.Office.Interop.Excel
 
-Partial Friend Module AddInUndoSupport
-    Private Sub ReplaceWorkbookSheets(targetWorkbook As Workbook, backupWorkbook As Workbook)
+Partial Friend NotInheritable Class AddInUndoSupport
+    Private Shared Sub ReplaceWorkbookSheets(targetWorkbook As Workbook, backupWorkbook As Workbook)
         If targetWorkbook Is Nothing OrElse backupWorkbook Is Nothing Then
             Return
         End If
@@ -72,7 +72,7 @@ Partial Friend Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub RestoreWorkbookNames(targetWorkbook As Workbook, backupWorkbook As Workbook)
+    Private Shared Sub RestoreWorkbookNames(targetWorkbook As Workbook, backupWorkbook As Workbook)
         If targetWorkbook Is Nothing OrElse backupWorkbook Is Nothing Then
             Return
         End If
@@ -163,7 +163,7 @@ Partial Friend Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Sub CloseNewWorkbooks(app As Excel.Application, snapshot As WorkbookUndoSnapshot)
+    Private Shared Sub CloseNewWorkbooks(app As Excel.Application, snapshot As WorkbookUndoSnapshot)
         If app Is Nothing OrElse snapshot Is Nothing Then
             Return
         End If
@@ -187,7 +187,7 @@ Partial Friend Module AddInUndoSupport
     ''' The current settings are read before they are switched off, so the restore returns Excel to
     ''' what the user had.
     ''' </summary>
-    Private Function CaptureSnapshotPreparationUiState(app As Excel.Application) As SnapshotPreparationUiState
+    Private Shared Function CaptureSnapshotPreparationUiState(app As Excel.Application) As SnapshotPreparationUiState
         Dim state As New SnapshotPreparationUiState()
         If app Is Nothing Then
             Return state
@@ -243,7 +243,7 @@ Partial Friend Module AddInUndoSupport
         Return state
     End Function
 
-    Private Sub RestoreSnapshotPreparationUiState(app As Excel.Application, state As SnapshotPreparationUiState)
+    Private Shared Sub RestoreSnapshotPreparationUiState(app As Excel.Application, state As SnapshotPreparationUiState)
         If app Is Nothing OrElse state Is Nothing Then
             Return
         End If
@@ -291,13 +291,13 @@ Partial Friend Module AddInUndoSupport
         End Try
     End Sub
 
-    Private Function HasQuotaStructuralUndo(snapshot As WorkbookUndoSnapshot) As Boolean
+    Private Shared Function HasQuotaStructuralUndo(snapshot As WorkbookUndoSnapshot) As Boolean
         Return snapshot IsNot Nothing AndAlso
             snapshot.QuotaStructuralUndoRecords IsNot Nothing AndAlso
             snapshot.QuotaStructuralUndoRecords.Count > 0
     End Function
 
-    Private Sub ApplyQuotaStructuralUndoSnapshot(snapshot As WorkbookUndoSnapshot)
+    Private Shared Sub ApplyQuotaStructuralUndoSnapshot(snapshot As WorkbookUndoSnapshot)
         If snapshot Is Nothing OrElse snapshot.QuotaStructuralUndoRecords Is Nothing Then
             Return
         End If
@@ -331,7 +331,7 @@ Partial Friend Module AddInUndoSupport
         Next
     End Sub
 
-    Private Sub ApplyQuotaStructuralUndoRecord(record As QuotaStructuralUndoRecord)
+    Private Shared Sub ApplyQuotaStructuralUndoRecord(record As QuotaStructuralUndoRecord)
         If record Is Nothing OrElse record.SourceWorkbook Is Nothing Then
             Return
         End If
@@ -360,7 +360,7 @@ Partial Friend Module AddInUndoSupport
         End If
     End Sub
 
-    Private Sub RestoreWorkbookActivation(snapshot As WorkbookUndoSnapshot)
+    Private Shared Sub RestoreWorkbookActivation(snapshot As WorkbookUndoSnapshot)
         If snapshot Is Nothing OrElse snapshot.Backups Is Nothing OrElse snapshot.Backups.Count = 0 Then
             Return
         End If
@@ -387,7 +387,7 @@ Partial Friend Module AddInUndoSupport
         End If
     End Sub
 
-    Private Sub RestoreWorkbookContents(targetWorkbook As Workbook, backupWorkbook As Workbook)
+    Private Shared Sub RestoreWorkbookContents(targetWorkbook As Workbook, backupWorkbook As Workbook)
         If targetWorkbook Is Nothing OrElse backupWorkbook Is Nothing Then
             Return
         End If
@@ -430,7 +430,7 @@ Partial Friend Module AddInUndoSupport
     ''' name comes next, then the position, which can pick a different sheet if sheets were
     ''' reordered.
     ''' </summary>
-    Private Function FindMatchingWorksheet(targetWorkbook As Workbook, backupSheet As Worksheet, sheetIndex As Integer) As Worksheet
+    Private Shared Function FindMatchingWorksheet(targetWorkbook As Workbook, backupSheet As Worksheet, sheetIndex As Integer) As Worksheet
         If targetWorkbook Is Nothing OrElse backupSheet Is Nothing Then
             Return Nothing
         End If
@@ -461,7 +461,7 @@ Partial Friend Module AddInUndoSupport
         End Try
     End Function
 
-    Private Function FindWorksheetByCodeName(workbook As Workbook, codeName As String) As Worksheet
+    Private Shared Function FindWorksheetByCodeName(workbook As Workbook, codeName As String) As Worksheet
         If workbook Is Nothing OrElse String.IsNullOrWhiteSpace(codeName) Then
             Return Nothing
         End If
@@ -484,7 +484,7 @@ Partial Friend Module AddInUndoSupport
         Return Nothing
     End Function
 
-    Private Sub RestoreWorksheetContents(targetSheet As Worksheet, backupSheet As Worksheet)
+    Private Shared Sub RestoreWorksheetContents(targetSheet As Worksheet, backupSheet As Worksheet)
         If targetSheet Is Nothing OrElse backupSheet Is Nothing Then
             Return
         End If
@@ -556,4 +556,4 @@ Partial Friend Module AddInUndoSupport
             Throw New InvalidOperationException("静默撤销恢复内容失败：" & ex.Message, ex)
         End Try
     End Sub
-End Module
+End Class

@@ -19,6 +19,15 @@ Public Class AlternateColumnInsertWinFormsDialog
         RefreshSelectionInfo()
     End Sub
 
+    ''' <summary>
+    ''' Keeps the Excel reference, follows its selection until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        DialogExcelSelection.FollowSelection(Me, app, AddressOf Excel_SheetSelectionChange)
+        RefreshSelectionInfo()
+    End Sub
+
     Private Sub Excel_SheetSelectionChange(sh As Object, target As Microsoft.Office.Interop.Excel.Range)
         ' The selection is read from the event's target on the raising thread; only the control
         ' updates are posted to the UI thread.

@@ -23,6 +23,15 @@ Public Class BatchDeleteEmptyWinFormsDialog
     End Sub
 
     ''' <summary>
+    ''' Keeps the Excel reference, follows its selection until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        DialogExcelSelection.FollowSelection(Me, app, AddressOf Excel_SheetSelectionChange)
+        RefreshSelectionInfo()
+    End Sub
+
+    ''' <summary>
     ''' Selection events may arrive on a thread other than the one that owns the form, so the label
     ''' update is posted to the UI thread with BeginInvoke instead of running inline.
     ''' </summary>

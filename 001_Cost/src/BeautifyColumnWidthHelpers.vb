@@ -125,6 +125,15 @@ Public Class BeautifyColumnWidthWinFormsDialog
     End Sub
 
     ''' <summary>
+    ''' Keeps the Excel reference, follows its selection until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        DialogExcelSelection.FollowSelection(Me, app, AddressOf Excel_SheetSelectionChange)
+        UpdateSelectionFromExcel()
+    End Sub
+
+    ''' <summary>
     ''' Read the address on the calling thread, then marshal only the string to the UI thread. A
     ''' failed read shows as an empty address.
     ''' </summary>

@@ -39,6 +39,14 @@ Public Class BillPivotWinFormsDialog
         WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
     End Sub
 
+    ''' <summary>
+    ''' 绑定 Excel 并按当前选区填充列表（不挂接选区事件）。
+    ''' </summary>
+    Public Sub SetExcelApp(app As Excel.Application)
+        _excelApp = app
+        UpdateFromSelection()
+    End Sub
+
     Private Sub Excel_SheetSelectionChange(ByVal Sh As Object, ByVal Target As Excel.Range)
         If Me.InvokeRequired Then
             ' Excel may raise the event off the UI thread, so the label and lists are updated

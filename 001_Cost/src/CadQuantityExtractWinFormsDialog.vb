@@ -45,6 +45,10 @@ Public Class CadQuantityExtractWinFormsDialog
         WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
     End Sub
 
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+    End Sub
+
     Private Sub RunProtectedAction(featureName As String, action As Action)
         AddInExecutionGuard.Run(featureName, action)
     End Sub

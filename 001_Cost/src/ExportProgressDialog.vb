@@ -22,7 +22,7 @@ Partial Public Class ExportProgressDialog
         Controls.Add(_rootLayout)
 
         _lblStatus = New Label() With {
-            .Text = "鍑嗗" & ChrW(&HE62C) & "涓?..",
+            .Text = "准备中...",
             .Dock = DockStyle.Fill,
             .ForeColor = Color.FromArgb(50, 50, 50),
             .BackColor = Color.White,

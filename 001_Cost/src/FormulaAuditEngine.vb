@@ -19,6 +19,7 @@ Public NotInheritable Class FormulaAuditEngine
         rules.Add(New RefErrorRule())
         rules.Add(New ValueErrorRule())
         rules.Add(New ExternalLinkRule())
+        rules.Add(New SumRangeRule())
         rules.Add(New ColumnValueCheckRule("损耗率", "ColLossRate", True))
         rules.Add(New ColumnValueCheckRule("主材单价（含税）", "ColMaterialPrice", True))
         rules.Add(New ColumnValueCheckRule("其他费用单价", "ColOtherPrice", True))

@@ -574,6 +574,23 @@ Partial Public Class InquiryDocumentOrganizerWinFormsDialog
         End Try
     End Sub
 
+    Private Sub AttachExcelEvents()
+        If _eventsAttached Then Return
+        AddHandler _excelApp.SheetBeforeDoubleClick, AddressOf ExcelApp_SheetBeforeDoubleClick
+        AddHandler _excelApp.WorkbookBeforeClose, AddressOf ExcelApp_WorkbookBeforeClose
+        _eventsAttached = True
+    End Sub
+
+    Private Sub DetachExcelEvents()
+        If Not _eventsAttached Then Return
+        Try
+            RemoveHandler _excelApp.SheetBeforeDoubleClick, AddressOf ExcelApp_SheetBeforeDoubleClick
+            RemoveHandler _excelApp.WorkbookBeforeClose, AddressOf ExcelApp_WorkbookBeforeClose
+        Catch
+        End Try
+        _eventsAttached = False
+    End Sub
+
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         ' Excel events are detached here so the application stops calling handlers on a form that
         ' has closed.

@@ -87,6 +87,18 @@ Public Class LockListWinFormsDialog
         Next
         Return result
     End Function
+    ''' <summary>
+    ''' Keeps the Excel reference, follows its SheetActivate until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        If app IsNot Nothing Then
+            AddHandler app.SheetActivate, AddressOf ExcelSheetActivate
+            AddHandler Me.FormClosed, Sub() RemoveHandler app.SheetActivate, AddressOf ExcelSheetActivate
+        End If
+        RefreshColumns()
+    End Sub
+
     Private Sub ExcelSheetActivate(ByVal sh As Object)
         ' Sheet events can arrive off the UI thread. BeginInvoke queues the refresh on it, and a
         ' failure to post is ignored.

@@ -845,6 +845,38 @@ Partial Public Class NavigationWinFormsPanel
         End If
     End Sub
 
+    ''' <summary>已挂接事件的 Excel 实例（Nothing 表示未挂接），重复调用安全</summary>
+    Private _eventsApp As Excel.Application = Nothing
+
+    Private Sub ReattachExcelEvents()
+        If _excelApp Is Nothing OrElse _eventsApp IsNot Nothing Then Return
+        _eventsApp = _excelApp
+        AddHandler _eventsApp.WorkbookActivate, AddressOf OnWorkbookChanged
+        AddHandler CType(_eventsApp, Excel.AppEvents_Event).NewWorkbook, AddressOf OnWorkbookChanged
+        AddHandler _eventsApp.WorkbookNewSheet, AddressOf OnSheetChanged
+        AddHandler _eventsApp.SheetActivate, AddressOf OnSheetActivated
+        AddHandler _eventsApp.WorkbookOpen, AddressOf OnWorkbookOpened
+        AddHandler _eventsApp.WorkbookDeactivate, AddressOf OnWorkbookDeactivated
+        AddHandler _eventsApp.WorkbookBeforeClose, AddressOf OnWorkbookBeforeClose
+        AddHandler _eventsApp.SheetBeforeDelete, AddressOf OnSheetBeforeDelete
+    End Sub
+
+    Private Sub DetachExcelEvents()
+        If _eventsApp Is Nothing Then Return
+        Try
+            RemoveHandler _eventsApp.WorkbookActivate, AddressOf OnWorkbookChanged
+            RemoveHandler CType(_eventsApp, Excel.AppEvents_Event).NewWorkbook, AddressOf OnWorkbookChanged
+            RemoveHandler _eventsApp.WorkbookNewSheet, AddressOf OnSheetChanged
+            RemoveHandler _eventsApp.SheetActivate, AddressOf OnSheetActivated
+            RemoveHandler _eventsApp.WorkbookOpen, AddressOf OnWorkbookOpened
+            RemoveHandler _eventsApp.WorkbookDeactivate, AddressOf OnWorkbookDeactivated
+            RemoveHandler _eventsApp.WorkbookBeforeClose, AddressOf OnWorkbookBeforeClose
+            RemoveHandler _eventsApp.SheetBeforeDelete, AddressOf OnSheetBeforeDelete
+        Catch
+        End Try
+        _eventsApp = Nothing
+    End Sub
+
     ' ===== 右键菜单 =====
 
     Private Sub SheetList_MouseUp(sender As Object, e As MouseEventArgs)
@@ -1083,7 +1115,7 @@ Partial Public Class NavigationWinFormsPanel
         Dim contentWidth As Integer = renameForm.ClientSize.Width
 
         Dim previewLabel As New Label() With {
-            .Text = $"将 {Chr(8220)}{selectedInfo.SheetName}{Chr(8221)} 重命名为：",
+            .Text = $"将 {ChrW(8220)}{selectedInfo.SheetName}{ChrW(8221)} 重命名为：",
             .Location = New Point(8, 6),
             .AutoSize = True,
             .ForeColor = ExcelGreen,

@@ -62,6 +62,31 @@ Public Class ParameterExtractWinFormsDialog
         RestoreMemory()
         WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
     End Sub
+
+    ''' <summary>
+    ''' The selection label follows Excel through SheetSelectionChange; the handler moves with the
+    ''' application instance.
+    ''' </summary>
+    Public Sub SetExcelApp(excelApp As Excel.Application)
+        If _excelApp IsNot Nothing Then
+            RemoveHandler _excelApp.SheetSelectionChange, AddressOf Excel_SheetSelectionChange
+        End If
+        _excelApp = excelApp
+        If _excelApp IsNot Nothing Then
+            AddHandler _excelApp.SheetSelectionChange, AddressOf Excel_SheetSelectionChange
+        End If
+        UpdateRangeDisplay()
+    End Sub
+
+    ''' <summary>
+    ''' Closing remembers the grid for the next opening and lets go of the Excel event.
+    ''' </summary>
+    Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
+        SaveMemory()
+        SetExcelApp(Nothing)
+        MyBase.OnFormClosing(e)
+    End Sub
+
     Private Sub Excel_SheetSelectionChange(Sh As Object, Target As Excel.Range)
         ' The label is not refreshed while an extraction or write-back is running.
         If _isBusy Then Return

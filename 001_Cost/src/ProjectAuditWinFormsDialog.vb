@@ -896,6 +896,20 @@ Partial Public Class ProjectAuditWinFormsDialog
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The borders that rng.Borders.Color recolours: the four edges and the inside lines.
+    ''' </summary>
+    Private Shared Function GetTrackedBorderIndexes() As Microsoft.Office.Interop.Excel.XlBordersIndex()
+        Return {
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeLeft,
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeTop,
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeBottom,
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlEdgeRight,
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideVertical,
+            Microsoft.Office.Interop.Excel.XlBordersIndex.xlInsideHorizontal
+        }
+    End Function
+
     Private Sub MarkBorder(rng As Microsoft.Office.Interop.Excel.Range)
         If rng Is Nothing Then Return
         Try

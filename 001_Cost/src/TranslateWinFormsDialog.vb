@@ -228,6 +228,15 @@ Public Class TranslateWinFormsDialog
     End Sub
 
     ''' <summary>
+    ''' Keeps the Excel reference, follows its selection until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        DialogExcelSelection.FollowSelection(Me, app, AddressOf ExcelSelectionChanged)
+        UpdateRangeDisplay()
+    End Sub
+
+    ''' <summary>
     ''' Excel may raise this off the UI thread, so the refresh is posted to the dialog's thread.
     ''' BeginInvoke fails when the window handle no longer exists, for example after the dialog
     ''' closed, and that failure is ignored.

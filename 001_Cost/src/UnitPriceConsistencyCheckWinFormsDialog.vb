@@ -79,6 +79,15 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
         LoadColumnsFromSelection()
     End Sub
 
+    ''' <summary>
+    ''' Keeps the Excel reference, follows its selection until the dialog closes, and refreshes now.
+    ''' </summary>
+    Public Sub SetExcelApp(app As Microsoft.Office.Interop.Excel.Application)
+        _excelApp = app
+        DialogExcelSelection.FollowSelection(Me, app, AddressOf Excel_SheetSelectionChange)
+        UpdateRangeDisplay()
+    End Sub
+
     Private Sub Excel_SheetSelectionChange(ByVal Sh As Object, ByVal Target As Excel.Range)
         If Target IsNot Nothing Then
             Try

@@ -697,6 +697,47 @@ Partial Public Class WorksheetInteractionWinFormsDialog
     End Sub
 
     ''' <summary>
+    ''' 启动交互：挂接 Excel 事件，记录目标工作簿中当前选中的单元格。重复调用不会重复挂接。
+    ''' </summary>
+    Private Sub StartInteraction()
+        If _excelApp Is Nothing Then Return
+        If Not _isActive Then
+            AddHandler _excelApp.SheetSelectionChange, AddressOf ExcelApp_SheetSelectionChange
+            AddHandler _excelApp.SheetSelectionChange, AddressOf OnSheetSelectionChangeForTarget
+            AddHandler _excelApp.SheetBeforeDoubleClick, AddressOf ExcelApp_SheetBeforeDoubleClick
+            AddHandler _excelApp.SheetActivate, AddressOf OnSheetActivate
+            AddHandler _excelApp.WorkbookActivate, AddressOf OnWorkbookActivate
+            AddHandler _excelApp.WorkbookBeforeClose, AddressOf ExcelApp_WorkbookBeforeClose
+        End If
+        _isActive = True
+        TrackTargetSelection()
+        btnSetTarget.Text = "停止交互"
+        UpdateInteractionStatus()
+        UpdateTargetCellDisplay()
+    End Sub
+
+    ''' <summary>
+    ''' 停止交互：解除 Excel 事件；记录的目标单元格保留，同一目标再次启动时沿用。
+    ''' </summary>
+    Private Sub StopInteraction()
+        If _isActive AndAlso _excelApp IsNot Nothing Then
+            Try
+                RemoveHandler _excelApp.SheetSelectionChange, AddressOf ExcelApp_SheetSelectionChange
+                RemoveHandler _excelApp.SheetSelectionChange, AddressOf OnSheetSelectionChangeForTarget
+                RemoveHandler _excelApp.SheetBeforeDoubleClick, AddressOf ExcelApp_SheetBeforeDoubleClick
+                RemoveHandler _excelApp.SheetActivate, AddressOf OnSheetActivate
+                RemoveHandler _excelApp.WorkbookActivate, AddressOf OnWorkbookActivate
+                RemoveHandler _excelApp.WorkbookBeforeClose, AddressOf ExcelApp_WorkbookBeforeClose
+            Catch
+            End Try
+        End If
+        _isActive = False
+        If btnSetTarget IsNot Nothing Then btnSetTarget.Text = "启动交互"
+        UpdateInteractionStatus()
+        UpdateTargetCellDisplay()
+    End Sub
+
+    ''' <summary>
     ''' If this is raised off the form's thread, the refresh is posted with BeginInvoke instead of
     ''' touching controls directly.
     ''' </summary>

@@ -19,6 +19,9 @@ Friend Enum PortalIconKind
     Discard
     Spreadsheet
     Cad
+    Success
+    Download
+    External
 End Enum
 
 Friend Module PortalIconRenderer
@@ -99,6 +102,24 @@ Friend Module PortalIconRenderer
                         canvas.DrawEllipse(iconPen, 5.5F, 1.5F, 3.0F, 3.0F)
                         canvas.DrawEllipse(iconPen, 1.5F, 13.0F, 3.0F, 3.0F)
                         canvas.DrawEllipse(iconPen, 13.5F, 10.5F, 3.0F, 3.0F)
+
+                    Case PortalIconKind.Success
+                        canvas.DrawLine(iconPen, 3.5F, 9.5F, 7.5F, 13.5F)
+                        canvas.DrawLine(iconPen, 7.5F, 13.5F, 14.5F, 4.5F)
+
+                    Case PortalIconKind.Download
+                        canvas.DrawLine(iconPen, 9.0F, 2.5F, 9.0F, 11.5F)
+                        canvas.DrawLine(iconPen, 5.5F, 8.0F, 9.0F, 11.5F)
+                        canvas.DrawLine(iconPen, 12.5F, 8.0F, 9.0F, 11.5F)
+                        canvas.DrawLine(iconPen, 3.5F, 12.0F, 3.5F, 15.0F)
+                        canvas.DrawLine(iconPen, 3.5F, 15.0F, 14.5F, 15.0F)
+                        canvas.DrawLine(iconPen, 14.5F, 15.0F, 14.5F, 12.0F)
+
+                    Case PortalIconKind.External
+                        canvas.DrawRectangle(iconPen, 3.0F, 5.0F, 10.0F, 10.0F)
+                        canvas.DrawLine(iconPen, 8.0F, 10.0F, 15.0F, 3.0F)
+                        canvas.DrawLine(iconPen, 10.5F, 3.0F, 15.0F, 3.0F)
+                        canvas.DrawLine(iconPen, 15.0F, 3.0F, 15.0F, 7.5F)
                 End Select
             End Using
         End Using

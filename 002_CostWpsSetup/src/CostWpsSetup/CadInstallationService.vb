@@ -141,7 +141,7 @@ Friend NotInheritable Class CadInstallationService
             Using payload = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(PayloadResourceName)
                 If payload Is Nothing Then Throw New InvalidDataException("安装工具中缺少 CAD 插件载荷。")
                 Using output = File.Create(installerPath)
-                    Await payload.CopyToAsync(output, cancellationToken)
+                    Await payload.CopyToAsync(output, 81920, cancellationToken)
                 End Using
             End Using
 
@@ -160,7 +160,8 @@ Friend NotInheritable Class CadInstallationService
             Using installerProcess = Process.Start(startInfo)
                 If installerProcess Is Nothing Then Throw New InvalidOperationException("CAD 插件安装程序未能启动。")
                 ' Cancelling ends only this wait and leaves the installer running.
-                Await installerProcess.WaitForExitAsync(cancellationToken)
+                Await Task.WhenAny(Task.Run(Sub() installerProcess.WaitForExit()), Task.Delay(-1, cancellationToken))
+                cancellationToken.ThrowIfCancellationRequested()
                 If installerProcess.ExitCode <> 0 Then
                     Throw New InvalidOperationException($"CAD 插件安装程序返回错误代码 {installerProcess.ExitCode}。")
                 End If

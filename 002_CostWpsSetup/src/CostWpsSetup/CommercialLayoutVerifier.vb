@@ -130,6 +130,7 @@ Friend Module CommercialLayoutVerifier
         Dim bitmapSize As New Size(Math.Max(1, ctrl.Width), Math.Max(1, ctrl.Height))
         Using previewBitmap As New Bitmap(bitmapSize.Width, bitmapSize.Height)
             ctrl.DrawToBitmap(previewBitmap, New Rectangle(Point.Empty, bitmapSize))
+            DrawChildControls(ctrl, previewBitmap, ctrl.PointToScreen(Point.Empty))
             previewBitmap.Save(outputPath, ImageFormat.Png)
         End Using
 
@@ -137,6 +138,24 @@ Friend Module CommercialLayoutVerifier
         If formToClose IsNot Nothing Then
             formToClose.Hide()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Mono's DrawToBitmap paints only the control itself, so each visible child is painted on
+    ''' its own bitmap and drawn at its place, bottom of the z-order first.
+    ''' </summary>
+    Private Sub DrawChildControls(parent As Control, target As Bitmap, origin As Point)
+        For Each child In parent.Controls.Cast(Of Control)().Reverse()
+            If Not child.Visible OrElse child.Width <= 0 OrElse child.Height <= 0 Then Continue For
+            Dim location = child.PointToScreen(Point.Empty)
+            Using childBitmap As New Bitmap(child.Width, child.Height)
+                child.DrawToBitmap(childBitmap, New Rectangle(Point.Empty, child.Size))
+                Using canvas = Graphics.FromImage(target)
+                    canvas.DrawImage(childBitmap, location.X - origin.X, location.Y - origin.Y)
+                End Using
+            End Using
+            DrawChildControls(child, target, origin)
+        Next
     End Sub
 
     Private Function InspectForm(targetForm As Form, formSize As Size, expectedTitle As String, Optional allowTechnicalTerms As Boolean = False) As LayoutCheckResult

@@ -33,10 +33,10 @@ Friend NotInheritable Class DesktopShortcutService
         End If
         Directory.CreateDirectory(shortcutDirectory)
 
-        ' Passing True makes a missing WScript.Shell registration throw here, before any COM
-        ' object exists.
-        Dim shellType = Type.GetTypeFromProgID("WScript.Shell", True)
-        Dim shell = Activator.CreateInstance(shellType)
+        ' CreateObject throws here when WScript.Shell is not registered, before any COM object
+        ' exists.
+        Dim shell = CreateObject("WScript.Shell")
+        Dim shellType = shell.GetType()
         Dim shortcut As Object = Nothing
         Try
             shortcut = shellType.InvokeMember(
@@ -61,7 +61,7 @@ Friend NotInheritable Class DesktopShortcutService
     End Sub
 
     Private Sub InstallStableExecutable()
-        Dim sourcePath = Environment.ProcessPath
+        Dim sourcePath = Reflection.Assembly.GetEntryAssembly()?.Location
         ' ProcessPath can be null, so that case gets the same error as a missing file.
         If String.IsNullOrWhiteSpace(sourcePath) OrElse Not File.Exists(sourcePath) Then
             Throw New FileNotFoundException("无法定位当前程序文件。")
@@ -84,7 +84,8 @@ Friend NotInheritable Class DesktopShortcutService
                 ' overwriting move.
                 File.SetAttributes(_paths.ManagerExecutablePath, FileAttributes.Normal)
             End If
-            File.Move(temporaryPath, _paths.ManagerExecutablePath, True)
+            If File.Exists(_paths.ManagerExecutablePath) Then File.Delete(_paths.ManagerExecutablePath)
+            File.Move(temporaryPath, _paths.ManagerExecutablePath)
         Finally
             ' Removes a leftover side file when the copy or move failed.
             If File.Exists(temporaryPath) Then File.Delete(temporaryPath)

@@ -269,7 +269,7 @@ Friend NotInheritable Class InstallationService
             File.Delete(_paths.StateFilePath)
         End If
 
-        Dim currentProcessPath = Environment.ProcessPath
+        Dim currentProcessPath = Reflection.Assembly.GetEntryAssembly()?.Location
 
         If Not preserveManager Then
             If File.Exists(_paths.DesktopShortcutPath) Then
@@ -396,7 +396,7 @@ Friend NotInheritable Class InstallationService
             Return
         End If
 
-        Dim sourcePath = Environment.ProcessPath
+        Dim sourcePath = Reflection.Assembly.GetEntryAssembly()?.Location
         ' Nothing is copied when the current process already runs from the installed manager path.
         If String.IsNullOrWhiteSpace(sourcePath) OrElse
            Not File.Exists(sourcePath) OrElse
@@ -428,7 +428,8 @@ Friend NotInheritable Class InstallationService
                 File.SetAttributes(_paths.ManagerExecutablePath, FileAttributes.Normal)
             End If
 
-            File.Move(stagedPath, _paths.ManagerExecutablePath, overwrite:=True)
+            If File.Exists(_paths.ManagerExecutablePath) Then File.Delete(_paths.ManagerExecutablePath)
+            File.Move(stagedPath, _paths.ManagerExecutablePath)
         Finally
             If File.Exists(stagedPath) Then
                 File.Delete(stagedPath)

@@ -1,11 +1,4 @@
 Namespace CostWpsSetup
-Friend Enum EnvironmentRequirementKind
-    MicrosoftOfficeRegistration
-    DotNetFramework48
-    VstoRuntime
-    WebView2Runtime
-End Enum
-
 Friend NotInheritable Class EnvironmentRequirement
 
     Property Kind As EnvironmentRequirementKind

@@ -35,7 +35,7 @@ Friend NotInheritable Class OnlineUpdateService
         ' manager executable, and gets the hash so it can check itself.
         Dim startInfo As New ProcessStartInfo(
             update.FilePath,
-            $"--apply-update --wait-pid {Environment.ProcessId} --sha256 {update.Sha256}") With {
+            $"--apply-update --wait-pid {Process.GetCurrentProcess().Id} --sha256 {update.Sha256}") With {
             .UseShellExecute = True,
             .WorkingDirectory = Path.GetDirectoryName(update.FilePath),
             .WindowStyle = ProcessWindowStyle.Hidden
@@ -124,7 +124,7 @@ Friend NotInheritable Class OnlineUpdateService
     Private Shared Function ComputeSha256(filePath As String) As String
         Using hasher = SHA256.Create()
             Using stream = File.OpenRead(filePath)
-                Return Convert.ToHexString(hasher.ComputeHash(stream))
+                Return BitConverter.ToString(hasher.ComputeHash(stream)).Replace("-", "")
             End Using
         End Using
     End Function
@@ -159,7 +159,7 @@ Friend NotInheritable Class OnlineUpdateService
         Using httpClient = CreateHttpClient()
             Using manifestResponse = Await httpClient.GetAsync(manifestUrl, cancellationToken)
                 manifestResponse.EnsureSuccessStatusCode()
-                Using manifestStream = Await manifestResponse.Content.ReadAsStreamAsync(cancellationToken)
+                Using manifestStream = Await manifestResponse.Content.ReadAsStreamAsync()
                     updateInfo = Await JsonSerializer.DeserializeAsync(Of OnlineUpdateInfo)(manifestStream, _jsonOptions, cancellationToken)
                 End Using
             End Using
@@ -198,7 +198,7 @@ Friend NotInheritable Class OnlineUpdateService
                     HttpCompletionOption.ResponseHeadersRead,
                     cancellationToken)
                     response.EnsureSuccessStatusCode()
-                    Using responseStream = Await response.Content.ReadAsStreamAsync(cancellationToken)
+                    Using responseStream = Await response.Content.ReadAsStreamAsync()
                         Using output As New FileStream(
                             temporaryPath,
                             FileMode.Create,
@@ -206,7 +206,7 @@ Friend NotInheritable Class OnlineUpdateService
                             FileShare.None,
                             81920,
                             useAsync:=True)
-                            Await responseStream.CopyToAsync(output, cancellationToken)
+                            Await responseStream.CopyToAsync(output, 81920, cancellationToken)
                         End Using
                     End Using
                 End Using
@@ -216,7 +216,8 @@ Friend NotInheritable Class OnlineUpdateService
             End If
             ' Only a verified file is moved to the final name, so installerPath never holds a
             ' partial or failed download.
-            File.Move(temporaryPath, installerPath, overwrite:=True)
+            If File.Exists(installerPath) Then File.Delete(installerPath)
+            File.Move(temporaryPath, installerPath)
             Return CreateDownloadedUpdate(updateInfo, installerPath)
         Finally
             ' After a successful move the temporary file is gone, so this removes it only after a
@@ -234,7 +235,7 @@ Friend NotInheritable Class OnlineUpdateService
         expectedSha256 As String,
         cancellationToken As Threading.CancellationToken) As Task
 
-        Dim currentPath = Environment.ProcessPath
+        Dim currentPath = Reflection.Assembly.GetEntryAssembly()?.Location
         If String.IsNullOrWhiteSpace(currentPath) OrElse Not File.Exists(currentPath) Then
             Throw New FileNotFoundException("无法定位更新文件。")
         End If
@@ -247,7 +248,10 @@ Friend NotInheritable Class OnlineUpdateService
                 ' GetProcessById throws ArgumentException if the process has already exited, which
                 ' is the state being waited for.
                 Using waitedProcess = Process.GetProcessById(waitProcessId)
-                    Await waitedProcess.WaitForExitAsync(cancellationToken)
+                    ' Polled: the old manager is not a child of this process, and Mono cannot wait on those.
+                    While Not waitedProcess.HasExited
+                        Await Task.Delay(200, cancellationToken)
+                    End While
                 End Using
             Catch ex As ArgumentException
             End Try
@@ -262,7 +266,8 @@ Friend NotInheritable Class OnlineUpdateService
                 ' Clears attributes such as read-only that would make the overwrite fail.
                 File.SetAttributes(_paths.ManagerExecutablePath, FileAttributes.Normal)
             End If
-            File.Move(temporaryExecutablePath, _paths.ManagerExecutablePath, overwrite:=True)
+            If File.Exists(_paths.ManagerExecutablePath) Then File.Delete(_paths.ManagerExecutablePath)
+            File.Move(temporaryExecutablePath, _paths.ManagerExecutablePath)
         Finally
             If File.Exists(temporaryExecutablePath) Then File.Delete(temporaryExecutablePath)
         End Try

@@ -233,7 +233,8 @@ Partial Friend NotInheritable Class PrerequisiteService
                 End If
                 ' Cancelling only abandons the wait; the installer keeps running, and the
                 ' directory delete in Finally may then fail silently.
-                Await installerProcess.WaitForExitAsync(cancellationToken)
+                Await Task.WhenAny(Task.Run(Sub() installerProcess.WaitForExit()), Task.Delay(-1, cancellationToken))
+                cancellationToken.ThrowIfCancellationRequested()
                 ' Exit codes 1641 and 3010 are the Windows Installer "reboot initiated" and
                 ' "reboot required" results, so they count as success. Whether the component is
                 ' actually usable is decided by the registry re-check the caller runs afterwards.
@@ -255,7 +256,7 @@ Partial Friend NotInheritable Class PrerequisiteService
 
         Using hashAlgorithm = SHA256.Create()
             Using stream = File.OpenRead(filePath)
-                Dim actualHash = Convert.ToHexString(hashAlgorithm.ComputeHash(stream))
+                Dim actualHash = BitConverter.ToString(hashAlgorithm.ComputeHash(stream)).Replace("-", "")
                 If Not String.Equals(actualHash, expectedSha256, StringComparison.OrdinalIgnoreCase) Then
                     Throw New InvalidDataException($"{displayName} 的 SHA-256 校验失败。")
                 End If
@@ -373,11 +374,11 @@ Partial Friend NotInheritable Class PrerequisiteService
                     ' the whole installer in memory.
                     Using response = Await httpClient.GetAsync(downloadUrl, HttpCompletionOption.ResponseHeadersRead, cancellationToken)
                         response.EnsureSuccessStatusCode()
-                        Using responseStream = Await response.Content.ReadAsStreamAsync(cancellationToken)
+                        Using responseStream = Await response.Content.ReadAsStreamAsync()
                             ' FileMode.Create truncates anything left by an earlier attempt at the
                             ' same path.
                             Using fileStream As New FileStream(installerPath, FileMode.Create, FileAccess.Write, FileShare.None, 81920, True)
-                                Await responseStream.CopyToAsync(fileStream, cancellationToken)
+                                Await responseStream.CopyToAsync(fileStream, 81920, cancellationToken)
                             End Using
                         End Using
                     End Using

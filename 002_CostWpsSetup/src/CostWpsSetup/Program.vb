@@ -16,7 +16,6 @@ Module Program
             MessageBox.Show(UserMessageMapper.ToPublicError(eventArgs.Exception), "造价工具箱", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Sub
         ' These calls must come before the first window is created.
-        Application.SetHighDpiMode(HighDpiMode.PerMonitorV2)
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
 
@@ -51,7 +50,7 @@ Module Program
             ' Test runs get their own mutex per install identity, so parallel test roots don't
             ' block each other. The name ends in ".Test." plus the first 16 hex characters, which
             ' are 8 bytes of the SHA-256.
-            Dim testInstallHash = Convert.ToHexString(SHA256.HashData(Encoding.UTF8.GetBytes(testInstallIdentity))).Substring(0, 16)
+            Dim testInstallHash = BitConverter.ToString(SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes(testInstallIdentity))).Replace("-", "").Substring(0, 16)
 
             environmentMutexName = environmentMutexName & ".Test." & testInstallHash
         End If

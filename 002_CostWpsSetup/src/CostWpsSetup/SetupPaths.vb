@@ -38,12 +38,12 @@ Namespace CostWpsSetup
             ' This is the parent key of the add-in key, for example
             ' "Software\Microsoft\Office\Excel\Addins" for "...\Addins\Cost". Separators are
             ' forced to backslashes for registry use.
-            Me.OfficeAddinsRegistryRoot = Path.GetDirectoryName(officeAddinRegistryPath)?.Replace("/"c, "\"c)
+            Me.OfficeAddinsRegistryRoot = officeAddinRegistryPath.Substring(0, officeAddinRegistryPath.LastIndexOf("\"c)).Replace("/"c, "\"c)
             Me.WpsWhitelistRegistryPath = wpsWhitelistRegistryPath
             Me.InclusionRegistryPath = inclusionRegistryPath
             ' This is the parent key of the inclusion entry, so it is the key that holds the
             ' DefaultInclusionId entry.
-            Me.InclusionRegistryRoot = Path.GetDirectoryName(inclusionRegistryPath)?.Replace("/"c, "\"c)
+            Me.InclusionRegistryRoot = inclusionRegistryPath.Substring(0, inclusionRegistryPath.LastIndexOf("\"c)).Replace("/"c, "\"c)
             Me.UninstallRegistryPath = uninstallRegistryPath
             Me.IsTestMode = isTestMode
             Me.LegacyInstallRoot = legacyInstallRoot

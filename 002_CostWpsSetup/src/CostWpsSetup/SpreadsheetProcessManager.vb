@@ -73,7 +73,13 @@ Namespace CostWpsSetup
 
         Private Shared Function CaptureProcessTree() As List(Of ProcessSnapshot)
             Dim processes As New List(Of ProcessSnapshot)()
-            Dim snapshot As IntPtr = CreateToolhelp32Snapshot(SnapshotProcesses, 0UI)
+            Dim snapshot As IntPtr
+            Try
+                snapshot = CreateToolhelp32Snapshot(SnapshotProcesses, 0UI)
+            Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+                ' Without the Windows call (Mono on Linux) the list comes from the managed process list.
+                Return CaptureManagedProcessTree()
+            End Try
             ' If the snapshot fails, the list is empty, so IsRunning reports False and
             ' ForceCloseAsync does nothing.
             If snapshot = IntPtr.Zero OrElse snapshot = InvalidHandleValue Then
@@ -100,6 +106,34 @@ Namespace CostWpsSetup
             Finally
                 CloseHandle(snapshot)
             End Try
+
+            Return processes
+        End Function
+
+        ''' <summary>
+        ''' The executable name and the parent id are read from /proc/&lt;id&gt;/stat ("id (name) state
+        ''' parent ..."); without it the name is the process name and the parent id is 0, which ends
+        ''' the climb.
+        ''' </summary>
+        Private Shared Function CaptureManagedProcessTree() As List(Of ProcessSnapshot)
+            Dim processes As New List(Of ProcessSnapshot)()
+            For Each runningProcess In Process.GetProcesses()
+                Try
+                    Dim processName As String = runningProcess.ProcessName
+                    Dim parentProcessId As Integer = 0
+                    Dim statPath As String = $"/proc/{runningProcess.Id}/stat"
+                    If File.Exists(statPath) Then
+                        Dim stat As String = File.ReadAllText(statPath)
+                        processName = stat.Substring(stat.IndexOf("("c) + 1, stat.LastIndexOf(")"c) - stat.IndexOf("("c) - 1)
+                        Integer.TryParse(stat.Substring(stat.LastIndexOf(")"c) + 2).Split(" "c)(1), parentProcessId)
+                    End If
+                    processes.Add(New ProcessSnapshot(runningProcess.Id, parentProcessId, Path.GetFileNameWithoutExtension(processName)))
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ' The process exited while it was being listed.
+                Finally
+                    runningProcess.Dispose()
+                End Try
+            Next
 
             Return processes
         End Function
@@ -135,7 +169,8 @@ Namespace CostWpsSetup
                     ' GetProcessById throws ArgumentException when the id is no longer running,
                     ' which the first Catch covers.
                     Using runningProcess = Process.GetProcessById(target.ProcessId)
-                        runningProcess.Kill(entireProcessTree:=True)
+                        KillDescendants(target.ProcessId, CaptureProcessTree())
+                        runningProcess.Kill()
                     End Using
                 Catch ex As ArgumentException
                     ' The process exited before it could be terminated.
@@ -149,6 +184,40 @@ Namespace CostWpsSetup
             If Not Await WaitUntilClosedAsync(TimeSpan.FromSeconds(5), cancellationToken) Then
                 Throw New InvalidOperationException("无法关闭正在运行的表格进程。")
             End If
+        End Function
+
+        ''' <summary>
+        ''' Kills the children of a process, found by the snapshot's parent ids, deepest first.
+        ''' </summary>
+        Private Shared Sub KillDescendants(parentProcessId As Integer, allProcesses As List(Of ProcessSnapshot))
+            For Each child In allProcesses.Where(Function(process) process.ParentProcessId = parentProcessId AndAlso process.ProcessId <> parentProcessId)
+                KillDescendants(child.ProcessId, allProcesses)
+                Try
+                    Using childProcess = Process.GetProcessById(child.ProcessId)
+                        childProcess.Kill()
+                    End Using
+                Catch ex As ArgumentException
+                Catch ex As InvalidOperationException
+                End Try
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Asks each spreadsheet window to close, so the user can save first, then polls for up to
+        ''' two minutes. Returns True once no spreadsheet process remains.
+        ''' </summary>
+        Public Async Function RequestGracefulCloseAsync(cancellationToken As CancellationToken) As Task(Of Boolean)
+            For Each target In GetSpreadsheetProcessSnapshots()
+                Try
+                    Using runningProcess = Process.GetProcessById(target.ProcessId)
+                        runningProcess.CloseMainWindow()
+                    End Using
+                Catch ex As ArgumentException
+                Catch ex As InvalidOperationException
+                End Try
+            Next
+
+            Return Await WaitUntilClosedAsync(TimeSpan.FromMinutes(2), cancellationToken)
         End Function
 
         ''' <summary>

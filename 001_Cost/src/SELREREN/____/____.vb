@@ -66,6 +66,29 @@ Public Class ParameterFormulaEvaluationResult
     Public Property ErrorText As String = ""
 End Class
 
+''' <summary>
+''' One grid row of the parameter extract dialog: the source cell, the extracted parameters and
+''' the priced result.
+''' </summary>
+Public Class ParameterExtractRow
+    Public Property Index As Integer
+    Public Property Address As String = ""
+    Public Property WorksheetName As String = ""
+    Public Property SourceRow As Integer
+    Public Property SourceColumn As Integer
+    Public Property SourceText As String = ""
+    Public Property P1 As String = ""
+    Public Property P2 As String = ""
+    Public Property P3 As String = ""
+    Public Property Brand As String = ""
+    Public Property CopperPrice As String = ""
+    Public Property ProcessFee As String = ""
+    Public Property ResultText As String = ""
+    Public Property ResultValue As Double?
+    Public Property ExcelFormula As String = ""
+    Public Property [Error] As String = ""
+End Class
+
 Public Class ParameterFormulaTemplateImportResult
     Public Property FormulaCount As Integer
     Public Property IntervalCount As Integer

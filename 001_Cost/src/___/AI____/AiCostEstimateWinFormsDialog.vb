@@ -164,7 +164,7 @@ Public Class AiCostEstimateWinFormsDialog
             If rowResult.IsSkipped Then
                 msg = rowResult.SkippedReason
             ElseIf mr IsNot Nothing Then
-                msg = If(mr.Reason, mr.ErrorMessage)
+                msg = If(String.IsNullOrEmpty(mr.Reason), mr.ErrorMessage, mr.Reason)
             End If
             If msg.Length = 0 AndAlso rowResult.SkipReasons IsNot Nothing AndAlso rowResult.SkipReasons.Count > 0 Then
                 msg = String.Join("; ", rowResult.SkipReasons.ToArray())

@@ -409,7 +409,7 @@ Namespace 知识库.AI成本测算
 
             Dim mRange = Regex.Match(
                 text,
-                "(?:dn|d|蠁|褎)\s*(\d+(?:\.\d+)?)\s*[-~]\s*(?:(?:dn|d|蠁|褎)\s*)?(\d+(?:\.\d+)?)\s*(\(\s*含\s*(?:(?:dn|d|蠁|褎)\s*)?(\d+(?:\.\d+)?)\s*\))?",
+                "(?:dn|d|φ|ф)\s*(\d+(?:\.\d+)?)\s*[-~]\s*(?:(?:dn|d|φ|ф)\s*)?(\d+(?:\.\d+)?)\s*(\(\s*含\s*(?:(?:dn|d|φ|ф)\s*)?(\d+(?:\.\d+)?)\s*\))?",
                 RegexOptions.IgnoreCase)
             Dim vMin As Double, vMax As Double
             If mRange.Success AndAlso
@@ -445,7 +445,7 @@ Namespace 知识库.AI成本测算
 
             Dim mCmp = Regex.Match(
                 text,
-                "(?:dn|d|蠁|褎)\s*(\d+(?:\.\d+)?)\s*(及以下|以下|以内|及以上|以上)",
+                "(?:dn|d|φ|ф)\s*(\d+(?:\.\d+)?)\s*(及以下|以下|以内|及以上|以上)",
                 RegexOptions.IgnoreCase)
             Dim v As Double
             If mCmp.Success AndAlso
@@ -460,7 +460,7 @@ Namespace 知识库.AI成本测算
                 Return True
             End If
 
-            Dim mEq = Regex.Match(text, "(?:dn|d|蠁|褎)\s*(\d+(?:\.\d+)?)", RegexOptions.IgnoreCase)
+            Dim mEq = Regex.Match(text, "(?:dn|d|φ|ф)\s*(\d+(?:\.\d+)?)", RegexOptions.IgnoreCase)
             If mEq.Success AndAlso
                Double.TryParse(mEq.Groups(1).Value, NumberStyles.Any, CultureInfo.InvariantCulture, v) Then
                 target.Key = "diameter"

@@ -39,8 +39,9 @@ Namespace 帮助中心.检查更新
             Try
                 ' Version sources in order are the ClickOnce deployment, then Cost.vsto beside the
                 ' assembly, then the file version, then the assembly version, and finally 0.0.0.0.
-                If ApplicationDeployment.IsNetworkDeployed Then
-                    Return ApplicationDeployment.CurrentDeployment.CurrentVersion
+                Dim deployment = GetNetworkDeployment()
+                If deployment IsNot Nothing Then
+                    Return CType(deployment.CurrentVersion, Version)
                 End If
             Catch
             End Try
@@ -122,12 +123,12 @@ Namespace 帮助中心.检查更新
                 ' ClickOnce can keep Excel's existing update behavior for VSTO hosts.
                 If String.Equals(hostKind, "excel", StringComparison.OrdinalIgnoreCase) Then
                     Try
-                        If ApplicationDeployment.IsNetworkDeployed Then
-                            Dim deployment = ApplicationDeployment.CurrentDeployment
-                            Dim beforeVersion = deployment.CurrentVersion
+                        Dim deployment = GetNetworkDeployment()
+                        If deployment IsNot Nothing Then
+                            Dim beforeVersion = CType(deployment.CurrentVersion, Version)
                             deployment.Update()
 
-                            Dim updatedVersion = deployment.UpdatedVersion
+                            Dim updatedVersion = CType(deployment.UpdatedVersion, Version)
                             ' UpdatedVersion can be null or not newer after Update(), and then the
                             ' server's version is reported instead.
                             If updatedVersion Is Nothing OrElse updatedVersion <= beforeVersion Then
@@ -472,11 +473,12 @@ Namespace 帮助中心.检查更新
 
         Private Shared Function GetPendingRestartVersion(currentVersion As Version) As Version
             Try
-                If Not ApplicationDeployment.IsNetworkDeployed Then Return Nothing
+                Dim deployment = GetNetworkDeployment()
+                If deployment Is Nothing Then Return Nothing
 
                 ' UpdatedVersion is what ClickOnce downloaded but the running instance has not
                 ' loaded yet. Only a version newer than current counts.
-                Dim updatedVersion = ApplicationDeployment.CurrentDeployment.UpdatedVersion
+                Dim updatedVersion = CType(deployment.UpdatedVersion, Version)
                 If updatedVersion IsNot Nothing AndAlso currentVersion IsNot Nothing AndAlso updatedVersion > currentVersion Then
                     Return updatedVersion
                 End If
@@ -484,6 +486,16 @@ Namespace 帮助中心.检查更新
             End Try
 
             Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' The ClickOnce deployment, or Nothing when the add-in was not installed through ClickOnce.
+        ''' Only this method names ApplicationDeployment, so a runtime without it (Mono) fails here,
+        ''' inside the callers' Try blocks.
+        ''' </summary>
+        Private Shared Function GetNetworkDeployment() As Object
+            If Not ApplicationDeployment.IsNetworkDeployed Then Return Nothing
+            Return ApplicationDeployment.CurrentDeployment
         End Function
 
         Private Shared Function ReadLocalDeploymentVersion() As Version

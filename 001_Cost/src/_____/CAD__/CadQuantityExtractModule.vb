@@ -329,18 +329,15 @@ Partial Public Class CadQuantityExtractModule
 
             For Each progId In progIds
                 If chk() Then Throw New OperationCanceledException("用户已取消。")
-                ' The unversioned ProgID is tried first. Passing False makes GetTypeFromProgID
-                ' return Nothing instead of throwing for an unregistered ID.
-                Dim t As Type = Type.GetTypeFromProgID(progId, False)
-                If t IsNot Nothing Then
-                    Try
-                        rpt($"正在通过 {progId} 启动...", 18)
-                        acadApp = Activator.CreateInstance(t)
-                        If acadApp IsNot Nothing Then Exit For
-                    Catch ex As Exception
-                        ' 该 ProgID 启动失败，尝试下一个
-                    End Try
-                End If
+                ' The unversioned ProgID is tried first. An unregistered ID throws and the next
+                ' one is tried.
+                Try
+                    rpt($"正在通过 {progId} 启动...", 18)
+                    acadApp = CreateObject(progId)
+                    If acadApp IsNot Nothing Then Exit For
+                Catch ex As Exception
+                    ' 该 ProgID 启动失败，尝试下一个
+                End Try
             Next
 
             If acadApp Is Nothing Then
@@ -1207,6 +1204,120 @@ Partial Public Class CadQuantityExtractModule
         Try : sset.Delete() : Catch : End Try
 
         result.Details = $"共提取 {index} 条文本" & vbCrLf & vbCrLf & sb.ToString().TrimEnd()
+        Return result
+    End Function
+
+    ' ====================================================================
+    '  表格提取：有表格线时按线网格分格（含合并区域），否则按文字坐标分组
+    ' ====================================================================
+    Private Shared Function ExtractTable(sset As Object) As ExtractResult
+        Dim result As New ExtractResult() With {
+            .Values = New List(Of Double)(),
+            .TableRows = New List(Of List(Of String))(),
+            .MergeRegions = New List(Of Tuple(Of Integer, Integer, Integer, Integer))(),
+            .EntityHandles = New List(Of String)(),
+            .EntityCount = 0
+        }
+        Dim items As New List(Of Tuple(Of Double, Double, String))()
+        ' 竖线 (X, Y下, Y上)；横线 (Y, X左, X右)
+        Dim vLines As New List(Of Tuple(Of Double, Double, Double))()
+        Dim hLines As New List(Of Tuple(Of Double, Double, Double))()
+
+        For Each ent In sset
+            Try
+                Dim objName As String = CStr(ent.ObjectName)
+                Dim minPt, maxPt As Object
+                minPt = Nothing : maxPt = Nothing
+                ent.GetBoundingBox(minPt, maxPt)
+                Dim minA As Double() = DirectCast(minPt, Double())
+                Dim maxA As Double() = DirectCast(maxPt, Double())
+
+                If objName = "AcDbText" OrElse objName = "AcDbMText" Then
+                    Dim txt As String = ""
+                    Try : txt = CStr(ent.TextString) : Catch : End Try
+                    If objName = "AcDbMText" Then txt = StripMTextFormatting(txt, keepLineBreaks:=False)
+                    If String.IsNullOrWhiteSpace(txt) Then Continue For
+                    items.Add(Tuple.Create((minA(0) + maxA(0)) / 2, (minA(1) + maxA(1)) / 2, txt.Trim()))
+                    result.EntityCount += 1
+                    Dim h As String = ""
+                    Try : h = CStr(ent.Handle) : Catch : End Try
+                    result.EntityHandles.Add(h)
+                ElseIf objName = "AcDbLine" OrElse objName = "AcDbPolyline" OrElse objName = "AcDbLwPolyline" Then
+                    Dim w As Double = maxA(0) - minA(0), hgt As Double = maxA(1) - minA(1)
+                    If w <= 0.5 AndAlso hgt > 0.5 Then
+                        vLines.Add(Tuple.Create((minA(0) + maxA(0)) / 2, minA(1), maxA(1)))
+                    ElseIf hgt <= 0.5 AndAlso w > 0.5 Then
+                        hLines.Add(Tuple.Create((minA(1) + maxA(1)) / 2, minA(0), maxA(0)))
+                    End If
+                End If
+            Catch
+            End Try
+        Next
+        Try : sset.Delete() : Catch : End Try
+
+        If items.Count = 0 Then
+            result.Details = "未选中任何文字，无法识别表格。"
+            Return result
+        End If
+
+        Dim xs = DeduplicateCoords(vLines.Select(Function(l) l.Item1).ToList())
+        Dim ys = DeduplicateCoords(hLines.Select(Function(l) l.Item1).ToList())
+        If xs.Count < 2 OrElse ys.Count < 2 Then Return ExtractTableByCoords(items, result)
+
+        ' --- 网格模式：行自上而下，列自左而右 ---
+        ys.Reverse()
+        Dim rowCount As Integer = ys.Count - 1, colCount As Integer = xs.Count - 1
+        Dim grid(rowCount - 1, colCount - 1) As String
+        For Each it In items
+            Dim c As Integer = -1, r As Integer = -1
+            For i As Integer = 0 To colCount - 1
+                If it.Item1 >= xs(i) AndAlso it.Item1 <= xs(i + 1) Then c = i : Exit For
+            Next
+            For i As Integer = 0 To rowCount - 1
+                If it.Item2 <= ys(i) AndAlso it.Item2 >= ys(i + 1) Then r = i : Exit For
+            Next
+            If r < 0 OrElse c < 0 Then Continue For
+            grid(r, c) = If(String.IsNullOrEmpty(grid(r, c)), it.Item3, grid(r, c) & " " & it.Item3)
+        Next
+
+        ' --- 合并区域：相邻格之间没有足够长的分隔线即视为合并 ---
+        Dim tol As Double = 1.0
+        Dim covered(rowCount - 1, colCount - 1) As Boolean
+        For r As Integer = 0 To rowCount - 1
+            For c As Integer = 0 To colCount - 1
+                If covered(r, c) Then Continue For
+                Dim colSpan As Integer = 1
+                While c + colSpan < colCount AndAlso
+                      Not HasVerticalDivider(vLines, xs(c + colSpan), ys(r + 1), ys(r), ys(r) - ys(r + 1), tol)
+                    colSpan += 1
+                End While
+                Dim rowSpan As Integer = 1
+                While r + rowSpan < rowCount AndAlso
+                      Not HasHorizontalDivider(hLines, ys(r + rowSpan), xs(c), xs(c + colSpan), xs(c + colSpan) - xs(c), tol)
+                    rowSpan += 1
+                End While
+                For rr As Integer = r To r + rowSpan - 1
+                    For cc As Integer = c To c + colSpan - 1
+                        covered(rr, cc) = True
+                    Next
+                Next
+                If rowSpan > 1 OrElse colSpan > 1 Then result.MergeRegions.Add(Tuple.Create(r, c, rowSpan, colSpan))
+            Next
+        Next
+
+        Dim sb As New StringBuilder()
+        sb.AppendLine($"共 {items.Count} 个文本，识别为 {rowCount} 行 × {colCount} 列（表格线模式），合并区域 {result.MergeRegions.Count} 个")
+        sb.AppendLine()
+        For r As Integer = 0 To rowCount - 1
+            Dim row As New List(Of String)()
+            For c As Integer = 0 To colCount - 1
+                row.Add(If(grid(r, c), ""))
+            Next
+            result.TableRows.Add(row)
+            sb.AppendLine(String.Join("  |  ", row))
+        Next
+        result.TableColCount = colCount
+        result.Details = sb.ToString().TrimEnd()
         Return result
     End Function
 

@@ -521,7 +521,7 @@ Public NotInheritable Class TranslateUseCase
     End Function
 
     Private Shared Function ResolveTargetCell(ByVal cell As Range, ByVal area As Range, ByVal options As TranslateOptions, ByVal app As Application) As Range
-        If options.WriteMode = TranslateWriteMode.OverwriteSource Then
+        If options.WriteMode = TranslateWriteMode.Overwrite Then
             Return cell
         ElseIf options.WriteMode = TranslateWriteMode.NewWorksheet Then
             Return Nothing

@@ -7,8 +7,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 Namespace 零星工具箱.美化表格
 
     Partial Public Class BeautifyRowHeightModule
-        Private Const MaximumExcelRowHeightPoints As Double = 409.5R
-        Private Const MinimumSafeTextHeightPoints As Double = 36.0R
 
         Private Shared Sub ApplyMergedPrintSafeRowHeightCompensation(ByVal ws As Excel.Worksheet, ByVal firstRow As Integer, ByVal lastRow As Integer, ByVal firstCol As Integer, ByVal lastCol As Integer, ByVal dataColumns As IList(Of Integer), ByRef stats As OverflowProcessingStats)
             If ws Is Nothing OrElse firstRow <= 0 OrElse lastRow < firstRow OrElse firstCol <= 0 OrElse lastCol < firstCol OrElse dataColumns Is Nothing OrElse dataColumns.Count = 0 Then Exit Sub

@@ -9,13 +9,6 @@ Imports System.Windows.Forms
 
 Namespace 零星工具箱.美化表格
      Partial Public Class BeautifyRowHeightModule
-         Private Const MinimumSafeTextHeightPoints As Double = 36.0
-
-         Private Const PrintVisibleHorizontalPaddingPoints As Double = 16.0
-         Private Const PrintVisibleNarrowWidthPoints As Double = 90.0
-         Private Const PrintVisibleVeryNarrowWidthPoints As Double = 58.0
-         Private Const PrintVisiblePageSegmentMinimumHeightPoints As Double = 180.0
-         Private Const PrintVisiblePageSegmentMaximumHeightPoints As Double = 300.0
 
          ''' <summary>
          ''' Finds the tallest height any measured cell in the row needs and, when a list is given,

@@ -4,11 +4,6 @@ Imports Excel = Microsoft.Office.Interop.Excel
 
 Namespace 零星工具箱.美化表格
     Partial Public Class BeautifyRowHeightModule
-        ''' <summary>
-        ''' Excel does not accept a row height above 409.5 points.
-        ''' </summary>
-        Private Const MaximumExcelRowHeightPoints As Double = 409.5R
-        Private Const PrintVisibleExpansionToleranceRatio As Double = 0.01R
 
 #Region "打印/PDF等比例缩放范围内增加行高"
         Private Shared Sub ClearManualHorizontalPageBreaks(ws As Worksheet, firstRow As Integer, lastRow As Integer)

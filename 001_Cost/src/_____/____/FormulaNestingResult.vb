@@ -1,16 +1,4 @@
 Namespace 零星工具箱.公式嵌套
-Public Enum FormulaNestingOperation
-    AddNesting
-    RemoveNesting
-End Enum
-
-Public Enum FormulaNestingMessageKind
-    None
-    Info
-    Warning
-    [Error]
-End Enum
-
 Public Class FormulaNestingSelectionInfo
     Public Property HasSelection As Boolean
     Public Property SelectionAddress As String = ""
@@ -108,7 +96,7 @@ Public Class FormulaNestingExecutionResult
             .SkippedCount = Math.Max(0, skippedCount),
             .Message = If(message, String.Empty),
             .Caption = If(caption, String.Empty),
-            .MessageKind = If(String.IsNullOrWhiteSpace(message), FormulaNestingMessageKind.None, FormulaNestingMessageKind.Info)
+            .MessageKind = If(String.IsNullOrWhiteSpace(message), FormulaNestingMessageKind.None, FormulaNestingMessageKind.Information)
         }
     End Function
 

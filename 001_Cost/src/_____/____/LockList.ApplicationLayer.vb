@@ -325,6 +325,32 @@ Partial Public NotInheritable Class LockListUseCase
         UpdateRibbonButtonLabel()
     End Sub
 
+    ''' <summary>挂接工作表编辑 / 激活事件（已挂接则跳过）</summary>
+    Private Shared Sub EnsureEventHandlers(app As Application)
+        If app Is Nothing Then Return
+        If Not _isChangeHandlerAttached Then
+            AddHandler app.SheetChange, AddressOf OnSheetChange
+            _isChangeHandlerAttached = True
+        End If
+        If Not _isActivateHandlerAttached Then
+            AddHandler app.SheetActivate, AddressOf OnSheetActivate
+            _isActivateHandlerAttached = True
+        End If
+    End Sub
+
+    ''' <summary>摘除工作表编辑 / 激活事件</summary>
+    Private Shared Sub DetachEventHandlers(app As Application)
+        If app Is Nothing Then Return
+        If _isChangeHandlerAttached Then
+            RemoveHandler app.SheetChange, AddressOf OnSheetChange
+            _isChangeHandlerAttached = False
+        End If
+        If _isActivateHandlerAttached Then
+            RemoveHandler app.SheetActivate, AddressOf OnSheetActivate
+            _isActivateHandlerAttached = False
+        End If
+    End Sub
+
 #End Region
 
 #Region " 辅助 "

@@ -65,7 +65,7 @@ Public Class RandomQuoteWorkbookPreviewService
                 End Try
                 ' Releases the workbook wrapper even when Close threw, so Excel does not keep a
                 ' reference to the file.
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
+                If Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
             End If
 
             Try
@@ -121,7 +121,7 @@ Public Class RandomQuoteWorkbookPreviewService
                     wb.Close(False)
                 Catch
                 End Try
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
+                If Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
             End If
 
             Try
@@ -183,7 +183,7 @@ Public Class RandomQuoteWorkbookPreviewService
                     wb.Close(False)
                 Catch
                 End Try
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
+                If Runtime.InteropServices.Marshal.IsComObject(wb) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(wb)
             End If
 
             Try
@@ -216,7 +216,7 @@ Public Class RandomQuoteWorkbookPreviewService
                 .IsLoaded = False
             }
         Finally
-            If usedRange IsNot Nothing Then Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
+            If usedRange IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(usedRange) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
         End Try
     End Function
 
@@ -279,7 +279,7 @@ Public Class RandomQuoteWorkbookPreviewService
             Next
             Return result
         Finally
-            If usedRange IsNot Nothing Then Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
+            If usedRange IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(usedRange) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(usedRange)
         End Try
     End Function
 
@@ -292,7 +292,7 @@ Public Class RandomQuoteWorkbookPreviewService
         Catch
             Return Nothing
         Finally
-            If resized IsNot Nothing Then Runtime.InteropServices.Marshal.FinalReleaseComObject(resized)
+            If resized IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(resized) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(resized)
         End Try
     End Function
 
@@ -363,7 +363,7 @@ Public Class RandomQuoteWorkbookPreviewService
         Finally
             ' Releases the range it was given, so callers must pass a fresh range and not reuse
             ' it.
-            If columnRange IsNot Nothing Then Runtime.InteropServices.Marshal.FinalReleaseComObject(columnRange)
+            If columnRange IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(columnRange) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(columnRange)
         End Try
     End Function
 
@@ -375,7 +375,7 @@ Public Class RandomQuoteWorkbookPreviewService
         Catch
             Return 24
         Finally
-            If rowRange IsNot Nothing Then Runtime.InteropServices.Marshal.FinalReleaseComObject(rowRange)
+            If rowRange IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(rowRange) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(rowRange)
         End Try
     End Function
 

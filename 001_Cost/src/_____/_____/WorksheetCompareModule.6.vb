@@ -214,8 +214,8 @@ Partial Public Class WorksheetCompareModule
                 oldLastRow, oldLastCol,
                 newLastRow, newLastCol,
                 matchedColPairs,
-                Function(oldUnit As String) NormalizeRangeAddress(oldUnit),
-                Function(oldUnit As String, newUnit As String) UnitsMostlySameForUi(oldUnit, newUnit))
+                Function(oldUnit As String) NormalizeValue(oldUnit, opts),
+                Function(oldUnit As String, newUnit As String) CompareValues(oldUnit, newUnit, opts))
         End If
 
         Dim matchCount = 0

@@ -24,12 +24,53 @@ Partial Public Class WorksheetCompareModule
 
             ' The result is loaded before the pane is made visible, so it never shows up empty.
             control.LoadResult(app, data)
+            _compareResultLookup = New Dictionary(Of String, CompareResultData)(StringComparer.OrdinalIgnoreCase)
+            If data IsNot Nothing Then _compareResultLookup(If(data.ResultSheetName, "")) = data
 
             _compareTaskPane.Visible = True
 
         Catch
             ' 静默处理错误
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' 批量对比：按结果表名登记每组结果，激活结果表时切换任务窗格内容
+    ''' </summary>
+    Private Shared Sub ShowCompareTaskPaneBatch(ByVal app As Application, ByVal results As List(Of CompareResultData))
+        If results Is Nothing OrElse results.Count = 0 Then Return
+        ShowCompareTaskPane(app, results(0))
+        _compareResultLookup = New Dictionary(Of String, CompareResultData)(StringComparer.OrdinalIgnoreCase)
+        For Each r As CompareResultData In results
+            If Not String.IsNullOrEmpty(r.ResultSheetName) Then _compareResultLookup(r.ResultSheetName) = r
+        Next
+        _sheetActivateApp = app
+        Try
+            AddHandler app.SheetActivate, AddressOf OnSheetActivateForCompare
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' 移除上一次对比的任务窗格、事件与结果登记
+    ''' </summary>
+    Private Shared Sub CleanupCompareTaskPane()
+        Try
+            If _sheetActivateApp IsNot Nothing Then RemoveHandler _sheetActivateApp.SheetActivate, AddressOf OnSheetActivateForCompare
+        Catch
+        End Try
+        _sheetActivateApp = Nothing
+        _compareResultLookup = Nothing
+        Try
+            If _compareTaskPane IsNot Nothing Then Globals.ThisAddIn.CustomTaskPanes.Remove(_compareTaskPane)
+        Catch
+        End Try
+        Try
+            If _compareTaskPaneControl IsNot Nothing Then _compareTaskPaneControl.Dispose()
+        Catch
+        End Try
+        _compareTaskPane = Nothing
+        _compareTaskPaneControl = Nothing
     End Sub
 
 #End Region
@@ -90,7 +131,7 @@ Partial Public Class WorksheetCompareModule
                 Continue For
             End If
             ' Only common rows go on to column and cell checks. Any other row type is skipped.
-            If rowAlign.RowType <> RowChangeType.Common Then Continue For
+            If rowAlign.RowType <> RowChangeType.Matched Then Continue For
 
             For Each colAlign In alignedCols
                 If colAlign.NewColIndex <= 0 Then Continue For
@@ -106,7 +147,7 @@ Partial Public Class WorksheetCompareModule
                     Continue For
                 End If
 
-                If colAlign.ColType <> ColChangeType.Common Then Continue For
+                If colAlign.ColType <> ColChangeType.Matched Then Continue For
                 ' A value comparison needs the cell's position in both sheets.
                 If rowAlign.OldRowIndex <= 0 OrElse colAlign.OldColIndex <= 0 Then Continue For
 

@@ -115,6 +115,53 @@ Partial Public Class WorksheetCompareModule
         End Try
     End Sub
 
+    ''' <summary>
+    ''' 对话框确认：按对话框的选择组装 CompareOptions，执行单组或批量（内容/价格）对比
+    ''' </summary>
+    Private Shared Sub HandleCompareConfirm(sender As Object, e As EventArgs)
+        Dim dlg As WorksheetCompareWinFormsDialog = TryCast(sender, WorksheetCompareWinFormsDialog)
+        If dlg Is Nothing Then dlg = _currentDialog
+        If dlg Is Nothing Then Return
+        Dim app As Microsoft.Office.Interop.Excel.Application = Globals.ThisAddIn.Application
+
+        Dim opts As New CompareOptions() With {
+            .IgnoreTrimSpaces = dlg.IgnoreTrimSpaces,
+            .IgnoreCase = dlg.IgnoreCase,
+            .IgnoreNumPrecision = dlg.IgnoreNumPrecision,
+            .IgnoreEmptyRows = dlg.IgnoreEmptyRows,
+            .SmartStructureCompare = dlg.SmartStructureCompare,
+            .DeleteEmptyColumnsBeforeCompare = dlg.DeleteEmptyColumnsBeforeCompare,
+            .UnmergeMergedRowsBeforeCompare = dlg.UnmergeMergedRowsBeforeCompare,
+            .CompareMode = dlg.CompareMode,
+            .KeyColumnIndex = dlg.KeyColumnIndex,
+            .OldPriceColumnIndex = dlg.OldPriceColumnIndex,
+            .NewPriceColumnIndex = dlg.NewPriceColumnIndex,
+            .OldStartCol = dlg.OldStartCol,
+            .OldEndCol = dlg.OldEndCol,
+            .OldHeaderRow = dlg.OldHeaderRow,
+            .NewStartCol = dlg.NewStartCol,
+            .NewEndCol = dlg.NewEndCol,
+            .NewHeaderRow = dlg.NewHeaderRow}
+
+        Dim isBatch As Boolean = dlg.OldSheetSelections.Count > 0 AndAlso dlg.NewSheetSelections.Count > 0
+        Dim oldSelections As New List(Of Tuple(Of String, String))(dlg.OldSheetSelections)
+        Dim newSelections As New List(Of Tuple(Of String, String))(dlg.NewSheetSelections)
+
+        AddInExecutionGuard.RunWithoutUndo("工作表对比", Sub()
+                                                        If opts.CompareMode = WorksheetCompareMode.PriceCompare Then
+                                                            If isBatch Then
+                                                                ApplyPriceCompareBatch(app, oldSelections, newSelections, dlg.HighlightInPlace, opts)
+                                                            Else
+                                                                ApplyPriceCompare(app, dlg.OldWorkbookFullName, dlg.OldSheetName, dlg.NewWorkbookFullName, dlg.NewSheetName, dlg.HighlightInPlace, opts)
+                                                            End If
+                                                        ElseIf isBatch Then
+                                                            ApplyCompareBatch(app, oldSelections, newSelections, dlg.OutputToNewSheet, dlg.HighlightInPlace, opts)
+                                                        Else
+                                                            ApplyCompare(app, dlg.OldWorkbookFullName, dlg.OldSheetName, dlg.NewWorkbookFullName, dlg.NewSheetName, dlg.OutputToNewSheet, dlg.HighlightInPlace, opts)
+                                                        End If
+                                                    End Sub)
+    End Sub
+
     Private Shared Sub EnsureCompareTaskPaneVisible(app As Microsoft.Office.Interop.Excel.Application)
         Try
             If _compareTaskPane Is Nothing OrElse _compareTaskPaneControl Is Nothing OrElse _compareResultLookup Is Nothing Then
@@ -475,13 +522,13 @@ Partial Public Class WorksheetCompareModule
                 If ac.ColType = ColChangeType.Added Then colAddedCount += 1
                 If ac.ColType = ColChangeType.Deleted Then colDeletedCount += 1
             Next
-            ' Content changes are counted only where both the row and the column are Normal. Cells
+            ' Content changes are counted only where both the row and the column are Matched. Cells
             ' in moved, added or deleted rows and columns are counted only once, through their row
             ' or column.
             For Each ar As AlignedRow In alignedRows
-                If ar.RowType <> RowChangeType.Normal Then Continue For
+                If ar.RowType <> RowChangeType.Matched Then Continue For
                 For Each ac As AlignedCol In alignedCols
-                    If ac.ColType <> ColChangeType.Normal Then Continue For
+                    If ac.ColType <> ColChangeType.Matched Then Continue For
                     Dim ov As String = GetCellString(oldData, ar.OldRowIndex, ac.OldColIndex, oldEndRow, oldEndCol)
                     Dim nv As String = GetCellString(newData, ar.NewRowIndex, ac.NewColIndex, newEndRow, newEndCol)
                     ' The comparison uses opts, so the count follows the same matching rules as

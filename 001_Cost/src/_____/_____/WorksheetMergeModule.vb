@@ -29,6 +29,8 @@ Namespace 工作表工具.工作表合并
                 ' created.
                 AddHandler _currentDialog.OnConfirm, Sub(sender, e)
                                                          AddInExecutionGuard.Run("工作表合并", Sub() ApplyMerge(app, ConvertLegacySelections(_currentDialog.SelectedSheets), _currentDialog.TargetWorksheetName, _currentDialog.IncludeHeaderRow, _currentDialog.AddSourceWorksheetColumn, _currentDialog.IncludeHiddenWorksheets, _currentDialog.TempWorkbookFullNames, _currentDialog.MergeToWorkbook, _currentDialog.UseFastMode))
+                                                         ' 对话框不自行关闭，合并结束后由这里关闭。
+                                                         CType(sender, Form).Close()
                                                      End Sub
 
                 AddHandler _currentDialog.FormClosed, Sub(sender, e)

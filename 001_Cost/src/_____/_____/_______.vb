@@ -12,7 +12,7 @@ Namespace 工作表工具.工作表对比
             ' InitializeComponent 在 Designer 文件中定义
             Me.InitializeComponent()
             ' Runs after InitializeComponent, when _panel already exists.
-            Cost.工作表工具.工作表对比.WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
+            Cost.WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
         End Sub
 
         ''' <summary>
@@ -67,5 +67,19 @@ Namespace 工作表工具.工作表对比
                 Return NewRows(a.Item2).NewRowIndex.CompareTo(NewRows(b.Item2).NewRowIndex)
             End Function
         End Class
+
+        ''' <summary>
+        ''' 候选对 (旧位置, 新位置, 相似度) 的排序：相似度高的优先，再按位置距离、旧位置、新位置。
+        ''' 位置是按行号升序的未匹配行列表下标，与行号同序。
+        ''' </summary>
+        Private Shared Function CompareModifiedRowCandidates(a As System.Tuple(Of Integer, Integer, Double), b As System.Tuple(Of Integer, Integer, Double)) As Integer
+            Dim result As Integer = b.Item3.CompareTo(a.Item3)
+            If result <> 0 Then Return result
+            result = Math.Abs(a.Item1 - a.Item2).CompareTo(Math.Abs(b.Item1 - b.Item2))
+            If result <> 0 Then Return result
+            result = a.Item1.CompareTo(b.Item1)
+            If result <> 0 Then Return result
+            Return a.Item2.CompareTo(b.Item2)
+        End Function
     End Class
 End Namespace

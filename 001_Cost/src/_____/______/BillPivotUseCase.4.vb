@@ -792,6 +792,108 @@ Namespace 工作表工具.清单透视整理
             ShowTopMostMessage(msg, "清单同类项合并", MessageBoxIcon.Information)
         End Sub
 
+        ''' <summary>
+        ''' 返回同时承担标段/区域、单位工程、分部工程中两种以上角色的列；没有则返回 -1。
+        ''' </summary>
+        Private Shared Function ResolveSharedHierarchyColumn(areaCol As Integer, categoryCol As Integer, sectionCol As Integer) As Integer
+            If areaCol > 0 AndAlso categoryCol > 0 AndAlso areaCol = categoryCol Then Return areaCol
+            If areaCol > 0 AndAlso sectionCol > 0 AndAlso areaCol = sectionCol Then Return areaCol
+            If categoryCol > 0 AndAlso sectionCol > 0 AndAlso categoryCol = sectionCol Then Return categoryCol
+            Return -1
+        End Function
+
+        Private Shared Function IsSharedHierarchyColumn(col As Integer, areaCol As Integer, categoryCol As Integer, sectionCol As Integer) As Boolean
+            If col <= 0 Then Return False
+            Dim hits As Integer = 0
+            If areaCol > 0 AndAlso col = areaCol Then hits += 1
+            If categoryCol > 0 AndAlso col = categoryCol Then hits += 1
+            If sectionCol > 0 AndAlso col = sectionCol Then hits += 1
+            Return hits > 1
+        End Function
+
+        Private Shared Function ResolveColumnHeader(colHeaders As String(), col As Integer) As String
+            Dim header As String = ""
+            If colHeaders IsNot Nothing AndAlso col >= 0 AndAlso col < colHeaders.Length Then header = If(colHeaders(col), "").Trim()
+            If String.IsNullOrWhiteSpace(header) Then header = "列" & col.ToString(CultureInfo.InvariantCulture)
+            Return header
+        End Function
+
+        ''' <summary>
+        ''' 预览确认的输出列（按显示顺序）；单位工程列、标段/区域列不在其中时补在最前面（预览中共用列不显示）。
+        ''' 没有预览列时按源列顺序输出全部列。
+        ''' </summary>
+        Private Shared Function BuildHierarchyPreviewOutputColumns(previewOutputColumns As List(Of BillPivotPreviewDialog.PreviewOutputColumn),
+                                                                   colCount As Integer, colHeaders As String(),
+                                                                   categoryCol As Integer, areaCol As Integer) As List(Of BillPivotPreviewDialog.PreviewOutputColumn)
+            Dim result As New List(Of BillPivotPreviewDialog.PreviewOutputColumn)()
+            Dim seen As New HashSet(Of Integer)()
+            If previewOutputColumns IsNot Nothing AndAlso previewOutputColumns.Count > 0 Then
+                For Each col In previewOutputColumns.OrderBy(Function(c) c.DisplayIndex)
+                    If col.SourceColumnIndex <= 0 OrElse col.SourceColumnIndex > colCount OrElse Not seen.Add(col.SourceColumnIndex) Then Continue For
+                    result.Add(col)
+                Next
+            Else
+                For c = 1 To colCount
+                    seen.Add(c)
+                    result.Add(New BillPivotPreviewDialog.PreviewOutputColumn() With {.SourceColumnIndex = c, .HeaderText = ResolveColumnHeader(colHeaders, c)})
+                Next
+            End If
+            For Each roleCol In {categoryCol, areaCol}
+                If roleCol <= 0 OrElse roleCol > colCount OrElse seen.Contains(roleCol) Then Continue For
+                seen.Add(roleCol)
+                result.Insert(0, New BillPivotPreviewDialog.PreviewOutputColumn() With {.SourceColumnIndex = roleCol, .HeaderText = ResolveColumnHeader(colHeaders, roleCol)})
+            Next
+            For i = 0 To result.Count - 1
+                result(i).DisplayIndex = i + 1
+            Next
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' 层级名称显示列：表头含“项目名称”的列优先，其次第 3 列，再次第一个非共用、非工程量列；都没有时返回 -1。
+        ''' </summary>
+        Private Shared Function ResolveHierarchyDisplayTargetColumn(colCount As Integer, pivotCols As List(Of Integer), quantityCols As List(Of Integer),
+                                                                    colHeaders As String(), areaCol As Integer, categoryCol As Integer, sectionCol As Integer,
+                                                                    columns As List(Of BillPivotPreviewDialog.PreviewOutputColumn)) As Integer
+            If columns Is Nothing OrElse columns.Count = 0 Then Return -1
+            Dim quantityLookup As New HashSet(Of Integer)(If(quantityCols, New List(Of Integer)()).Where(Function(q) q > 0))
+            Dim candidates = columns.Select(Function(c) c.SourceColumnIndex).
+                Where(Function(ci) ci > 0 AndAlso ci <= colCount AndAlso Not IsSharedHierarchyColumn(ci, areaCol, categoryCol, sectionCol) AndAlso Not quantityLookup.Contains(ci)).ToList()
+            For Each ci In candidates
+                If ResolveColumnHeader(colHeaders, ci).IndexOf("项目名称", StringComparison.OrdinalIgnoreCase) >= 0 Then Return ci
+            Next
+            If candidates.Contains(3) Then Return 3
+            Return If(candidates.Count > 0, candidates(0), -1)
+        End Function
+
+        ''' <summary>
+        ''' 分部/子分部行在层级显示列中显示分部工程列的文字，其余单元格取本列原值。
+        ''' </summary>
+        Private Shared Function GetHierarchyDisplayValue(values(,) As Object, row As Integer, sourceCol As Integer, rowTypes As Dictionary(Of Integer, String),
+                                                         areaCol As Integer, categoryCol As Integer, sectionCol As Integer, displayTargetCol As Integer) As Object
+            If values Is Nothing OrElse row < values.GetLowerBound(0) OrElse row > values.GetUpperBound(0) Then Return Nothing
+            Dim rowType = GetRowType(rowTypes, row)
+            Dim readCol = sourceCol
+            If sectionCol > 0 AndAlso displayTargetCol > 0 AndAlso sourceCol = displayTargetCol AndAlso
+               (rowType = "分部工程" OrElse rowType = "子分部工程") Then
+                readCol = sectionCol
+            End If
+            If readCol < values.GetLowerBound(1) OrElse readCol > values.GetUpperBound(1) Then Return Nothing
+            Return values(row, readCol)
+        End Function
+
+        ''' <summary>
+        ''' 成本模板保留列（1-based 源列）：透视列在前，再补两个附加列（小于等于 0 时忽略）；工程量列另行追加，不在其中。
+        ''' </summary>
+        Private Shared Function BuildTemplateKeepColumns(pivotCols As List(Of Integer), quantityCols As List(Of Integer), extraCol1 As Integer, extraCol2 As Integer) As List(Of Integer)
+            Dim result As New List(Of Integer)()
+            Dim quantitySet As New HashSet(Of Integer)(If(quantityCols, New List(Of Integer)()))
+            For Each c In If(pivotCols, New List(Of Integer)()).Concat({extraCol1, extraCol2})
+                If c > 0 AndAlso Not quantitySet.Contains(c) AndAlso Not result.Contains(c) Then result.Add(c)
+            Next
+            Return result
+        End Function
+
     End Class
 
 End Namespace

@@ -423,5 +423,26 @@ Namespace 工作表工具.清单透视整理
         End Sub
 
 
+        ''' <summary>
+        ''' 带分类列的透视（多工程量列）：全部行按分项工程处理，委托层级透视完成分组与写入。
+        ''' </summary>
+        Private Shared Sub ApplyPivotWithCategory(app As Microsoft.Office.Interop.Excel.Application, _
+                                                   sel As Microsoft.Office.Interop.Excel.Range, _
+                                                   values As Object(,), _
+                                                   formulas As Object(,), _
+                                                   rowCount As Integer, _
+                                                   colCount As Integer, _
+                                                   pivotCols As List(Of Integer), _
+                                                   quantityCols As List(Of Integer), _
+                                                   categoryCol As Integer, _
+                                                   progressForm As PivotProgressDialog, _
+                                                   Optional areaCol As Integer = -1)
+            Dim rowTypes As New Dictionary(Of Integer, String)()
+            For i As Integer = 1 To rowCount
+                rowTypes(i) = "分项工程"
+            Next
+            ApplyPivotWithHierarchy(app, sel, values, formulas, rowCount, colCount, pivotCols, quantityCols, categoryCol, -1, rowTypes, Nothing, progressForm, Nothing, areaCol, -1)
+        End Sub
+
     End Class
 End Namespace

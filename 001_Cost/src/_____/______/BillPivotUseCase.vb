@@ -61,11 +61,25 @@ Namespace 工作表工具.清单透视整理
                 AddHandler _currentDialog.FormClosed, Sub(sender, e)
                                                           _currentDialog = Nothing
                                                       End Sub
+
                 _currentDialog.Show()
 
             Catch ex As Exception
                 ShowTopMostMessage($"清单同类项合并失败：{ex.Message}", "错误", MessageBoxIcon.Error)
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' 对话框确认：按对话框选定的透视列、工程量列、分类/分部/区域列与起始行执行透视。
+        ''' </summary>
+        Private Shared Sub OnWinFormsDialogConfirm(sender As Object, e As EventArgs)
+            Dim dlg As BillPivotWinFormsDialog = TryCast(sender, BillPivotWinFormsDialog)
+            If dlg Is Nothing Then dlg = _currentDialog
+            If dlg Is Nothing Then Return
+            Dim app As Microsoft.Office.Interop.Excel.Application = Globals.ThisAddIn.Application
+            Dim quantityCols As New List(Of Integer)(dlg.QuantityColumnIndices)
+            If quantityCols.Count = 0 AndAlso dlg.QuantityColumnIndex > 0 Then quantityCols.Add(dlg.QuantityColumnIndex)
+            AddInExecutionGuard.RunWithoutUndo("清单同类项合并", Sub() ApplyPivot(app, New List(Of Integer)(dlg.PivotColumnIndices), quantityCols, dlg.CategoryColumnIndex, dlg.StartRowIndex, dlg.SectionColumnIndex, dlg.AreaColumnIndex))
         End Sub
 
 

@@ -6,9 +6,9 @@ Public Class BatchDeleteEmptyResult
     Public Property MessageKind As MessageBoxIcon = MessageBoxIcon.Information
 
     Public Shared Function Success(ByVal mode As BatchDeleteEmptyMode, ByVal scannedCount As Long, ByVal deletedCount As Long) As BatchDeleteEmptyResult
-        ' Any mode other than DeleteEmptyRows is reported as columns.
-        Dim modeText As String = If(mode = BatchDeleteEmptyMode.DeleteEmptyRows, "行", "列")
-        Dim captionText As String = If(mode = BatchDeleteEmptyMode.DeleteEmptyRows, "批量删除空行", "批量删除空列")
+        ' Any mode other than Rows is reported as columns.
+        Dim modeText As String = If(mode = BatchDeleteEmptyMode.Rows, "行", "列")
+        Dim captionText As String = If(mode = BatchDeleteEmptyMode.Rows, "批量删除空行", "批量删除空列")
 
         ' In row mode with 120 scanned and 3 deleted, the message reads 处理完成：共检查 120 行，删除空行 3 行。
         Return New BatchDeleteEmptyResult() With {

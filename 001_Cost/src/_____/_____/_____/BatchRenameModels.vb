@@ -1,11 +1,6 @@
 Imports Microsoft.Office.Interop.Excel
 
 Namespace 工作表工具.工作表导航.批量重命名
-Public Enum BatchRenameRuleType
-    SiWeiEr
-    FirstEn
-End Enum
-
 ''' <summary>
 ''' 批量重命名规则数据模型
 ''' </summary>

@@ -1,0 +1,209 @@
+Imports System.Windows.Forms
+Imports Cost.零星工具箱
+
+Namespace Lingxing
+''' <summary>
+''' The 零星工具箱 jobs whose dialogs were missing: each starts at its XModule.Execute, sets the
+''' dialog's controls and clicks its confirm button; a wrong field is refused with its message.
+''' </summary>
+<Collection("Lingxing")>
+Public Class ToolboxDialogTests
+
+    <Fact>
+    Public Sub Round_FormulaMode_WrapsValueInRound()
+        Using host As New LingxingHost()
+            host.Sheet.Range("A1").Value2 = 1.23456
+            host.Sheet.Range("A1").Select()
+            一键round.RoundModule.Execute()
+            Dim dlg = host.OpenForm(Of RoundWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "两位"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Contains("请输入 0-15 的整数位数。", host.Messages.Last())
+
+            LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = True
+            LingxingHost.Click(dlg, "btnOK")
+            ' A constant is rounded first, then wrapped (RoundUseCase.ApplyFormulaMode).
+            Assert.Equal("=ROUND(1.23,2)", CStr(host.Sheet.Range("A1").Formula))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CodeAddZero_PadsCodesNotStartingWithZeroOrLetter()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Value2 = "123"
+            ws.Range("A2").Value2 = "0456"
+            ws.Range("A3").Value2 = "B12"
+            ws.Range("A1:A3").Select()
+            编码加0.CodeAddZeroModule.Execute()
+            LingxingHost.Click(host.OpenForm(Of CodeAddZeroWinFormsDialog)(), "btnOK")
+            Assert.Equal({"0123", "0456", "B12"}, {CStr(ws.Range("A1").Value2), CStr(ws.Range("A2").Value2), CStr(ws.Range("A3").Value2)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub NumberToChinese_ConvertsAndInsertsIntoSelection()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Value2 = 123.45
+            ws.Range("A2").Value2 = "壹"
+            ws.Range("A2").Select()
+            小写转大写.NumberToChineseModule.Execute()
+            Dim dlg = host.OpenForm(Of NumberToChineseWinFormsDialog)()
+            LingxingHost.Click(dlg, "btnConvert")
+            Assert.Contains("选中的单元格不是数字。", host.Messages.Last())
+
+            ws.Range("A1").Select()
+            LingxingHost.Click(dlg, "btnConvert")
+            ws.Range("B1").Select()
+            LingxingHost.Click(dlg, "btnInsert")
+            Assert.Equal("壹佰贰拾叁元肆角伍分", CStr(ws.Range("B1").Value2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillSort_ResequencesSuffixWithinEachPrefix()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1:A3").NumberFormat = "@"
+            ws.Range("A1").Value2 = "010101001005"
+            ws.Range("A2").Value2 = "010101001009"
+            ws.Range("A3").Value2 = "010101002007"
+            ws.Range("A1:A3").Select()
+            清单排序.BillSortModule.Execute()
+            LingxingHost.Click(host.OpenForm(Of BillSortWinFormsDialog)(), "btnOK")
+            Assert.Equal({"010101001001", "010101001002", "010101002001"}, {CStr(ws.Range("A1").Text), CStr(ws.Range("A2").Text), CStr(ws.Range("A3").Text)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AutoSequenceSort_NumbersItemsAndRestartsAtHeadings()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A4:C4").Value2 = New Object(,) {{"序号", "项目名称", "项目特征"}}
+            ws.Range("A5:C9").Value2 = New Object(,) {
+                {"", "土方工程", ""}, {9, "挖土方", "三类土"}, {9, "回填土", "夯实"}, {"", "砌筑工程", ""}, {7, "砖墙", "M5"}}
+            ws.Range("A4:C9").Select()
+            序号自动排序.AutoSequenceSortModule.Execute()
+            Dim dlg = host.OpenForm(Of AutoSequenceSortWinFormsDialog)()
+            PickColumn(dlg, "cmbSequenceColumn", 1)
+            PickColumn(dlg, "cmbProjectNameColumn", 1)
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Contains("序号列不能与打断列相同。", host.Messages.Last())
+
+            PickColumn(dlg, "cmbProjectNameColumn", 2)
+            PickColumn(dlg, "cmbProjectFeatureColumn", 3)
+            LingxingHost.Click(dlg, "btnOK")
+            Dim sequence = Enumerable.Range(5, 5).Select(Function(r) CStr(ws.Cells(r, 1).Text)).ToArray()
+            Assert.Equal({"", "1", "2", "", "1"}, sequence)
+        End Using
+    End Sub
+
+    Private Shared Sub PickColumn(dlg As Form, comboField As String, columnIndex As Integer)
+        Dim combo = LingxingHost.Field(Of ComboBox)(dlg, comboField)
+        combo.SelectedItem = combo.Items.Cast(Of 序号自动排序.AutoSequenceSortColumnOption)().First(Function(o) o.ColumnIndex = columnIndex)
+    End Sub
+
+    <Fact>
+    Public Sub BeautifyRowHeight_ConfirmAddsTheIncrementToFittedRows()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1:B3").Value2 = "清单"
+            Dim fitted = CDbl(ws.Range("A1").RowHeight)
+            ws.Range("A1:B3").Select()
+            美化表格.BeautifyRowHeightModule.Execute()
+            Dim dlg = host.OpenForm(Of BeautifyRowHeightWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "0"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Contains("请输入大于 0 的有效数字。", host.Messages.Last())
+
+            LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "20"
+            LingxingHost.Field(Of TextBox)(dlg, "txtStartRow").Text = "1"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkHandleOverflow").Checked = False
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.True(CDbl(ws.Range("A1").RowHeight) >= fitted + 20, CStr(ws.Range("A1").RowHeight))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormulaNesting_WrapsFormulasWithTheTemplate()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Formula = "=1+2"
+            ws.Range("A1").Select()
+            公式嵌套.FormulaNestingModule.Execute()
+            Dim dlg = host.OpenForm(Of FormulaNestingWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(A2,2)"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Contains("嵌套公式必须包含【单元格原值】。", host.Messages.Last())
+
+            LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(单元格原值,2)"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Equal("=ROUND((1+2),2)", CStr(ws.Range("A1").Formula))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnifyFormat_TrimsAndConvertsSymbolsAndFont()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Value2 = "  甲,乙  "
+            ws.Range("A1").Select()
+            统一格式.UnifyFormatModule.Execute()
+            Dim dlg = host.OpenForm(Of UnifyFormatWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtFontSize").Text = "大"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Contains("请输入有效的字号（大于0）。", host.Messages.Last())
+
+            LingxingHost.Field(Of TextBox)(dlg, "txtFontSize").Text = "12"
+            LingxingHost.Click(dlg, "btnOK")
+            Assert.Equal("甲，乙", CStr(ws.Range("A1").Value2))
+            Assert.Equal(12.0, CDbl(ws.Range("A1").Font.Size))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillGroupByCode_CleansThenGroupsItemsUnderHeadings()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("B1:B8").NumberFormat = "@"
+            ws.Range("A1:D8").Value2 = New Object(,) {
+                {"序号", "项目编码", "项目名称", "合价"},
+                {"", "", "土石方工程", ""},
+                {1, "010101001001", "挖土方", 100},
+                {2, "010101002001", "挖沟槽", 200},
+                {"", "", "", ""},
+                {"", "", "砌筑工程", ""},
+                {1, "010401001001", "砖基础", 300},
+                {"", "", "合计", 600}}
+            ws.Range("A1").Select()
+            host.OnModal("BillDataCleanWinFormsDialog",
+                Sub(f)
+                    Dim clean = DirectCast(f, 工作表工具.清单数据清洗.BillDataCleanWinFormsDialog)
+                    ' A wrong start row is refused and the dialog stays open.
+                    Dim startRow = LingxingHost.Field(Of TextBox)(clean, "txtStartRow")
+                    startRow.Text = "第二行"
+                    Assert.False(clean.TryCommitSelections(False))
+                    startRow.Text = "2"
+                    LingxingHost.Click(clean, "btnOK")
+                End Sub)
+            按编码创建分级.BillGroupByCodeModule.Execute()
+            LingxingHost.Click(host.OpenForm(Of BillGroupByCodeWinFormsDialog)(), "btnOK")
+
+            Assert.Equal("砌筑工程", CStr(ws.Range("C5").Value2))
+            Assert.Equal("", CStr(ws.Range("C7").Text))
+
+            ' Row 5 lies between two code rows: it is confirmed as a heading, not a continuation.
+            Dim confirm = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.GetType().Name = "BillGroupByCodeAmbiguousRowConfirmDialog")
+            For Each row As DataGridViewRow In LingxingHost.Field(Of DataGridView)(confirm, "_grid").Rows
+                row.Cells("IsOverflow").Value = False
+            Next
+            LingxingHost.Invoke(confirm, "Ok_Click", Nothing, EventArgs.Empty)
+            Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count > 0))
+            Assert.Equal({3, 3, 2, 3}, Enumerable.Range(3, 4).Select(Function(r) CInt(ws.Cells(r, 1).OutlineLevel)).ToArray())
+        End Using
+    End Sub
+
+End Class
+End Namespace

@@ -18,7 +18,7 @@ Public Class HK零星工具箱
 
     Private Sub RegisterCommands()
         ' 撤回、帮助中心和激活命令不做授权检查；其余功能命令先通过一机一码授权。
-        AddCommand(grpUndo, btnUndoPluginAction, False, Sub() AddInUndoSupport.TryUndoLastOperation())
+        AddCommand(grpUndo, btnUndoPluginAction, False, AddressOf UndoLastOperation)
 
         AddCommand(grpToolbox, btnIncreaseRowHeight, True, AddressOf 零星工具箱.美化表格.BeautifyRowHeightModule.Execute)
         AddCommand(grpToolbox, btnAutoColumnWidth, True, AddressOf 零星工具箱.美化表格.BeautifyColumnWidthModule.Execute)
@@ -105,6 +105,12 @@ Public Class HK零星工具箱
     ''' <summary>
     ''' 成本库放在右侧任务窗格中；再次点击时重新显示同一个窗格。
     ''' </summary>
+    Private Sub UndoLastOperation()
+        If AddInUndoSupport.TryUndoLastOperation() Then Return
+        Dim reason As String = AddInUndoSupport.GetUndoUnavailableReason()
+        MessageBox.Show(If(reason = "", "当前没有可撤回的插件操作。", reason), "撤回插件操作", MessageBoxButtons.OK, MessageBoxIcon.Information)
+    End Sub
+
     Private Sub ShowCostLibraryTaskPane()
         Try
             If _costLibraryTaskPane IsNot Nothing Then

@@ -567,14 +567,15 @@ Partial Public Class ProjectAuditWinFormsDialog
                 Return
             End If
 
-            ' This writes Enabled on the shared rule objects, and the check marks in the rule
-            ' lists are not changed. Enabled becomes True again only through the ItemCheck
-            ' handlers.
+            ' An unticked category only leaves its rules out of this scan. The rules' Enabled
+            ' flags stay as the rule lists set them, so ticking the category again brings them
+            ' back.
+            Dim scanRules As New List(Of IAuditRule)()
             For Each r In _rules
                 If TypeOf r Is ColumnValueCheckRule OrElse TypeOf r Is UnitPriceConsistencyRule Then
-                    If Not doDataCheck Then r.Enabled = False
+                    If doDataCheck Then scanRules.Add(r)
                 Else
-                    If Not doFormulaAudit Then r.Enabled = False
+                    If doFormulaAudit Then scanRules.Add(r)
                 End If
             Next
 
@@ -623,7 +624,7 @@ Partial Public Class ProjectAuditWinFormsDialog
                                                              End Try
                                                          End Sub
 
-                Dim issues As List(Of FormulaAuditIssueRow) = FormulaAuditEngine.ScanRanges(_excelApp, ranges, _rules, New List(Of String)(), updateStatus, mapping)
+                Dim issues As List(Of FormulaAuditIssueRow) = FormulaAuditEngine.ScanRanges(_excelApp, ranges, scanRules, New List(Of String)(), updateStatus, mapping)
                 For Each issue In issues
                     _issues.Add(issue)
                 Next

@@ -1,8 +1,12 @@
 ' Stand-in for Excel's object model (Microsoft.Office.Interop.Excel): the Application object,
 ' its application-level events and the state the add-in saves and restores. Not Excel: a plain
 ' in-process model whose workbooks are ClosedXML workbooks.
+Imports System.Runtime.CompilerServices
 Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Core
+
+<Assembly: InternalsVisibleTo("ExcelHost")>
+<Assembly: InternalsVisibleTo("Cost.Tests")>
 
 Namespace Microsoft.Office.Interop.Excel
 
@@ -237,6 +241,12 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub OnSheetSelectionChange(sh As Worksheet, target As Range)
             If EnableEvents Then RaiseEvent SheetSelectionChange(sh, target)
         End Sub
+        ' Raised by the host (stubs/ExcelHost) when the user double-clicks a cell; returns Cancel.
+        Friend Function OnSheetBeforeDoubleClick(sh As Worksheet, target As Range) As Boolean
+            Dim cancel As Boolean = False
+            If EnableEvents Then RaiseEvent SheetBeforeDoubleClick(sh, target, cancel)
+            Return cancel
+        End Function
         Friend Sub OnSheetActivate(sh As Worksheet)
             If EnableEvents Then RaiseEvent SheetActivate(sh)
         End Sub

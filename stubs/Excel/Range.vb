@@ -997,13 +997,15 @@ Namespace Microsoft.Office.Interop.Excel
                 If Ws.Xl.AutoFilter.IsEnabled Then Ws.Xl.AutoFilter.Clear() Else XlRange(A).SetAutoFilter()
                 Return True
             End If
-            Dim filter = If(Ws.Xl.AutoFilter.IsEnabled, Ws.Xl.AutoFilter, XlRange(A).SetAutoFilter())
-            Dim column = filter.Column(CInt(Field))
             Dim criteria = If(XlUtil.Given(Criteria1), CStr(Criteria1), "")
             If criteria = "" Then
-                column.Clear(True)
+                ' Every row shown: the filter is set again without columns, as ClosedXML cannot save a column left without criteria.
+                Dim filtered = If(Ws.Xl.AutoFilter.IsEnabled, Ws.Xl.AutoFilter.Range, XlRange(A))
+                Ws.Xl.AutoFilter.Clear()
+                filtered.SetAutoFilter()
             Else
-                column.AddFilter(criteria.TrimStart("="c), True)
+                Dim filter = If(Ws.Xl.AutoFilter.IsEnabled, Ws.Xl.AutoFilter, XlRange(A).SetAutoFilter())
+                filter.Column(CInt(Field)).AddFilter(criteria.TrimStart("="c), True)
             End If
             Return True
         End Function

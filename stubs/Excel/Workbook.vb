@@ -68,10 +68,8 @@ Namespace Microsoft.Office.Interop.Excel
                 End If
             Next
             If Not File.Exists(fullPath) Then Throw XlUtil.Failure("'" & Filename & "' could not be found.")
-            Dim xl As XLWorkbook
-            Using stream As New FileStream(fullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-                xl = New XLWorkbook(stream)
-            End Using
+            ' ClosedXML reads the source stream again when it saves, so it stays open in memory.
+            Dim xl As New XLWorkbook(New MemoryStream(File.ReadAllBytes(fullPath)))
             Dim wb As New Workbook(_app, xl, Path.GetFileName(fullPath), fullPath)
             wb.IsReadOnly = XlUtil.Given([ReadOnly]) AndAlso CBool([ReadOnly])
             _app.BookList.Add(wb)

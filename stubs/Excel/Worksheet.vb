@@ -164,6 +164,15 @@ Namespace Microsoft.Office.Interop.Excel
                     Case Else : Xl.Visibility = XLWorksheetVisibility.Visible
                 End Select
                 Book.Saved = False
+                ' Hiding the active sheet activates the next visible one (else the one before it), as Excel does.
+                If value <> XlSheetVisibility.xlSheetVisible AndAlso Book.ActiveWs Is Me Then
+                    Dim shown = Book.SheetList.Where(Function(s) s.Visible = XlSheetVisibility.xlSheetVisible).ToList()
+                    Dim nextSheet = If(shown.FirstOrDefault(Function(s) s.Xl.Position > Xl.Position), shown.LastOrDefault())
+                    If nextSheet IsNot Nothing Then
+                        Book.ActiveWs = nextSheet
+                        Book.App.OnSheetActivate(nextSheet)
+                    End If
+                End If
             End Set
         End Property
 
@@ -454,7 +463,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property CenterFooter As String
             Get
-                Return P.Footer.Center.GetText(XLHFOccurrence.AllPages)
+                Return P.Footer.Center.GetText(XLHFOccurrence.OddPages)
             End Get
             Set(value As String)
                 P.Footer.Center.Clear(XLHFOccurrence.AllPages)
@@ -464,7 +473,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Property RightFooter As String
             Get
-                Return P.Footer.Right.GetText(XLHFOccurrence.AllPages)
+                Return P.Footer.Right.GetText(XLHFOccurrence.OddPages)
             End Get
             Set(value As String)
                 P.Footer.Right.Clear(XLHFOccurrence.AllPages)

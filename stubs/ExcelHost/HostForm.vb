@@ -267,6 +267,13 @@ Public Class HostForm
         QueueRefresh()
     End Sub
 
+    ' A double-click raises SheetBeforeDoubleClick on the clicked cell; editing starts unless a handler cancels.
+    Private Sub grid_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles grid.CellDoubleClick
+        Dim ws = TryCast(_app.ActiveSheet, Excel.Worksheet)
+        If ws Is Nothing OrElse e.RowIndex < 0 OrElse e.ColumnIndex < 0 Then Return
+        If Not _app.OnSheetBeforeDoubleClick(ws, ws.Cells(e.RowIndex + 1, e.ColumnIndex + 1)) Then grid.BeginEdit(False)
+    End Sub
+
     Private Sub grid_SelectionChanged(sender As Object, e As EventArgs) Handles grid.SelectionChanged
         If _suppressSelection OrElse grid.SelectedCells.Count = 0 Then Return
         Dim ws = TryCast(_app.ActiveSheet, Excel.Worksheet)

@@ -136,37 +136,9 @@ Friend NotInheritable Class AiHost
         _server = Nothing
     End Sub
 
-    ''' <summary>
-    ''' AiServer.exe beside this test build (artifacts layout bin/AiServer/..., or the project's own
-    ''' bin folder); built with dotnet when neither exists.
-    ''' </summary>
+    ''' <summary>AiServer.exe, copied beside this test build by the project reference.</summary>
     Private Shared Function FindAiServerExe() As String
-        Dim baseDir = AppDomain.CurrentDomain.BaseDirectory
-        Dim dir = New DirectoryInfo(baseDir)
-        Dim repo As DirectoryInfo = Nothing
-        Dim probe = dir
-        While probe IsNot Nothing
-            If Directory.Exists(Path.Combine(probe.FullName, "stubs", "AiServer")) Then repo = probe : Exit While
-            probe = probe.Parent
-        End While
-        Dim candidates As New List(Of String)()
-        ' <artifacts>/bin/Cost.Tests/debug -> <artifacts>/bin/AiServer/debug
-        If dir.Parent IsNot Nothing AndAlso dir.Parent.Parent IsNot Nothing Then
-            candidates.Add(Path.Combine(dir.Parent.Parent.FullName, "AiServer", dir.Name, "AiServer.exe"))
-        End If
-        If repo IsNot Nothing Then
-            Dim stubBin = Path.Combine(repo.FullName, "stubs", "AiServer", "bin")
-            If Directory.Exists(stubBin) Then candidates.AddRange(Directory.GetFiles(stubBin, "AiServer.exe", SearchOption.AllDirectories))
-        End If
-        For Each candidate In candidates
-            If File.Exists(candidate) Then Return candidate
-        Next
-        If repo Is Nothing Then Throw New FileNotFoundException("stubs/AiServer not found above " & baseDir)
-        Dim outDir = Path.Combine(Path.GetTempPath(), "ai-server-build-" & Guid.NewGuid().ToString("N"))
-        Dim build = Process.Start(New ProcessStartInfo("dotnet", "build """ & Path.Combine(repo.FullName, "stubs", "AiServer", "AiServer.vbproj") & """ -o """ & outDir & """") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        build.StandardOutput.ReadToEnd()
-        build.WaitForExit()
-        Return Path.Combine(outDir, "AiServer.exe")
+        Return Path.Combine(Path.GetDirectoryName(GetType(AiHost).Assembly.Location), "AiServer.exe")
     End Function
 
     '---------------- UI helpers ----------------

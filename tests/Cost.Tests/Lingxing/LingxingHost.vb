@@ -12,12 +12,11 @@ Namespace Lingxing
 Friend NotInheritable Class LingxingHost
     Implements IDisposable, IServiceProvider
 
-    Private Shared ReadOnly GlobalsAddIn As PropertyInfo = GetType(Global.Cost.ThisAddIn).Assembly.GetType("Cost.Globals", True).GetProperty("ThisAddIn", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public)
-
     Public ReadOnly App As New Excel.Application()
     Public ReadOnly Book As Excel.Workbook
     Public ReadOnly Messages As New List(Of String)()
-    Private ReadOnly _previousAddIn As Object = GlobalsAddIn.GetValue(Nothing)
+    Private ReadOnly _previousAddIn As Global.Cost.ThisAddIn = Global.Cost.Globals.ThisAddIn
+    Private ReadOnly _previousFactory As Microsoft.Office.Tools.Excel.ApplicationFactory = Global.Cost.Globals.Factory
     Private ReadOnly _modalHandlers As New Dictionary(Of String, Action(Of Form))()
     Private ReadOnly _handled As New HashSet(Of Form)()
     Private WithEvents _timer As New System.Windows.Forms.Timer With {.Interval = 50}
@@ -25,7 +24,9 @@ Friend NotInheritable Class LingxingHost
     Public Sub New()
         Book = App.Workbooks.Add()
         Dim addIn As New Global.Cost.ThisAddIn(New Microsoft.Office.Tools.Excel.ApplicationFactory(), Me)
-        DirectCast(addIn, Microsoft.Office.Tools.IAddInEntryPoint).Initialize()
+        Dim entryPoint As Microsoft.Office.Tools.IAddInEntryPoint = addIn
+        entryPoint.Initialize()
+        entryPoint.CreateRibbonObjects()
         _timer.Start()
     End Sub
 
@@ -119,7 +120,8 @@ Friend NotInheritable Class LingxingHost
             App.Quit()
         Catch
         End Try
-        GlobalsAddIn.SetValue(Nothing, _previousAddIn)
+        Global.Cost.Globals.ThisAddIn = _previousAddIn
+        If _previousFactory IsNot Nothing Then Global.Cost.Globals.Factory = _previousFactory
     End Sub
 End Class
 End Namespace

@@ -22,6 +22,7 @@ Public Class ToolboxJoinTests
             Assert.Contains("暂不支持多区域选择", host.Messages.Last())
 
             ws.Range("A1:A4").Select()
+            Assert.Contains("A1:A4", LingxingHost.Field(Of Label)(dlg, "lblRangeDisplay").Text)
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudIntervalRowCount").Value = 2
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudInsertRowCount").Value = 1
             LingxingHost.Invoke(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
@@ -109,12 +110,14 @@ Public Class ToolboxJoinTests
 
             LingxingHost.Field(Of List(Of CheckBox))(dlg, "_columnChecks")(0).Checked = True
             LingxingHost.ClickButton(LingxingHost.ButtonByText(dlg, "锁定"))
+            Assert.Equal("解锁清单", Global.Cost.Globals.Ribbons.Ribbon1.btnLockList.Label)
             ws.Range("A2").Value2 = "改动"
             Assert.Equal("挖土方", CStr(ws.Range("A2").Text))
             ws.Range("B2").Value2 = 12
             Assert.Equal(12.0, CDbl(ws.Range("B2").Value2))
 
             LingxingHost.ClickButton(LingxingHost.ButtonByText(host.OpenForm(Of LockListWinFormsDialog)(), "解锁"))
+            Assert.Equal("锁定清单", Global.Cost.Globals.Ribbons.Ribbon1.btnLockList.Label)
             ws.Range("A2").Value2 = "改动"
             Assert.Equal("改动", CStr(ws.Range("A2").Text))
         End Using

@@ -108,6 +108,28 @@ Namespace SelrerenTests
             End Try
         End Sub
 
+        <Fact>
+        Public Sub Scan_WithDataChecksOffThenOnAgain_LeavesThemOutOnlyOnce()
+            Dim ws = BuildCostSheet()
+            Dim dialog = OpenDialog()
+            Try
+                MapColumns(dialog, "I", "J")
+                Dim dataCheck = SelrerenHost.Field(Of CheckBox)(dialog, "chkDataCheck")
+                Using New ModalAnswerer()
+                    dataCheck.Checked = False
+                    SelrerenHost.Click(dialog, "btnScan_Click")
+                    Assert.DoesNotContain(Issues(dialog), Function(i) i.Category = "数据检查")
+                    dataCheck.Checked = True
+                    SelrerenHost.Click(dialog, "btnScan_Click")
+                End Using
+                Assert.Contains(Issues(dialog), Function(i) i.RuleName = "全费用综合单价不一致")
+            Finally
+                dialog.Close()
+                dialog.Dispose()
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
         Private Shared Function Scan(ws As Excel.Worksheet, rule As Global.Cost.IAuditRule) As List(Of Global.Cost.FormulaAuditIssueRow)
             Dim mapping As New Global.Cost.AuditColumnMapping() With {
                 .ColTotalQty = "I", .ColUnitPrice = "J", .ColLossRate = "K", .ColMaterialPrice = "L", .ColOtherPrice = "M",

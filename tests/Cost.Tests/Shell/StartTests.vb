@@ -147,6 +147,11 @@ Namespace ShellStart
             End While
             Assert.DoesNotContain("LicenseActivationDialog", seen)
             Assert.Equal("原值", cell.Value2)
+
+            ' 历史已空：再撤回一次只提示，不改单元格。
+            seen = ClickAndCloseForms(ribbon.btnUndoPluginAction)
+            Assert.NotEmpty(seen)
+            Assert.Equal("原值", cell.Value2)
         End Sub
     End Class
 End Namespace

@@ -96,6 +96,13 @@ Public Class CompareTests
             SelectMany(Function(b) b.Worksheets.Cast(Of Excel.Worksheet)()).
             FirstOrDefault(Function(s) s.Name = data.ResultSheetName)
         Assert.NotNull(report)
+        ' Clicking an entry in the pane goes to its cell on the report sheet.
+        CType(WorksheetHost.App().ActiveWorkbook.Worksheets(1), Excel._Worksheet).Activate()
+        NavigationTests.ShowDocked(panel.Parent)
+        list.Items(0).Selected = True
+        WorksheetHost.Click(panel, "lstEntries_Click")
+        Assert.Equal(data.ResultSheetName, CType(WorksheetHost.App().ActiveSheet, Excel.Worksheet).Name)
+        Assert.Equal(data.DiffEntries(0).CellAddress, CType(WorksheetHost.App().Selection, Excel.Range).Address(False, False))
         ' 工程量 20 → 25 is marked on the new sheet (row 3, column D).
         Assert.Equal(ColorTranslator.ToOle(Color.FromArgb(255, 249, 196)), CInt(CType(newSheet.Cells(3, 4), Excel.Range).Interior.Color))
     End Sub

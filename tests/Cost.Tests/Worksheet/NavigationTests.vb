@@ -131,17 +131,33 @@ Public Class NavigationTests
         Dim messages As List(Of String) = Nothing
         Using answers As New ModalAnswerer(Function(f)
                                                If TypeOf f IsNot Global.Cost.BatchRenameWinFormsDialog Then Return False
-                                               ' Posted, so this tick returns before the rename's own message box opens.
-                                               f.BeginInvoke(New Action(Sub() WorksheetHost.Call(f, "OnOk", Nothing, EventArgs.Empty)))
+                                               ' A ModalAnswerer of its own answers the rename's message box while this one waits.
+                                               Using inner As New ModalAnswerer()
+                                                   WorksheetHost.Call(f, "OnOk", Nothing, EventArgs.Empty)
+                                                   messages = inner.Messages
+                                               End Using
                                                Return True
                                            End Function)
             WorksheetHost.Click(panel, "CtxSmartRename_Click")
-            messages = answers.Messages
         End Using
 
         ' The sheet without a 工程名称 cell keeps its name.
         Assert.Equal({"1#楼给排水", "2#楼电气", "Sheet3"}, WorksheetHost.SheetNames(book).ToArray())
         Assert.Single(messages)
+    End Sub
+    <Fact>
+    Public Sub NavigationRename_WithTwoSheetsSelected_IsRefused()
+        WorksheetHost.App()
+        Dim book = WorksheetHost.NewBook("一区", New Object() {1})
+        WorksheetHost.AddSheet(book, "二区", New Object() {2})
+        Dim panel = OpenPanel()
+        WaitFor(Function() ListedNames(panel).Count = 2)
+        SelectOnly(panel, "一区", "二区")
+        Using answers As New ModalAnswerer()
+            WorksheetHost.Click(panel, "CtxRename_Click")
+            Assert.Equal({"请选中一个工作表进行重命名。"}, answers.Messages.ToArray())
+        End Using
+        Assert.Equal({"一区", "二区"}, WorksheetHost.SheetNames(book).ToArray())
     End Sub
 End Class
 End Namespace

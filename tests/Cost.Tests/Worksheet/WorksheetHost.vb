@@ -120,6 +120,17 @@ Friend NotInheritable Class WorksheetHost
         Next
     End Sub
 
+    ''' <summary>
+    ''' A double-click on a cell as Excel reports it: the cell is selected, then SheetBeforeDoubleClick
+    ''' is raised through the stand-in's raiser (as the host raises it). Returns Cancel.
+    ''' </summary>
+    Public Shared Function DoubleClick(cell As Excel.Range) As Boolean
+        Dim ws = cell.Worksheet
+        CType(ws, Excel._Worksheet).Activate()
+        cell.Select()
+        Return App().OnSheetBeforeDoubleClick(ws, cell)
+    End Function
+
     Public Shared Function CostType(fullName As String) As Type
         Return CostAssembly.GetType(fullName, True)
     End Function
@@ -199,6 +210,8 @@ Friend NotInheritable Class ModalAnswerer
     Public ReadOnly Messages As New List(Of String)()
     Private ReadOnly _handled As New HashSet(Of Form)()
     Public Property Respond As Func(Of Form, Boolean)
+    ''' <summary>Questions whose text contains this are answered No.</summary>
+    Public Property NoFor As String
 
     Public Sub New(Optional respond As Func(Of Form, Boolean) = Nothing)
         Me.Respond = respond
@@ -215,7 +228,9 @@ Friend NotInheritable Class ModalAnswerer
                 Messages.Add(CStr(textField.GetValue(f)))
                 Dim buttons = f.GetType().GetField("msgbox_buttons", flags)
                 Dim kind = If(buttons Is Nothing, MessageBoxButtons.OK, CType(buttons.GetValue(f), MessageBoxButtons))
-                f.DialogResult = If(kind = MessageBoxButtons.YesNo OrElse kind = MessageBoxButtons.YesNoCancel, DialogResult.Yes, DialogResult.OK)
+                Dim isQuestion = kind = MessageBoxButtons.YesNo OrElse kind = MessageBoxButtons.YesNoCancel
+                Dim answerNo = isQuestion AndAlso Not String.IsNullOrEmpty(NoFor) AndAlso Messages.Last().Contains(NoFor)
+                f.DialogResult = If(isQuestion, If(answerNo, DialogResult.No, DialogResult.Yes), DialogResult.OK)
             ElseIf _handled.Contains(f) Then
             ElseIf Respond IsNot Nothing AndAlso Respond(f) Then
                 _handled.Add(f)

@@ -784,7 +784,7 @@ Namespace 工作表工具.清单透视整理
             If Math.Abs(totalBefore - afterTotalQty) < 0.0001 Then
                 msg &= vbCrLf & "校验通过：合并前后工程量一致。"
             Else
-                msg &= vbCrLf & "璀﹀憡锛氬悎骞跺墠鍚庡伐绋嬮噺涓嶄竴鑷达紝璇锋" & ChrW(&HE5C5) & "鏌ユ暟鎹" & ChrW(&HE1C6) & "紒"
+                msg &= vbCrLf & "警告：合并前后工程量不一致，请检查数据！"
             End If
 
             HideProgressBeforeMessage(progressForm)

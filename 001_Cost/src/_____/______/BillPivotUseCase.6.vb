@@ -398,7 +398,7 @@ Namespace 工作表工具.清单透视整理
             If Math.Abs(originalQuantityTotal - afterQuantityTotal) < 0.0001 Then
                 completeMsg += vbCrLf & "校验通过：合并前后工程量一致。"
             Else
-                completeMsg += vbCrLf & "璀﹀憡锛氬悎骞跺墠鍚庡伐绋嬮噺涓嶄竴鑷达紝璇锋" & ChrW(&HE5C5) & "鏌ユ暟鎹" & ChrW(&HE1C6) & "紒"
+                completeMsg += vbCrLf & "警告：合并前后工程量不一致，请检查数据！"
             End If
             ' The progress window is hidden first so it cannot cover the topmost result message.
             HideProgressBeforeMessage(progressForm)

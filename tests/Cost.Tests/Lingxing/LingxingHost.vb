@@ -110,11 +110,13 @@ Friend NotInheritable Class LingxingHost
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _timer.Stop()
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
             f.Close()
         Next
+        ' Work still posted to the UI thread (e.g. a finished background run) runs while the timer
+        ' can still answer the message it shows.
         Application.DoEvents()
+        _timer.Stop()
         Try
             App.DisplayAlerts = False
             App.Quit()

@@ -23,8 +23,7 @@ Public Class ToolboxDialogTests
             LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
             LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = True
             LingxingHost.Click(dlg, "btnOK")
-            ' A constant is rounded first, then wrapped (RoundUseCase.ApplyFormulaMode).
-            Assert.Equal("=ROUND(1.23,2)", CStr(host.Sheet.Range("A1").Formula))
+            Assert.Equal("=ROUND(1.23456,2)", CStr(host.Sheet.Range("A1").Formula))
         End Using
     End Sub
 

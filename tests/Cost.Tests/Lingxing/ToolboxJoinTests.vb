@@ -214,7 +214,8 @@ Public Class ToolboxJoinTests
                 Dim dlg = host.OpenForm(Of TranslateWinFormsDialog)()
                 LingxingHost.Field(Of RadioButton)(dlg, "_rightRadio").Checked = True
                 LingxingHost.Invoke(dlg, "ConfirmClicked", Nothing, EventArgs.Empty)
-                Assert.True(LingxingHost.WaitFor(Function() CStr(ws.Range("B2").Text) <> ""), String.Join(" / ", host.Messages))
+                ' The run ends with its summary message, after the cells are written.
+                Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count = 2), String.Join(" / ", host.Messages))
                 Assert.Equal("All-in unit price", CStr(ws.Range("B1").Text))
                 Assert.Matches("^\[.+\] 土方开挖$", CStr(ws.Range("B2").Text))
             End Using

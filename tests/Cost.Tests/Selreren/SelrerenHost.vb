@@ -34,6 +34,8 @@ Friend NotInheritable Class SelrerenHost
 
         _dataFolder = Path.Combine(Path.GetTempPath(), "selreren-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(_dataFolder)
+        ' Mono's file dialogs fall back to the desktop folder and stop on a message box when it is missing.
+        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Desktop"))
         ' %APPDATA% under Mono is XDG_CONFIG_HOME; the settings and formula files go there.
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", _dataFolder)
         SetShared("AppDataSqliteDatabase", "DatabaseFilePathOverride", Path.Combine(_dataFolder, "CostData.sqlite"))

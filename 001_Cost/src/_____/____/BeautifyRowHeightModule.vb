@@ -119,6 +119,10 @@ Namespace 零星工具箱.美化表格
                 _currentDialog.SetExcelApp(app)
 
                 AddHandler _currentDialog.OnConfirm, Sub(s, e2)
+                                                         Try
+                                                             Dim addIn As AddInRuntimeState = AddInRuntimeState.Current
+                                                         Catch
+                                                         End Try
                                                          Dim o As BeautifyRowHeightOptions = _currentDialog.Options
                                                          AddInExecutionGuard.RunWithoutUndo("增加行高", Sub() ApplyBeautifyRowHeight(app, o.IncrementValue, o.StartRow, False, o.HandleOverflow))
                                                      End Sub

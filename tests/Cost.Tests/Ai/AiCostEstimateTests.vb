@@ -30,13 +30,13 @@ Public Class AiCostEstimateTests
         Return settings
     End Function
 
-    Private Shared Function RunEstimate(closer As ModalCloser) As DataGridView
+    Private Shared Function RunEstimate(closer As ModalAnswerer) As DataGridView
         AiCostEstimateModule.Execute()
         Dim dialog = AiHost.OpenForm(Of AiCostEstimateWinFormsDialog)()
         Assert.NotNull(dialog)
         Dim status = AiHost.Field(Of Label)(dialog, "lblStatus")
         AiHost.RaiseClick(AiHost.Field(Of Button)(dialog, "btnStart"))
-        Assert.True(AiHost.Pump(Function() status.Text.StartsWith("完成") OrElse status.Text = "失败", 60000), status.Text)
+        Assert.True(AiHost.WaitFor(Function() status.Text.StartsWith("完成") OrElse status.Text = "失败", 60000), status.Text)
         Assert.StartsWith("完成", status.Text)
         Return AiHost.Field(Of DataGridView)(dialog, "grid")
     End Function
@@ -52,7 +52,7 @@ Public Class AiCostEstimateTests
             New Object() {"防火阀", "70℃常开 500*320", "个", 3},
             New Object() {"镀锌钢板风管", "δ=0.75", "m2", 40})
 
-        Using closer As New ModalCloser()
+        Using closer As New ModalAnswerer()
             Dim grid = RunEstimate(closer)
             Try
                 Assert.Equal(2, grid.Rows.Count)
@@ -79,7 +79,7 @@ Public Class AiCostEstimateTests
             New Object() {"项目名称", "项目特征", "单位", "工程量", "单价", "备注"},
             New Object() {"防火阀", "70℃常开 500*320", "个", 3})
 
-        Using closer As New ModalCloser()
+        Using closer As New ModalAnswerer()
             Dim grid = RunEstimate(closer)
             Try
                 Assert.Equal("未命中", CStr(grid.Rows(0).Cells("Status").Value))

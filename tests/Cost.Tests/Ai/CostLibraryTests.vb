@@ -26,7 +26,7 @@ Public Class CostLibraryTests
         form.Show()
         panel.SetExcelApp(AiHost.App())
         panel.EnsureLoaded()
-        Assert.True(AiHost.Pump(Function() Not AiHost.Field(Of Boolean)(panel, "_toolbarBusy")), "EnsureLoaded did not finish")
+        Assert.True(AiHost.WaitFor(Function() Not AiHost.Field(Of Boolean)(panel, "_toolbarBusy")), "EnsureLoaded did not finish")
         Return panel
     End Function
 
@@ -51,7 +51,7 @@ Public Class CostLibraryTests
         LibraryData.SaveEmpty()
         Dim libraryFile = AiHost.SaveWorkbook("暖通库.xlsx", LibraryRows)
 
-        Using closer As New ModalCloser(), form As New Form() With {.Width = 1100, .Height = 640}
+        Using closer As New ModalAnswerer(), form As New Form() With {.Width = 1100, .Height = 640}
             Dim panel = NewPanel(form)
             Dim message = panel.ImportFiles({libraryFile})
             Assert.Contains("已导入 1 个文件", message)
@@ -71,7 +71,7 @@ Public Class CostLibraryTests
             Tree(panel).SelectedNode = fileNode.Nodes(0)
             Dim filterBox = AiHost.Field(Of TextBox)(panel, "txtItemFilter")
             filterBox.Text = "镀锌钢板"
-            Assert.True(AiHost.Pump(Function() CurrentItems(panel).Count > 0 AndAlso CurrentItems(panel).Count < 3, 5000))
+            Assert.True(AiHost.WaitFor(Function() CurrentItems(panel).Count > 0 AndAlso CurrentItems(panel).Count < 3, 5000))
             Assert.Equal("镀锌钢板风管", CurrentItems(panel)(0)("项目名称"))
             Assert.Empty(closer.Messages)
             Unhook(panel)
@@ -85,10 +85,10 @@ Public Class CostLibraryTests
         Assert.Equal(2, storedFile.RootNodes(0).Children(0).Items.Count)
 
         ' A new panel reloads it from the store.
-        Using closer As New ModalCloser(), form As New Form() With {.Width = 1100, .Height = 640}
+        Using closer As New ModalAnswerer(), form As New Form() With {.Width = 1100, .Height = 640}
             Dim panel = NewPanel(form)
             panel.ReloadData()
-            Assert.True(AiHost.Pump(Function() Tree(panel).Nodes.Count = 1 AndAlso CurrentItems(panel).Count = 3))
+            Assert.True(AiHost.WaitFor(Function() Tree(panel).Nodes.Count = 1 AndAlso CurrentItems(panel).Count = 3))
             Assert.Equal("文件 暖通库.xlsx", Tree(panel).Nodes(0).Text)
             Assert.Empty(closer.Messages)
             Unhook(panel)
@@ -105,10 +105,10 @@ Public Class CostLibraryTests
             New Object() {"名称", "规格", "单位", "单价", "工程量", "损耗"},
             New Object() {"防火阀", Nothing, "个", Nothing, 2, 0.05})
 
-        Using closer As New ModalCloser(), form As New Form() With {.Width = 1100, .Height = 640}
+        Using closer As New ModalAnswerer(), form As New Form() With {.Width = 1100, .Height = 640}
             Dim panel = NewPanel(form)
             panel.ReloadData()
-            Assert.True(AiHost.Pump(Function() CurrentItems(panel).Count = 2), "items=" & CurrentItems(panel).Count & " busy=" & AiHost.Field(Of Boolean)(panel, "_toolbarBusy") & " tree=" & Tree(panel).Nodes.Count)
+            Assert.True(AiHost.WaitFor(Function() CurrentItems(panel).Count = 2), "items=" & CurrentItems(panel).Count & " busy=" & AiHost.Field(Of Boolean)(panel, "_toolbarBusy") & " tree=" & Tree(panel).Nodes.Count)
             Dim grid = AiHost.Field(Of DataGridView)(panel, "dataGrid")
 
             ' 多列写回: 规格 and 单价 go to the same-named columns of the selected row.

@@ -19,14 +19,14 @@ Public Class KnowledgeAiTests
         AiGlobalSettingsStore.Save(New AiGlobalSettings() With {.ApiKey = "test-key"})
         Dim sheet = AiHost.NewSheet(New Object() {"问题"})
 
-        Using closer As New ModalCloser()
+        Using closer As New ModalAnswerer()
             KnowledgeAiModule.Execute()
-            Dim pane = AiHost.SharedField(Of KnowledgeAiTaskPaneControl)(GetType(KnowledgeAiModule), "_control")
+            Dim pane = AiHost.GetShared(Of KnowledgeAiTaskPaneControl)(GetType(KnowledgeAiModule).FullName, "_control")
             Assert.NotNull(pane)
             AiHost.Field(Of TextBox)(pane, "txtQuestion").Text = "70℃常开防火阀 单价是多少"
             AiHost.Field(Of CheckBox)(pane, "chkUseSelection").Checked = False
             Dim asking = pane.AskAsync()
-            Assert.True(AiHost.Pump(Function() asking.IsCompleted, 60000))
+            Assert.True(AiHost.WaitFor(Function() asking.IsCompleted, 60000))
 
             Dim answer = AiHost.Field(Of TextBox)(pane, "txtAnswer").Text
             Dim refs = AiHost.Field(Of ListBox)(pane, "lstRefs")
@@ -61,7 +61,7 @@ Public Class KnowledgeAiTests
         QuotaVectorStore.Purge("BAAI/bge-m3")
         Dim vectorizeStatus As String = Nothing
 
-        Using closer As New ModalCloser(
+        Using closer = ModalAnswerer.Returning(
             Function(f)
                 Dim dialog = TryCast(f, AiGlobalSettingsDialog)
                 If dialog Is Nothing Then Return DialogResult.Cancel

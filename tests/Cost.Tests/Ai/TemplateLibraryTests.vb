@@ -22,7 +22,7 @@ Public Class TemplateLibraryTests
         Dim targetBook = CType(target.Parent, Excel.Workbook)
         Dim sheetsBefore = targetBook.Worksheets.Count
 
-        Using closer As New ModalCloser(Function(f) DialogResult.Yes)
+        Using closer = ModalAnswerer.Returning(Function(f) DialogResult.Yes)
             TemplateLibraryModule.Execute()
             Dim dialog = AiHost.OpenForm(Of TemplateLibraryWinFormsDialog)()
             Assert.NotNull(dialog)

@@ -15,14 +15,14 @@ Public Class ToolboxDialogTests
             host.Sheet.Range("A1").Value2 = 1.23456
             host.Sheet.Range("A1").Select()
             一键round.RoundModule.Execute()
-            Dim dlg = host.OpenForm(Of RoundWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of RoundWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "两位"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Contains("请输入 0-15 的整数位数。", host.Messages.Last())
 
             LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
             LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = True
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Equal("=ROUND(1.23456,2)", CStr(host.Sheet.Range("A1").Formula))
         End Using
     End Sub
@@ -36,7 +36,7 @@ Public Class ToolboxDialogTests
             ws.Range("A3").Value2 = "B12"
             ws.Range("A1:A3").Select()
             编码加0.CodeAddZeroModule.Execute()
-            LingxingHost.Click(host.OpenForm(Of CodeAddZeroWinFormsDialog)(), "btnOK")
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of CodeAddZeroWinFormsDialog)(), "btnOK")
             Assert.Equal({"0123", "0456", "B12"}, {CStr(ws.Range("A1").Value2), CStr(ws.Range("A2").Value2), CStr(ws.Range("A3").Value2)})
         End Using
     End Sub
@@ -49,14 +49,14 @@ Public Class ToolboxDialogTests
             ws.Range("A2").Value2 = "壹"
             ws.Range("A2").Select()
             小写转大写.NumberToChineseModule.Execute()
-            Dim dlg = host.OpenForm(Of NumberToChineseWinFormsDialog)()
-            LingxingHost.Click(dlg, "btnConvert")
+            Dim dlg = LingxingHost.OpenForm(Of NumberToChineseWinFormsDialog)()
+            LingxingHost.ClickField(dlg, "btnConvert")
             Assert.Contains("选中的单元格不是数字。", host.Messages.Last())
 
             ws.Range("A1").Select()
-            LingxingHost.Click(dlg, "btnConvert")
+            LingxingHost.ClickField(dlg, "btnConvert")
             ws.Range("B1").Select()
-            LingxingHost.Click(dlg, "btnInsert")
+            LingxingHost.ClickField(dlg, "btnInsert")
             Assert.Equal("壹佰贰拾叁元肆角伍分", CStr(ws.Range("B1").Value2))
         End Using
     End Sub
@@ -71,7 +71,7 @@ Public Class ToolboxDialogTests
             ws.Range("A3").Value2 = "010101002007"
             ws.Range("A1:A3").Select()
             清单排序.BillSortModule.Execute()
-            LingxingHost.Click(host.OpenForm(Of BillSortWinFormsDialog)(), "btnOK")
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of BillSortWinFormsDialog)(), "btnOK")
             Assert.Equal({"010101001001", "010101001002", "010101002001"}, {CStr(ws.Range("A1").Text), CStr(ws.Range("A2").Text), CStr(ws.Range("A3").Text)})
         End Using
     End Sub
@@ -85,15 +85,15 @@ Public Class ToolboxDialogTests
                 {"", "土方工程", ""}, {9, "挖土方", "三类土"}, {9, "回填土", "夯实"}, {"", "砌筑工程", ""}, {7, "砖墙", "M5"}}
             ws.Range("A4:C9").Select()
             序号自动排序.AutoSequenceSortModule.Execute()
-            Dim dlg = host.OpenForm(Of AutoSequenceSortWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of AutoSequenceSortWinFormsDialog)()
             PickColumn(dlg, "cmbSequenceColumn", 1)
             PickColumn(dlg, "cmbProjectNameColumn", 1)
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Contains("序号列不能与打断列相同。", host.Messages.Last())
 
             PickColumn(dlg, "cmbProjectNameColumn", 2)
             PickColumn(dlg, "cmbProjectFeatureColumn", 3)
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Dim sequence = Enumerable.Range(5, 5).Select(Function(r) CStr(ws.Cells(r, 1).Text)).ToArray()
             Assert.Equal({"", "1", "2", "", "1"}, sequence)
         End Using
@@ -112,15 +112,15 @@ Public Class ToolboxDialogTests
             Dim fitted = CDbl(ws.Range("A1").RowHeight)
             ws.Range("A1:B3").Select()
             美化表格.BeautifyRowHeightModule.Execute()
-            Dim dlg = host.OpenForm(Of BeautifyRowHeightWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of BeautifyRowHeightWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "0"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Contains("请输入大于 0 的有效数字。", host.Messages.Last())
 
             LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "20"
             LingxingHost.Field(Of TextBox)(dlg, "txtStartRow").Text = "1"
             LingxingHost.Field(Of CheckBox)(dlg, "chkHandleOverflow").Checked = False
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.True(CDbl(ws.Range("A1").RowHeight) >= fitted + 20, CStr(ws.Range("A1").RowHeight))
         End Using
     End Sub
@@ -132,13 +132,13 @@ Public Class ToolboxDialogTests
             ws.Range("A1").Formula = "=1+2"
             ws.Range("A1").Select()
             公式嵌套.FormulaNestingModule.Execute()
-            Dim dlg = host.OpenForm(Of FormulaNestingWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of FormulaNestingWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(A2,2)"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Contains("嵌套公式必须包含【单元格原值】。", host.Messages.Last())
 
             LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(单元格原值,2)"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Equal("=ROUND((1+2),2)", CStr(ws.Range("A1").Formula))
         End Using
     End Sub
@@ -150,13 +150,13 @@ Public Class ToolboxDialogTests
             ws.Range("A1").Value2 = "  甲,乙  "
             ws.Range("A1").Select()
             统一格式.UnifyFormatModule.Execute()
-            Dim dlg = host.OpenForm(Of UnifyFormatWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of UnifyFormatWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtFontSize").Text = "大"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Contains("请输入有效的字号（大于0）。", host.Messages.Last())
 
             LingxingHost.Field(Of TextBox)(dlg, "txtFontSize").Text = "12"
-            LingxingHost.Click(dlg, "btnOK")
+            LingxingHost.ClickField(dlg, "btnOK")
             Assert.Equal("甲，乙", CStr(ws.Range("A1").Value2))
             Assert.Equal(12.0, CDbl(ws.Range("A1").Font.Size))
         End Using
@@ -185,10 +185,10 @@ Public Class ToolboxDialogTests
                     startRow.Text = "第二行"
                     Assert.False(clean.TryCommitSelections(False))
                     startRow.Text = "2"
-                    LingxingHost.Click(clean, "btnOK")
+                    LingxingHost.ClickField(clean, "btnOK")
                 End Sub)
             按编码创建分级.BillGroupByCodeModule.Execute()
-            LingxingHost.Click(host.OpenForm(Of BillGroupByCodeWinFormsDialog)(), "btnOK")
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of BillGroupByCodeWinFormsDialog)(), "btnOK")
 
             Assert.Equal("砌筑工程", CStr(ws.Range("C5").Value2))
             Assert.Equal("", CStr(ws.Range("C7").Text))
@@ -198,7 +198,7 @@ Public Class ToolboxDialogTests
             For Each row As DataGridViewRow In LingxingHost.Field(Of DataGridView)(confirm, "_grid").Rows
                 row.Cells("IsOverflow").Value = False
             Next
-            LingxingHost.Invoke(confirm, "Ok_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(confirm, "Ok_Click", Nothing, EventArgs.Empty)
             Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count > 0))
             Assert.Equal({3, 3, 2, 3}, Enumerable.Range(3, 4).Select(Function(r) CInt(ws.Cells(r, 1).OutlineLevel)).ToArray())
         End Using

@@ -17,15 +17,15 @@ Public Class ToolboxJoinTests
             For r = 1 To 4 : ws.Cells(r, 1).Value2 = "r" & r : Next
             ws.Range("A1:A2,A4").Select()
             批量处理.批量隔行插行.AlternateRowInsertModule.Execute()
-            Dim dlg = host.OpenForm(Of AlternateRowInsertWinFormsDialog)()
-            LingxingHost.Invoke(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
+            Dim dlg = LingxingHost.OpenForm(Of AlternateRowInsertWinFormsDialog)()
+            LingxingHost.Call(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
             Assert.Contains("暂不支持多区域选择", host.Messages.Last())
 
             ws.Range("A1:A4").Select()
             Assert.Contains("A1:A4", LingxingHost.Field(Of Label)(dlg, "lblRangeDisplay").Text)
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudIntervalRowCount").Value = 2
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudInsertRowCount").Value = 1
-            LingxingHost.Invoke(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
             Assert.Equal({"r1", "r2", "", "r3", "r4"}, Enumerable.Range(1, 5).Select(Function(r) CStr(ws.Cells(r, 1).Text)).ToArray())
         End Using
     End Sub
@@ -37,10 +37,10 @@ Public Class ToolboxJoinTests
             For c = 1 To 4 : ws.Cells(1, c).Value2 = "c" & c : Next
             ws.Range("A1:D1").Select()
             批量处理.批量隔列插列.AlternateColumnInsertModule.Execute()
-            Dim dlg = host.OpenForm(Of AlternateColumnInsertWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of AlternateColumnInsertWinFormsDialog)()
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudIntervalColumnCount").Value = 2
             LingxingHost.Field(Of NumericUpDown)(dlg, "nudInsertColumnCount").Value = 1
-            LingxingHost.Invoke(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "BtnOK_Click", Nothing, EventArgs.Empty)
             Assert.Equal({"c1", "c2", "", "c3", "c4"}, Enumerable.Range(1, 5).Select(Function(c) CStr(ws.Cells(1, c).Text)).ToArray())
         End Using
     End Sub
@@ -54,7 +54,7 @@ Public Class ToolboxJoinTests
             ws.Range("A5").Value2 = "c"
             ws.Range("A1:B5").Select()
             批量处理.批量删除空行.BatchDeleteEmptyRowsModule.Execute()
-            LingxingHost.Click(host.OpenForm(Of BatchDeleteEmptyWinFormsDialog)(), "btnExecute")
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of BatchDeleteEmptyWinFormsDialog)(), "btnExecute")
             Assert.Equal({"a", "", "c"}, Enumerable.Range(1, 3).Select(Function(r) CStr(ws.Cells(r, 1).Text)).ToArray())
             Assert.Equal("b", CStr(ws.Range("B2").Text))
         End Using
@@ -68,12 +68,12 @@ Public Class ToolboxJoinTests
             ws.Range("C2").Value2 = "c"
             ws.Range("A1,C1").Select()
             批量处理.批量删除空列.BatchDeleteEmptyColumnsModule.Execute()
-            Dim dlg = host.OpenForm(Of BatchDeleteEmptyWinFormsDialog)()
-            LingxingHost.Click(dlg, "btnExecute")
+            Dim dlg = LingxingHost.OpenForm(Of BatchDeleteEmptyWinFormsDialog)()
+            LingxingHost.ClickField(dlg, "btnExecute")
             Assert.Contains("暂不支持多区域选择", host.Messages.Last())
 
             ws.Range("A1:C2").Select()
-            LingxingHost.Click(dlg, "btnExecute")
+            LingxingHost.ClickField(dlg, "btnExecute")
             Assert.Equal("c", CStr(ws.Range("B2").Text))
         End Using
     End Sub
@@ -85,13 +85,13 @@ Public Class ToolboxJoinTests
             ws.Range("A1:B2").Value2 = New Object(,) {{"序号", "项目名称及特征描述"}, {1, "C30 混凝土矩形柱，泵送，含模板及支撑搭拆的全部工作内容"}}
             ws.Range("A1:B2").Select()
             美化表格.BeautifyColumnWidthModule.Execute()
-            Dim dlg = host.OpenForm(Of BeautifyColumnWidthWinFormsDialog)()
+            Dim dlg = LingxingHost.OpenForm(Of BeautifyColumnWidthWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtLeftMargin").Text = "左"
-            LingxingHost.Invoke(dlg, "btnOK_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "btnOK_Click", Nothing, EventArgs.Empty)
             Assert.Contains("请输入有效的左边距", host.Messages.Last())
 
             LingxingHost.Field(Of TextBox)(dlg, "txtLeftMargin").Text = "1.78"
-            LingxingHost.Invoke(dlg, "btnOK_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "btnOK_Click", Nothing, EventArgs.Empty)
             Assert.Equal(Excel.XlPaperSize.xlPaperA4, ws.PageSetup.PaperSize)
             Assert.True(CDbl(ws.Range("B1").ColumnWidth) > CDbl(ws.Range("A1").ColumnWidth))
         End Using
@@ -104,19 +104,19 @@ Public Class ToolboxJoinTests
             ws.Range("A1:B1").Value2 = New Object(,) {{"名称", "单价"}}
             ws.Range("A2:B2").Value2 = New Object(,) {{"挖土方", 10}}
             锁定清单.LockListModule.Execute()
-            Dim dlg = host.OpenForm(Of LockListWinFormsDialog)()
-            LingxingHost.ClickButton(LingxingHost.ButtonByText(dlg, "锁定"))
+            Dim dlg = LingxingHost.OpenForm(Of LockListWinFormsDialog)()
+            LingxingHost.RaiseClick(LingxingHost.ButtonByText(dlg, "锁定"))
             Assert.Contains("请至少选择一列进行锁定。", host.Messages.Last())
 
             LingxingHost.Field(Of List(Of CheckBox))(dlg, "_columnChecks")(0).Checked = True
-            LingxingHost.ClickButton(LingxingHost.ButtonByText(dlg, "锁定"))
+            LingxingHost.RaiseClick(LingxingHost.ButtonByText(dlg, "锁定"))
             Assert.Equal("解锁清单", Global.Cost.Globals.Ribbons.Ribbon1.btnLockList.Label)
             ws.Range("A2").Value2 = "改动"
             Assert.Equal("挖土方", CStr(ws.Range("A2").Text))
             ws.Range("B2").Value2 = 12
             Assert.Equal(12.0, CDbl(ws.Range("B2").Value2))
 
-            LingxingHost.ClickButton(LingxingHost.ButtonByText(host.OpenForm(Of LockListWinFormsDialog)(), "解锁"))
+            LingxingHost.RaiseClick(LingxingHost.ButtonByText(LingxingHost.OpenForm(Of LockListWinFormsDialog)(), "解锁"))
             Assert.Equal("锁定清单", Global.Cost.Globals.Ribbons.Ribbon1.btnLockList.Label)
             ws.Range("A2").Value2 = "改动"
             Assert.Equal("改动", CStr(ws.Range("A2").Text))
@@ -130,27 +130,27 @@ Public Class ToolboxJoinTests
             ws.Range("A1:B4").Value2 = New Object(,) {{"名称", "单价"}, {"钢筋", 10}, {"钢筋", 12}, {"水泥", 5}}
             ws.Range("A1:B4").Select()
             同材异价.UnitPriceConsistencyCheckModule.Execute()
-            Dim dlg = host.OpenForm(Of UnitPriceConsistencyCheckWinFormsDialog)()
-            LingxingHost.Invoke(dlg, "LoadColumnsFromSelection")
-            LingxingHost.Click(dlg, "btnDetect")
+            Dim dlg = LingxingHost.OpenForm(Of UnitPriceConsistencyCheckWinFormsDialog)()
+            LingxingHost.Call(dlg, "LoadColumnsFromSelection")
+            LingxingHost.ClickField(dlg, "btnDetect")
             Assert.Contains("请先选择至少一个被对比列。", host.Messages.Last())
 
             LingxingHost.Field(Of CheckedListBox)(dlg, "clbKeyColumns").SetItemChecked(0, True)
-            LingxingHost.Click(dlg, "btnDetect")
+            LingxingHost.ClickField(dlg, "btnDetect")
             Dim grid = LingxingHost.Field(Of DataGridView)(dlg, "dataGridView")
             Assert.Equal(2, grid.Rows.Count)
             Assert.NotEqual(CDbl(ws.Range("B4").Interior.Color), CDbl(ws.Range("B2").Interior.Color))
 
             grid.ClearSelection()
             grid.Rows(0).Selected = True
-            LingxingHost.Invoke(dlg, "ContextMenu_ApplyToGroup", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "ContextMenu_ApplyToGroup", Nothing, EventArgs.Empty)
             Assert.Equal(CDbl(ws.Range("B2").Value2), CDbl(ws.Range("B3").Value2))
         End Using
     End Sub
 
     <Fact>
     Public Sub RandomQuote_ImportsAQuoteWorkbookAndGeneratesThreeQuotes()
-        Dim quotePath = Path.Combine(Path.GetTempPath(), "lingxing-quote-" & Guid.NewGuid().ToString("N") & ".xlsx")
+        Dim quotePath = TestHost.TempFile("quote.xlsx")
         Dim source As New Excel.Application()
         Dim sourceBook = source.Workbooks.Add()
         DirectCast(sourceBook.Worksheets(1), Excel.Worksheet).Range("A1:F4").Value2 = New Object(,) {
@@ -162,39 +162,39 @@ Public Class ToolboxJoinTests
         source.Quit()
 
         Using host As New LingxingHost()
-            host.OnModal("RandomQuoteImportMappingDialog", Sub(f) LingxingHost.Invoke(f, "OkButton_Click", Nothing, EventArgs.Empty))
+            host.OnModal("RandomQuoteImportMappingDialog", Sub(f) LingxingHost.Call(f, "OkButton_Click", Nothing, EventArgs.Empty))
             Dim quoteCount = "20"
             host.OnModal("InputDialog", Sub(f)
                                             LingxingHost.Field(Of TextBox)(f, "txtInput").Text = quoteCount
                                             f.DialogResult = DialogResult.OK
                                         End Sub)
             随机数报价.RandomQuoteModule.Execute()
-            Dim dlg = host.OpenForm(Of RandomQuoteWinFormsDialog)()
-            LingxingHost.Invoke(dlg, "LoadWorkbook", quotePath)
-            LingxingHost.Invoke(dlg, "BtnImportAll_Click", Nothing, EventArgs.Empty)
-            LingxingHost.Invoke(dlg, "BtnGenerate_Click", Nothing, EventArgs.Empty)
+            Dim dlg = LingxingHost.OpenForm(Of RandomQuoteWinFormsDialog)()
+            LingxingHost.Call(dlg, "LoadWorkbook", quotePath)
+            LingxingHost.Call(dlg, "BtnImportAll_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "BtnGenerate_Click", Nothing, EventArgs.Empty)
             Assert.Contains("报价份数必须是 1 到 10 之间的整数。", host.Messages.Last())
 
             quoteCount = "3"
-            LingxingHost.Invoke(dlg, "BtnGenerate_Click", Nothing, EventArgs.Empty)
+            LingxingHost.Call(dlg, "BtnGenerate_Click", Nothing, EventArgs.Empty)
             Dim sheet = LingxingHost.Field(Of Object)(dlg, "_currentSheet")
-            Dim thirdUnitPrice = CInt(LingxingHost.Invoke(dlg, "FindHeaderColumn", sheet, "副3单价"))
+            Dim thirdUnitPrice = CInt(LingxingHost.Call(dlg, "FindHeaderColumn", sheet, "副3单价"))
             Assert.True(thirdUnitPrice > 0, String.Join(" / ", host.Messages))
-            Dim prices = Enumerable.Range(3, 3).Select(Function(r) CStr(LingxingHost.Invoke(dlg, "GetCellText", sheet, r, thirdUnitPrice))).ToArray()
+            Dim prices = Enumerable.Range(3, 3).Select(Function(r) CStr(LingxingHost.Call(dlg, "GetCellText", sheet, r, thirdUnitPrice))).ToArray()
             Assert.All(prices, Sub(p) Assert.True(Decimal.Parse(p) > 0D, p))
         End Using
     End Sub
 
     <Fact>
     Public Sub Translate_UsesTheGlossaryHitAndTranslatesTheRestThroughTheApi()
-        AiTests.AiHost.StartAiServer()
+        TestHost.StartAiServer()
         Global.Cost.DordeLix.Settings.AiGlobalSettingsStore.Save(New Global.Cost.DordeLix.Settings.AiGlobalSettings() With {.ApiKey = "test-key"})
         Dim previousDatabase = Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride
-        Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride = Path.Combine(Path.GetTempPath(), "lingxing-" & Guid.NewGuid().ToString("N") & ".sqlite")
+        Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride = TestHost.TempFile("lingxing.sqlite")
         Try
             Using host As New LingxingHost()
-                Dim glossaryPath = Path.Combine(Path.GetTempPath(), "lingxing-terms-" & Guid.NewGuid().ToString("N") & ".xlsx")
-                Dim glossaryBook = host.App.Workbooks.Add()
+                Dim glossaryPath = TestHost.TempFile("terms.xlsx")
+                Dim glossaryBook = LingxingHost.App().Workbooks.Add()
                 Dim terms = DirectCast(glossaryBook.Worksheets(1), Excel.Worksheet)
                 terms.Name = "中英词库"
                 terms.Range("A1:B2").Value2 = New Object(,) {{"中文", "英文"}, {"综合单价", "All-in unit price"}}
@@ -206,14 +206,14 @@ Public Class ToolboxJoinTests
                 ws.Range("A1:A3").Value2 = New Object(,) {{"综合单价"}, {"土方开挖"}, {12}}
                 ws.Range("A3").Select()
                 翻译.TranslateModule.Execute()
-                LingxingHost.Invoke(host.OpenForm(Of TranslateWinFormsDialog)(), "ConfirmClicked", Nothing, EventArgs.Empty)
+                LingxingHost.Call(LingxingHost.OpenForm(Of TranslateWinFormsDialog)(), "ConfirmClicked", Nothing, EventArgs.Empty)
                 Assert.True(LingxingHost.WaitFor(Function() host.Messages.Any(Function(m) m.Contains("当前选区没有可翻译的文本单元格。"))))
 
                 ws.Range("A1:A2").Select()
                 翻译.TranslateModule.Execute()
-                Dim dlg = host.OpenForm(Of TranslateWinFormsDialog)()
+                Dim dlg = LingxingHost.OpenForm(Of TranslateWinFormsDialog)()
                 LingxingHost.Field(Of RadioButton)(dlg, "_rightRadio").Checked = True
-                LingxingHost.Invoke(dlg, "ConfirmClicked", Nothing, EventArgs.Empty)
+                LingxingHost.Call(dlg, "ConfirmClicked", Nothing, EventArgs.Empty)
                 ' The run ends with its summary message, after the cells are written.
                 Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count = 2), String.Join(" / ", host.Messages))
                 Assert.Equal("All-in unit price", CStr(ws.Range("B1").Text))
@@ -228,7 +228,7 @@ Public Class ToolboxJoinTests
     Public Sub ParameterExtract_ForwardsToTheParameterExtractDialog()
         Using host As New LingxingHost()
             参数提取.ParameterExtractModule.Execute()
-            Assert.NotNull(host.OpenForm(Of ParameterExtractWinFormsDialog)())
+            Assert.NotNull(LingxingHost.OpenForm(Of ParameterExtractWinFormsDialog)())
         End Using
     End Sub
 

@@ -9,9 +9,9 @@ Namespace SelrerenTests
 
         ''' <summary>Types the trade name into the input dialog and answers the placement question.</summary>
         Private Shared Function Answers(tradeName As String, placement As DialogResult) As ModalAnswerer
-            Return New ModalAnswerer(Function(f)
+            Return ModalAnswerer.Returning(Function(f)
                                          If TypeOf f Is Global.Cost.InputDialog Then
-                                             If tradeName IsNot Nothing Then SelrerenHost.Field(Of TextBox)(f, "txtInput").Text = tradeName
+                                             If tradeName IsNot Nothing Then TestHost.Field(Of TextBox)(f, "txtInput").Text = tradeName
                                              Return DialogResult.OK
                                          End If
                                          Return placement
@@ -20,7 +20,7 @@ Namespace SelrerenTests
 
         <Fact>
         Public Sub Execute_OnNewSheet_WritesHeadersFormulasAndSums()
-            Dim first = SelrerenHost.NewSheet()
+            Dim first = TestHost.NewSheet()
             Dim book = CType(first.Parent, Excel.Workbook)
             Dim sheetCount = book.Worksheets.Count
             Try
@@ -50,7 +50,7 @@ Namespace SelrerenTests
 
         <Fact>
         Public Sub Execute_WithBlankNameOverCurrentSheet_ClearsItAndUsesThePlaceholderTitle()
-            Dim ws = SelrerenHost.NewSheet()
+            Dim ws = TestHost.NewSheet()
             Dim book = CType(ws.Parent, Excel.Workbook)
             Dim sheetCount = book.Worksheets.Count
             Try

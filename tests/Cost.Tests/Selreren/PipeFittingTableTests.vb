@@ -9,16 +9,16 @@ Namespace SelrerenTests
 
         Private Shared Function OpenDialog() As Form
             PipeFittingTableModule.Execute()
-            Return SelrerenHost.GetShared(Of Form)("SELREREN.管件表.PipeFittingTableModule", "_currentDialog")
+            Return TestHost.GetShared(Of Form)("SELREREN.管件表.PipeFittingTableModule", "_currentDialog")
         End Function
 
         Private Shared Function RuleLabel(dialog As Form, key As String) As Label
-            Return SelrerenHost.AllControls(dialog).OfType(Of Label)().First(Function(l) String.Equals(CStr(l.Tag), key, StringComparison.OrdinalIgnoreCase))
+            Return TestHost.AllControls(dialog).OfType(Of Label)().First(Function(l) String.Equals(CStr(l.Tag), key, StringComparison.OrdinalIgnoreCase))
         End Function
 
         <Fact>
         Public Sub DoubleClickRule_WrapsSelectedCells_AndImportedTemplateChangesTheFactor()
-            Dim ws = SelrerenHost.NewSheet()
+            Dim ws = TestHost.NewSheet()
             Dim dialog = OpenDialog()
             Try
                 Dim key = PipeFittingTableCatalog.BuildFormulaKey("暖通专业", "镀锌钢管", 1)
@@ -27,7 +27,7 @@ Namespace SelrerenTests
                 ws.Range("B3").Formula = "=A3*2"
                 ws.Range("B4").Value2 = "说明"
                 ws.Range("B2:B4").Select()
-                SelrerenHost.Call(dialog, "Cell_DoubleClick", RuleLabel(dialog, key), EventArgs.Empty)
+                TestHost.Call(dialog, "Cell_DoubleClick", RuleLabel(dialog, key), EventArgs.Empty)
 
                 Assert.Equal("=ROUND((10)*1.2,2)", CStr(ws.Range("B2").Formula))
                 Assert.Equal("=ROUND((A3*2)*1.2,2)", CStr(ws.Range("B3").Formula))
@@ -35,26 +35,26 @@ Namespace SelrerenTests
                 Assert.Equal("说明", CStr(ws.Range("B4").Value2))
 
                 ' Download the template, change the factor of that row, import it again.
-                Dim exported = SelrerenHost.TempFile("管件表导入模板.xlsx")
+                Dim exported = TestHost.TempFile("管件表导入模板.xlsx")
                 Using answers As New ModalAnswerer() With {.FilePath = exported}
-                    SelrerenHost.Click(dialog, "DownloadTemplate_Click")
+                    TestHost.Click(dialog, "DownloadTemplate_Click")
                 End Using
                 Dim table = Global.Cost.OpenXmlWorkbookTableHelper.ReadWorksheetTable(exported, "模板数据")
                 Dim dataRow = table.First(Function(r) r.Count > 1 AndAlso r(1) = "镀锌钢管")
                 dataRow(4) = "1.3"
-                Dim edited = SelrerenHost.TempFile("管件表导入模板.xlsx")
+                Dim edited = TestHost.TempFile("管件表导入模板.xlsx")
                 Dim sheet As New Global.Cost.OpenXmlWorkbookTableHelper.WorkbookSheet With {.Name = "模板数据"}
                 sheet.Rows.AddRange(table)
                 Global.Cost.OpenXmlWorkbookTableHelper.ExportWorkbook(edited, {sheet})
 
                 Using answers As New ModalAnswerer() With {.FilePath = edited}
-                    SelrerenHost.Click(dialog, "ImportTemplate_Click")
+                    TestHost.Click(dialog, "ImportTemplate_Click")
                     Assert.Contains(answers.Messages, Function(m) m.StartsWith("导入成功") AndAlso m.Contains("规则条数：13 条"))
                 End Using
 
                 ws.Range("C2").Value2 = 10
                 ws.Range("C2").Select()
-                SelrerenHost.Call(dialog, "Cell_DoubleClick", RuleLabel(dialog, key), EventArgs.Empty)
+                TestHost.Call(dialog, "Cell_DoubleClick", RuleLabel(dialog, key), EventArgs.Empty)
                 Assert.Equal("=ROUND((10)*1.3,2)", CStr(ws.Range("C2").Formula))
             Finally
                 dialog.Close()
@@ -65,14 +65,14 @@ Namespace SelrerenTests
 
         <Fact>
         Public Sub DoubleClickRule_OnTextOnlySelection_SaysSoAndWritesNothing()
-            Dim ws = SelrerenHost.NewSheet()
+            Dim ws = TestHost.NewSheet()
             Dim dialog = OpenDialog()
             Try
                 ws.Range("B2").Value2 = "管件"
                 ws.Range("B2").Select()
-                Dim label = SelrerenHost.AllControls(dialog).OfType(Of Label)().First(Function(l) Not String.IsNullOrEmpty(CStr(l.Tag)))
+                Dim label = TestHost.AllControls(dialog).OfType(Of Label)().First(Function(l) Not String.IsNullOrEmpty(CStr(l.Tag)))
                 Using answers As New ModalAnswerer()
-                    SelrerenHost.Call(dialog, "Cell_DoubleClick", label, EventArgs.Empty)
+                    TestHost.Call(dialog, "Cell_DoubleClick", label, EventArgs.Empty)
                     Assert.Equal({"选中区域未找到可计算的数值单元格。"}, answers.Messages)
                 End Using
                 Assert.Equal("管件", CStr(ws.Range("B2").Value2))

@@ -8,7 +8,7 @@ Namespace SelrerenTests
     Public Class PriceSyncTests
 
         Private Shared Function BuildBook() As Excel.Workbook
-            Dim source = SelrerenHost.NewSheet("源价格表")
+            Dim source = CType(TestHost.NewBook("源价格表").Worksheets(1), Excel.Worksheet)
             Dim book = CType(source.Parent, Excel.Workbook)
             source.Range("A1:C1").Value2 = New Object(,) {{"编码", "名称", "单价"}}
             source.Range("A2:C4").Value2 = New Object(,) {{"A01", "钢管", 12.5}, {"A02", "阀门", 80}, {"A03", "弯头", 3}}
@@ -21,14 +21,14 @@ Namespace SelrerenTests
 
         Private Shared Function OpenDialog(book As Excel.Workbook) As Form
             PriceSyncModule.Execute()
-            Dim dialog = SelrerenHost.GetShared(Of Form)("SELREREN.价格同步.PriceSyncModule", "_currentDialog")
+            Dim dialog = TestHost.GetShared(Of Form)("SELREREN.价格同步.PriceSyncModule", "_currentDialog")
             SelectSheet(dialog, "cboSourceSheet", book, "源价格表")
             SelectSheet(dialog, "cboTargetSheet", book, "目标清单")
             Return dialog
         End Function
 
         Private Shared Sub SelectSheet(dialog As Form, comboName As String, book As Excel.Workbook, sheetName As String)
-            Dim combo = SelrerenHost.Field(Of ComboBox)(dialog, comboName)
+            Dim combo = TestHost.Field(Of ComboBox)(dialog, comboName)
             For i = 0 To combo.Items.Count - 1
                 Dim item = combo.Items(i)
                 Dim t = item.GetType()
@@ -42,9 +42,9 @@ Namespace SelrerenTests
         End Sub
 
         Private Shared Sub SetMapping(dialog As Form, editorName As String, sourceColumn As Object, targetColumn As Object)
-            Dim editor = SelrerenHost.Field(Of Control)(dialog, editorName)
-            Dim grid = SelrerenHost.Field(Of DataGridView)(editor, "mappingGrid")
-            If grid.Rows.Count = 0 Then SelrerenHost.Call(editor, "AddEmptyMappingRow")
+            Dim editor = TestHost.Field(Of Control)(dialog, editorName)
+            Dim grid = TestHost.Field(Of DataGridView)(editor, "mappingGrid")
+            If grid.Rows.Count = 0 Then TestHost.Call(editor, "AddEmptyMappingRow")
             grid.Rows(0).Cells("SourceColumn").Value = sourceColumn
             grid.Rows(0).Cells("TargetColumn").Value = targetColumn
         End Sub
@@ -56,13 +56,13 @@ Namespace SelrerenTests
             Try
                 SetMapping(dialog, "matchMappingEditor", 1, 1)
                 SetMapping(dialog, "writeMappingEditor", 3, 3)
-                SelrerenHost.Call(dialog, "BuildPreview")
-                Dim preview = SelrerenHost.Field(Of PriceSyncPreviewResult)(dialog, "_preview")
+                TestHost.Call(dialog, "BuildPreview")
+                Dim preview = TestHost.Field(Of PriceSyncPreviewResult)(dialog, "_preview")
                 Assert.Equal(2, preview.MatchedTargetRows)
                 Assert.Equal(1, preview.UnmatchedTargetRows)
 
                 Using answers As New ModalAnswerer()
-                    SelrerenHost.Call(dialog, "ExecuteSync")
+                    TestHost.Call(dialog, "ExecuteSync")
                     Assert.Equal(2, answers.Messages.Count)
                 End Using
                 Dim target = CType(book.Worksheets("目标清单"), Excel.Worksheet)
@@ -84,7 +84,7 @@ Namespace SelrerenTests
                 SetMapping(dialog, "matchMappingEditor", 1, Nothing)
                 SetMapping(dialog, "writeMappingEditor", 3, 3)
                 Using answers As New ModalAnswerer()
-                    SelrerenHost.Call(dialog, "ExecuteSync")
+                    TestHost.Call(dialog, "ExecuteSync")
                     Assert.Equal({"预览失败：匹配列第 1 行必须同时选择源表列和目标表列。"}, answers.Messages)
                 End Using
                 Assert.Null(CType(book.Worksheets("目标清单"), Excel.Worksheet).Range("C2").Value2)

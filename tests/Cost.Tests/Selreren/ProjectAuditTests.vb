@@ -13,7 +13,7 @@ Namespace SelrerenTests
         ''' the subtotal I9 sums I5:I7 although I8 is filled.
         ''' </summary>
         Private Shared Function BuildCostSheet() As Excel.Worksheet
-            Dim ws = SelrerenHost.NewSheet("成本")
+            Dim ws = CType(TestHost.NewBook("成本").Worksheets(1), Excel.Worksheet)
             ws.Range("B3").Value2 = "项目名称"
             ws.Range("I3").Value2 = "合计工程量A"
             Dim items = {
@@ -44,17 +44,17 @@ Namespace SelrerenTests
 
         Private Shared Function OpenDialog() As Form
             Global.Cost.SELREREN.审核.ProjectAuditModule.Execute()
-            Return SelrerenHost.GetShared(Of Form)("SELREREN.审核.ProjectAuditModule", "_currentDialog")
+            Return TestHost.GetShared(Of Form)("SELREREN.审核.ProjectAuditModule", "_currentDialog")
         End Function
 
         Private Shared Sub MapColumns(dialog As Form, totalQty As String, rangeStart As String)
-            SelrerenHost.Field(Of ComboBox)(dialog, "cboColTotalQty").SelectedItem = totalQty
-            SelrerenHost.Field(Of ComboBox)(dialog, "cboColRangeStart").SelectedItem = rangeStart
-            SelrerenHost.Field(Of NumericUpDown)(dialog, "nudStartRow").Value = 5
+            TestHost.Field(Of ComboBox)(dialog, "cboColTotalQty").SelectedItem = totalQty
+            TestHost.Field(Of ComboBox)(dialog, "cboColRangeStart").SelectedItem = rangeStart
+            TestHost.Field(Of NumericUpDown)(dialog, "nudStartRow").Value = 5
         End Sub
 
         Private Shared Function Issues(dialog As Form) As List(Of Global.Cost.FormulaAuditIssueRow)
-            Return SelrerenHost.Field(Of IEnumerable(Of Global.Cost.FormulaAuditIssueRow))(dialog, "_issues").ToList()
+            Return TestHost.Field(Of IEnumerable(Of Global.Cost.FormulaAuditIssueRow))(dialog, "_issues").ToList()
         End Function
 
         <Fact>
@@ -65,7 +65,7 @@ Namespace SelrerenTests
                 Dim originalColor = ws.Range("P7").Interior.Color
                 MapColumns(dialog, "I", "J")
                 Using answers As New ModalAnswerer()
-                    SelrerenHost.Click(dialog, "btnScan_Click")
+                    TestHost.Click(dialog, "btnScan_Click")
                     Assert.Contains(answers.Messages, Function(m) m.StartsWith("扫描完成"))
                 End Using
 
@@ -76,7 +76,7 @@ Namespace SelrerenTests
                 Assert.Equal({"J5", "J6"}, priceIssues)
 
                 Using New ModalAnswerer()
-                    SelrerenHost.Click(dialog, "btnMark_Click")
+                    TestHost.Click(dialog, "btnMark_Click")
                 End Using
                 Dim orange = ColorTranslator.ToOle(Color.Orange)
                 Assert.Equal(orange, CInt(ws.Range("P7").Interior.Color))
@@ -97,7 +97,7 @@ Namespace SelrerenTests
             Try
                 MapColumns(dialog, "", "J")
                 Using answers As New ModalAnswerer()
-                    SelrerenHost.Click(dialog, "btnScan_Click")
+                    TestHost.Click(dialog, "btnScan_Click")
                     Assert.Contains(answers.Messages, Function(m) m.Contains("合计工程量"))
                 End Using
                 Assert.Empty(Issues(dialog))
@@ -114,13 +114,13 @@ Namespace SelrerenTests
             Dim dialog = OpenDialog()
             Try
                 MapColumns(dialog, "I", "J")
-                Dim dataCheck = SelrerenHost.Field(Of CheckBox)(dialog, "chkDataCheck")
+                Dim dataCheck = TestHost.Field(Of CheckBox)(dialog, "chkDataCheck")
                 Using New ModalAnswerer()
                     dataCheck.Checked = False
-                    SelrerenHost.Click(dialog, "btnScan_Click")
+                    TestHost.Click(dialog, "btnScan_Click")
                     Assert.DoesNotContain(Issues(dialog), Function(i) i.Category = "数据检查")
                     dataCheck.Checked = True
-                    SelrerenHost.Click(dialog, "btnScan_Click")
+                    TestHost.Click(dialog, "btnScan_Click")
                 End Using
                 Assert.Contains(Issues(dialog), Function(i) i.RuleName = "全费用综合单价不一致")
             Finally
@@ -134,7 +134,7 @@ Namespace SelrerenTests
             Dim mapping As New Global.Cost.AuditColumnMapping() With {
                 .ColTotalQty = "I", .ColUnitPrice = "J", .ColLossRate = "K", .ColMaterialPrice = "L", .ColOtherPrice = "M",
                 .ColMaterialTotal = "N", .ColOtherTotal = "O", .ColTotal = "P", .ColBrand = "Q", .StartRow = 5}
-            Return Global.Cost.FormulaAuditEngine.ScanRanges(SelrerenHost.App(), New List(Of Excel.Range) From {ws.UsedRange},
+            Return Global.Cost.FormulaAuditEngine.ScanRanges(TestHost.App(), New List(Of Excel.Range) From {ws.UsedRange},
                                                             New List(Of Global.Cost.IAuditRule) From {rule}, New List(Of String)(),
                                                             columnMapping:=mapping)
         End Function
@@ -186,7 +186,7 @@ Namespace SelrerenTests
                 For Each rule In rules
                     found.AddRange(Scan(ws, rule))
                 Next
-                Dim outcome = Global.Cost.FormulaAuditEngine.AutoFix(SelrerenHost.App(), found, rules)
+                Dim outcome = Global.Cost.FormulaAuditEngine.AutoFix(TestHost.App(), found, rules)
                 Assert.Equal(2, outcome.Item1)
                 Assert.Equal("=SUM(I5:I8)", CStr(ws.Range("I9").Formula))
                 Assert.Equal(21.0, CDbl(ws.Range("I9").Value2))

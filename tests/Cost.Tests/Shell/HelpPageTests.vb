@@ -9,7 +9,7 @@ Public Class HelpPageTests
     Public Sub EachHelpCommandShowsItsAddressInTheDockedPane()
         ShellHost.App()
         ' A pane left open by an earlier test (perhaps by an add-in loaded before) is closed first.
-        Dim openPane = TryCast(ShellHost.GetShared("帮助中心.网页入口.HelpWebViewModule", "_currentTaskPane"), Microsoft.Office.Tools.CustomTaskPane)
+        Dim openPane = TryCast(ShellHost.GetShared(Of Object)("帮助中心.网页入口.HelpWebViewModule", "_currentTaskPane"), Microsoft.Office.Tools.CustomTaskPane)
         If openPane IsNot Nothing Then openPane.Visible = False
         Dim pages As New List(Of Tuple(Of Func(Of Boolean), String)) From {
             Tuple.Create(Of Func(Of Boolean), String)(AddressOf 帮助中心.教程.TutorialModule.OpenTutorialPage, "https://help.example/wiki/tutorial"),

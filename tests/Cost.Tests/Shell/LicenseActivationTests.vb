@@ -15,9 +15,9 @@ Public Class LicenseActivationTests
 
     Public Sub New()
         ShellHost.App()
-        Dim folder = ShellHost.TempFolder()
+        Dim folder = ShellHost.NewFolder("licence")
         File.WriteAllText(Path.Combine(folder, "LicenseActivation.config"), "PortalBaseUrl=" & ShellHost.PortalBaseUrl() & Environment.NewLine)
-        _previousFolder = ShellHost.GetShared("AppDataSqliteDatabase", "DataFolderPathOverride")
+        _previousFolder = ShellHost.GetShared(Of Object)("AppDataSqliteDatabase", "DataFolderPathOverride")
         ShellHost.SetShared("AppDataSqliteDatabase", "DataFolderPathOverride", folder)
         ' The settings are read once per process; read them again from the new folder.
         ShellHost.SetShared("LicenseActivationService", "_loaded", False)
@@ -32,13 +32,13 @@ Public Class LicenseActivationTests
     Public Sub FeatureGateOpensActivationDialogAndPortalRefusesTheCode()
         Dim dialogMessage As String = Nothing
         Dim gateResult As Boolean
-        Using closer As New ModalCloser(Function(f)
-                                            If TypeOf f Is LicenseActivationDialog Then
-                                                ShellHost.Field(Of TextBox)(f, "txtActivationCode").Text = "ABCD-1234"
-                                                ShellHost.Click(f, "btnActivate_Click")
-                                                dialogMessage = ShellHost.Field(Of Label)(f, "lblMessage").Text
-                                            End If
-                                            Return DialogResult.Cancel
+        Using closer As New ModalAnswerer(Function(f)
+                                            If TypeOf f IsNot LicenseActivationDialog Then Return False
+                                            ShellHost.Field(Of TextBox)(f, "txtActivationCode").Text = "ABCD-1234"
+                                            ShellHost.Click(f, "btnActivate_Click")
+                                            dialogMessage = ShellHost.Field(Of Label)(f, "lblMessage").Text
+                                            f.DialogResult = DialogResult.Cancel
+                                            Return True
                                         End Function)
             gateResult = LicenseActivationService.EnsureActivatedForFeature("一键 Round")
             Assert.Contains(closer.Messages, Function(m) m.Contains("一键 Round"))

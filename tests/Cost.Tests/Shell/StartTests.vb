@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Reflection
 Imports System.Net.Sockets
 Imports System.Windows.Forms
 Imports Microsoft.Office.Tools.Ribbon
@@ -16,16 +15,16 @@ Namespace ShellStart
 
         Private Shared ReadOnly UngatedCommands As String() = {"撤回插件操作", "教程", "反馈", "使用文档", "检查更新", "激活授权"}
 
+        ' The shared host loads first (the new folder is in its data folder); its add-in is put back on Dispose.
+        Private ReadOnly _dataFolder As String = TestHost.NewFolder("shell-start")
         Private ReadOnly _previousAddIn As ThisAddIn = Globals.ThisAddIn
         Private ReadOnly _previousFactory As Microsoft.Office.Tools.Excel.ApplicationFactory = Globals.Factory
         Private ReadOnly _previousDataFolder As String = AppDataSqliteDatabase.DataFolderPathOverride
-        Private ReadOnly _dataFolder As String = Path.Combine(Path.GetTempPath(), "shell-start-" & Guid.NewGuid().ToString("N"))
         Private ReadOnly _app As Excel.Application
         Private ReadOnly _loaded As Global.ExcelHost.LoadedAddIn
 
         Public Sub New()
             ' Licence and telemetry files in a private folder; the portal is a closed port on this machine.
-            Directory.CreateDirectory(_dataFolder)
             AppDataSqliteDatabase.DataFolderPathOverride = _dataFolder
             File.WriteAllLines(Path.Combine(_dataFolder, "LicenseActivation.config"), {"PortalBaseUrl=http://127.0.0.1:" & ClosedPort()})
             File.WriteAllLines(Path.Combine(_dataFolder, "FeatureUsageTracker.config"), {"Enabled=false"})
@@ -64,20 +63,17 @@ Namespace ShellStart
         End Function
 
         Private Shared Function CommandsOf(ribbon As HK零星工具箱) As Dictionary(Of RibbonButton, HK零星工具箱.RibbonCommand)
-            Return DirectCast(GetType(HK零星工具箱).GetField("_commands", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(ribbon), Dictionary(Of RibbonButton, HK零星工具箱.RibbonCommand))
+            Return TestHost.Field(Of Dictionary(Of RibbonButton, HK零星工具箱.RibbonCommand))(ribbon, "_commands")
         End Function
 
-        ''' <summary>Clicks the button; every form it opens is noted and closed by a timer.</summary>
+        ''' <summary>Clicks the button; every modal form it opens is noted and closed.</summary>
         Private Shared Function ClickAndCloseForms(button As RibbonButton) As List(Of String)
             Dim seen As New List(Of String)()
-            Using timer As New Timer With {.Interval = 200}
-                AddHandler timer.Tick, Sub()
-                                           For Each form In Application.OpenForms.Cast(Of Form)().ToList()
-                                               seen.Add(form.GetType().Name)
-                                               form.Close()
-                                           Next
-                                       End Sub
-                timer.Start()
+            Using New ModalAnswerer(Function(form)
+                                        seen.Add(form.GetType().Name)
+                                        form.Close()
+                                        Return True
+                                    End Function)
                 button.PerformClick()
             End Using
             Return seen
@@ -141,10 +137,7 @@ Namespace ShellStart
             AddInUndoSupport.CompleteFeatureExecution(context)
 
             seen = ClickAndCloseForms(ribbon.btnUndoPluginAction)
-            Dim deadline = DateTime.UtcNow.AddSeconds(10)
-            While Not Equals(cell.Value2, "原值") AndAlso DateTime.UtcNow < deadline
-                Application.DoEvents()
-            End While
+            TestHost.WaitFor(Function() Equals(cell.Value2, "原值"), 10000)
             Assert.DoesNotContain("LicenseActivationDialog", seen)
             Assert.Equal("原值", cell.Value2)
 

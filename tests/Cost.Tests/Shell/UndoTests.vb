@@ -9,7 +9,7 @@ Public Class UndoTests
 
     Private Shared Function UndoThroughQueue() As Boolean
         If Not AddInUndoSupport.TryUndoLastOperation() Then Return False
-        Return ShellHost.PumpUntil(Function() Not AddInUndoSupport.CanUndoLastOperation())
+        Return ShellHost.WaitFor(Function() Not AddInUndoSupport.CanUndoLastOperation(), 5000)
     End Function
 
     <Fact>
@@ -19,9 +19,9 @@ Public Class UndoTests
         sheet.Range("A2").Formula = "=A1*2"
         sheet.Range("A1:A2").Select()
 
-        Using New ModalCloser()
+        Using New ModalAnswerer()
             RoundModule.Execute()
-            Dim dialog = ShellHost.GetShared("零星工具箱.一键round.RoundModule", "_currentDialog")
+            Dim dialog = ShellHost.GetShared(Of Object)("零星工具箱.一键round.RoundModule", "_currentDialog")
             ShellHost.Field(Of TextBox)(dialog, "txtDigits").Text = "2"
             ShellHost.Field(Of CheckBox)(dialog, "chkFormulaMode").Checked = False
             ShellHost.Click(dialog, "BtnOK_Click")

@@ -15,7 +15,7 @@ Public Class BillPivotTests
     Private Const UseCaseType As String = "Cost.工作表工具.清单透视整理.BillPivotUseCase"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(UseCaseType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(UseCaseType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -32,7 +32,7 @@ Public Class BillPivotTests
 
     Private Shared Function OpenDialog() As Form
         BillPivotModule.Execute()
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(UseCaseType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(UseCaseType, "_currentDialog")
         Dim pivots = WorksheetHost.Field(Of CheckedListBox)(dlg, "clbPivotColumns")
         Dim quantities = WorksheetHost.Field(Of CheckedListBox)(dlg, "clbQuantityColumns")
         For i = 0 To 3

@@ -16,7 +16,7 @@ Public Class CadExtractTests
     Private ReadOnly _previousDrawing As String = Environment.GetEnvironmentVariable("COST_ACAD_DRAWING")
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_dialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_dialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         Environment.SetEnvironmentVariable("COST_ACAD_DRAWING", _previousDrawing)
         WorksheetHost.CloseAll()
@@ -31,7 +31,7 @@ Public Class CadExtractTests
 
     Private Shared Function OpenDialog() As Form
         CadQuantityExtractModule.Execute()
-        Return WorksheetHost.GetStatic(Of Form)(ModuleType, "_dialog")
+        Return WorksheetHost.GetShared(Of Form)(ModuleType, "_dialog")
     End Function
 
     Private Shared Sub Extract(dlg As Form, typeRadio As String, cell As Excel.Range)

@@ -27,7 +27,7 @@ Public Class CompareRowMatchingTests
         For c = 1 To cols
             alignedCols.Add(New AlignedCol() With {.OldColIndex = c, .NewColIndex = c, .ColType = ColChangeType.Matched})
         Next
-        Return CType(WorksheetHost.CallStatic(ModuleType, "AlignRowsByHash", oldData, newData,
+        Return CType(WorksheetHost.CallShared(ModuleType, "AlignRowsByHash", oldData, newData,
             oldData.GetLength(0), cols, newData.GetLength(0), cols, alignedCols, opts, Nothing, Nothing, Nothing, Nothing), List(Of AlignedRow))
     End Function
 
@@ -82,8 +82,8 @@ Public Class CompareRowMatchingTests
         Assert.Equal(RowChangeType.Matched, lenient(0).RowType)
 
         Dim strict = New CompareOptions() With {.IgnoreCase = False, .IgnoreTrimSpaces = False, .IgnoreNumPrecision = False, .SmartStructureCompare = False}
-        Assert.False(CBool(WorksheetHost.CallStatic(ModuleType, "CompareValues", "abc ", "ABC", strict)))
-        Assert.True(CBool(WorksheetHost.CallStatic(ModuleType, "CompareValues", "abc ", "ABC", New CompareOptions() With {.IgnoreCase = True, .IgnoreTrimSpaces = True})))
+        Assert.False(CBool(WorksheetHost.CallShared(ModuleType, "CompareValues", "abc ", "ABC", strict)))
+        Assert.True(CBool(WorksheetHost.CallShared(ModuleType, "CompareValues", "abc ", "ABC", New CompareOptions() With {.IgnoreCase = True, .IgnoreTrimSpaces = True})))
     End Sub
 End Class
 End Namespace

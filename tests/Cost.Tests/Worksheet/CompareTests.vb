@@ -29,14 +29,14 @@ Public Class CompareTests
         New Object() {"B01", "电缆桥架200x100", "米", 35.5}}
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
 
     Private Shared Function OpenDialog() As WorksheetCompareWinFormsDialog
         WorksheetCompareModule.Execute()
-        Return WorksheetHost.GetStatic(Of WorksheetCompareWinFormsDialog)(ModuleType, "_currentDialog")
+        Return WorksheetHost.GetShared(Of WorksheetCompareWinFormsDialog)(ModuleType, "_currentDialog")
     End Function
 
     Private Shared Sub Pick(dlg As Form, comboName As String, text As String)
@@ -129,7 +129,7 @@ Public Class CompareTests
             WorksheetHost.Click(dlg, "btnCompare_Click")
         End Using
 
-        Dim lookup = WorksheetHost.GetStatic(Of Dictionary(Of String, CompareResultData))(ModuleType, "_compareResultLookup")
+        Dim lookup = WorksheetHost.GetShared(Of Dictionary(Of String, CompareResultData))(ModuleType, "_compareResultLookup")
         Assert.Equal(2, lookup.Count)
         Dim results = lookup.Values.OrderBy(Function(r) r.ResultSheetName).ToList()
         Assert.Equal(3, results(0).TotalDiffs)

@@ -15,7 +15,7 @@ Public Class InquiryTests
     Private Const ModuleType As String = "Cost.工作表工具.资料整理.InquiryDocumentOrganizerModule"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -23,7 +23,7 @@ Public Class InquiryTests
     Private Shared Function OpenFilledDialog(root As String, modeIndex As Integer) As Form
         Dim book = WorksheetHost.NewBook("询价单", New Object() {"给排水", "格兰富", "变频水泵", "BJXM", "2024-05-01"})
         InquiryDocumentOrganizerModule.Execute()
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         Dim sheet = CType(book.Worksheets(1), Excel.Worksheet)
         For col = 1 To 4
             Assert.True(WorksheetHost.DoubleClick(CType(sheet.Cells(1, col), Excel.Range)))

@@ -15,7 +15,7 @@ Public Class InteractionTests
     Private Const UseCaseType As String = "Cost.工作表工具.跨工作簿交互.WorksheetInteractionUseCase"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(UseCaseType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(UseCaseType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -27,7 +27,7 @@ Public Class InteractionTests
     ''' <summary>Opens the dialog with the target workbook chosen and interaction started.</summary>
     Private Shared Function Start(target As Excel.Workbook, mode As WorksheetInteractionMode) As Form
         WorksheetInteractionUseCase.Execute()
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(UseCaseType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(UseCaseType, "_currentDialog")
         Dim combo = WorksheetHost.Field(Of ComboBox)(dlg, "cmbTargetSheet")
         combo.SelectedIndex = combo.Items.Cast(Of Object)().ToList().FindIndex(Function(i) i.ToString() = target.Name)
         WorksheetHost.SetField(dlg, "_mode", mode)
@@ -107,13 +107,13 @@ Public Class InteractionTests
 
     <Fact>
     Public Sub Interaction_NeedsTwoWorkbooks()
-        WorksheetHost.App()
+        WorksheetHost.CloseAll()
         WorksheetHost.NewBook("唯一", New Object() {1})
         Using answers As New ModalAnswerer()
             WorksheetInteractionUseCase.Execute()
             Assert.Single(answers.Messages)
         End Using
-        Assert.Null(WorksheetHost.GetStatic(Of Form)(UseCaseType, "_currentDialog"))
+        Assert.Null(WorksheetHost.GetShared(Of Form)(UseCaseType, "_currentDialog"))
     End Sub
 End Class
 End Namespace

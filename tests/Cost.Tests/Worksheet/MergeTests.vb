@@ -11,7 +11,7 @@ Public Class MergeTests
     Private Const ModuleType As String = "Cost.工作表工具.工作表合并.WorksheetMergeModule"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -26,7 +26,7 @@ Public Class MergeTests
 
     Private Shared Function OpenDialog() As WorksheetMergeWinFormsDialog
         WorksheetMergeModule.Execute()
-        Return WorksheetHost.GetStatic(Of WorksheetMergeWinFormsDialog)(ModuleType, "_currentDialog")
+        Return WorksheetHost.GetShared(Of WorksheetMergeWinFormsDialog)(ModuleType, "_currentDialog")
     End Function
 
     <Fact>

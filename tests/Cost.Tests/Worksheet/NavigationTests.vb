@@ -14,19 +14,11 @@ Public Class NavigationTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ' A second Execute on the same window hides the pane; the module forgets it at shutdown.
-        WorksheetHost.CallStatic("Cost.工作表工具.工作表导航.WorksheetNavigationModule", "CleanupAll")
+        WorksheetHost.CallShared("Cost.工作表工具.工作表导航.WorksheetNavigationModule", "CleanupAll")
         WorksheetHost.CloseAll()
     End Sub
 
     ''' <summary>Runs the UI loop until the condition holds (the list refresh is debounced).</summary>
-    Friend Shared Sub WaitFor(condition As Func(Of Boolean))
-        Dim until = DateTime.Now.AddSeconds(3)
-        While Not condition() AndAlso DateTime.Now < until
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-    End Sub
-
     ''' <summary>Shows a task pane's control in a window, as the host docks a visible pane.</summary>
     Friend Shared Sub ShowDocked(control As Control)
         Dim host As New Form() With {.Width = 320, .Height = 600, .ShowInTaskbar = False}
@@ -68,12 +60,12 @@ Public Class NavigationTests
         WorksheetHost.AddSheet(book, "B区", New Object() {"B"})
         CType(book.Worksheets(1), Excel._Worksheet).Activate()
         Dim panel = OpenPanel()
-        WaitFor(Function() ListedNames(panel).Count = 3)
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 3)
         Assert.Equal({"C区", "A区", "B区"}, ListedNames(panel).ToArray())
 
         ' A sheet added in Excel reaches the list through the attached events.
         WorksheetHost.AddSheet(book, "D区", New Object() {"D"})
-        WaitFor(Function() ListedNames(panel).Count = 4)
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 4)
         Assert.Contains("D区", ListedNames(panel))
 
         ' Click → activate.
@@ -92,6 +84,8 @@ Public Class NavigationTests
         End Using
         Assert.Contains("甲区", WorksheetHost.SheetNames(book))
         Assert.DoesNotContain("A区", WorksheetHost.SheetNames(book))
+        ' The list is refreshed after the rename's message loop; the contents are built from it.
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Contains("甲区"))
 
         ' Sort by name reorders the workbook.
         Using answers As New ModalAnswerer()
@@ -125,7 +119,7 @@ Public Class NavigationTests
         WorksheetHost.AddSheet(book, "Sheet3", New Object() {"没有工程名称的表"})
         CType(book.Worksheets(1), Excel._Worksheet).Activate()
         Dim panel = OpenPanel()
-        WaitFor(Function() ListedNames(panel).Count = 3)
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 3)
         SelectOnly(panel, "Sheet1", "Sheet2", "Sheet3")
 
         Dim messages As List(Of String) = Nothing
@@ -151,7 +145,7 @@ Public Class NavigationTests
         Dim book = WorksheetHost.NewBook("一区", New Object() {1})
         WorksheetHost.AddSheet(book, "二区", New Object() {2})
         Dim panel = OpenPanel()
-        WaitFor(Function() ListedNames(panel).Count = 2)
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 2)
         SelectOnly(panel, "一区", "二区")
         Using answers As New ModalAnswerer()
             WorksheetHost.Click(panel, "CtxRename_Click")

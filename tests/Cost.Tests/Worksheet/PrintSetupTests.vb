@@ -11,7 +11,7 @@ Public Class PrintSetupTests
     Private Const ModuleType As String = "Cost.工作表工具.工作表导航.标准打印准备.StandardPrintSetupModule"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -30,7 +30,7 @@ Public Class PrintSetupTests
         Dim book = WorksheetHost.NewBook("给排水", BillRows("给排水工程量清单"))
         WorksheetHost.AddSheet(book, "电气", BillRows("电气工程量清单"))
         StandardPrintSetupModule.Execute()
-        Return WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Return WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
     End Function
 
     <Fact>

@@ -15,7 +15,7 @@ Public Class SplitTests
     Private Const ModuleType As String = "Cost.工作表工具.工作表拆分.WorksheetSplitModule"
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Dim dlg = WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Dim dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
         If dlg IsNot Nothing AndAlso Not dlg.IsDisposed Then dlg.Close()
         WorksheetHost.CloseAll()
     End Sub
@@ -29,7 +29,7 @@ Public Class SplitTests
 
     Private Shared Function OpenDialog() As Form
         WorksheetSplitModule.Execute()
-        Return WorksheetHost.GetStatic(Of Form)(ModuleType, "_currentDialog")
+        Return WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
     End Function
 
     Private Shared Sub PickColumn(dlg As Form, comboName As String, columnIndex As Integer)

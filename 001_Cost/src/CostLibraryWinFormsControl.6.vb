@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Cost.知识库.成本库
 Imports Excel = Microsoft.Office.Interop.Excel
 

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Xml.Serialization
 
 Namespace SELREREN.参数提取

@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.IO
 Imports System.Text.RegularExpressions
 
 Namespace 工作表工具.资料整理

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports Excel = Microsoft.Office.Interop.Excel
 
 Namespace 工作表工具.资料整理

@@ -1,5 +1,3 @@
-Imports System.IO
-
 Namespace 工作表工具.资料整理
     ''' <summary>
     ''' 以 key=value 文本保存询价单整理设置（资料库位置、分类方式）。

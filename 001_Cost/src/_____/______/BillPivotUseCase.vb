@@ -61,7 +61,6 @@ Namespace 工作表工具.清单透视整理
                 AddHandler _currentDialog.FormClosed, Sub(sender, e)
                                                           _currentDialog = Nothing
                                                       End Sub
-
                 _currentDialog.Show()
 
             Catch ex As Exception

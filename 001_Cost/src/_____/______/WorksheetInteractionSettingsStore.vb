@@ -1,5 +1,3 @@
-Imports System.IO
-
 Namespace 工作表工具.跨工作簿交互
     ''' <summary>
     ''' 以 key=value 文本保存跨工作簿交互设置；映射每行一条：Mapping=启用(1/0),源列,目标列

@@ -102,15 +102,15 @@ Public Class HK零星工具箱
         If image IsNot Nothing Then btnLockList.Image = image
     End Sub
 
-    ''' <summary>
-    ''' 成本库放在右侧任务窗格中；再次点击时重新显示同一个窗格。
-    ''' </summary>
     Private Sub UndoLastOperation()
         If AddInUndoSupport.TryUndoLastOperation() Then Return
         Dim reason As String = AddInUndoSupport.GetUndoUnavailableReason()
         MessageBox.Show(If(reason = "", "当前没有可撤回的插件操作。", reason), "撤回插件操作", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
+    ''' <summary>
+    ''' 成本库放在右侧任务窗格中；再次点击时重新显示同一个窗格。
+    ''' </summary>
     Private Sub ShowCostLibraryTaskPane()
         Try
             If _costLibraryTaskPane IsNot Nothing Then

@@ -23,7 +23,8 @@ Public Class ToolboxDialogTests
             LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
             LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = True
             LingxingHost.ClickField(dlg, "btnOK")
-            Assert.Equal("=ROUND(1.23456,2)", CStr(host.Sheet.Range("A1").Formula))
+            ' A constant is rounded first, then wrapped (RoundUseCase.ApplyFormulaMode).
+            Assert.Equal("=ROUND(1.23,2)", CStr(host.Sheet.Range("A1").Formula))
         End Using
     End Sub
 
@@ -58,6 +59,12 @@ Public Class ToolboxDialogTests
             ws.Range("B1").Select()
             LingxingHost.ClickField(dlg, "btnInsert")
             Assert.Equal("壹佰贰拾叁元肆角伍分", CStr(ws.Range("B1").Value2))
+
+            ' An all-zero 万 group adds no 万.
+            ws.Range("A1").Value2 = 100005000
+            ws.Range("A1").Select()
+            LingxingHost.ClickField(dlg, "btnConvert")
+            Assert.Equal("壹亿零伍仟元整", dlg.ConvertedText)
         End Using
     End Sub
 
@@ -130,7 +137,8 @@ Public Class ToolboxDialogTests
         Using host As New LingxingHost()
             Dim ws = host.Sheet
             ws.Range("A1").Formula = "=1+2"
-            ws.Range("A1").Select()
+            ws.Range("A2").Formula = "=A1*2"
+            ws.Range("A1:A2").Select()
             公式嵌套.FormulaNestingModule.Execute()
             Dim dlg = LingxingHost.OpenForm(Of FormulaNestingWinFormsDialog)()
             LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(A2,2)"
@@ -140,6 +148,12 @@ Public Class ToolboxDialogTests
             LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(单元格原值,2)"
             LingxingHost.ClickField(dlg, "btnOK")
             Assert.Equal("=ROUND((1+2),2)", CStr(ws.Range("A1").Formula))
+            Assert.Equal("=ROUND((A1*2),2)", CStr(ws.Range("A2").Formula))
+
+            ' 撤回插件操作 gives the old formulas back.
+            Assert.True(AddInUndoSupport.TryUndoLastOperation())
+            Assert.True(LingxingHost.WaitFor(Function() Not AddInUndoSupport.CanUndoLastOperation(), 5000))
+            Assert.Equal({"=1+2", "=A1*2"}, {CStr(ws.Range("A1").Formula), CStr(ws.Range("A2").Formula)})
         End Using
     End Sub
 

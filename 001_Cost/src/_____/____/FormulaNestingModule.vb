@@ -32,13 +32,29 @@ Public Class FormulaNestingModule
                                                         .TargetWorksheetName = selectionInfo.WorksheetName
                                                     }
 
+                                                    ' The old formulas are captured before the run; the undo
+                                                    ' step is recorded only after a successful run.
+                                                    Dim undoContext As AddInUndoSupport.UndoCaptureContext = Nothing
+                                                    Try
+                                                        Dim targetRange As Microsoft.Office.Interop.Excel.Range = Nothing
+                                                        If FormulaNestingUseCase.TryCollectUndoTargetRange(app, options, targetRange) Is Nothing AndAlso targetRange IsNot Nothing Then
+                                                            undoContext = AddInUndoSupport.BeginRangeFeatureExecution("公式嵌套", targetRange, AddInUndoSupport.LightweightUndoCaptureMode.ValuesOnly)
+                                                        End If
+                                                    Catch
+                                                        undoContext = Nothing
+                                                    End Try
+
+                                                    Dim exeResult As FormulaNestingExecutionResult = Nothing
                                                     AddInExecutionGuard.Run("公式嵌套",
                                                     Sub()
-                                                        Dim exeResult = FormulaNestingUseCase.Execute(app, options)
+                                                        exeResult = FormulaNestingUseCase.Execute(app, options)
                                                         ' _currentDialog is read when the action runs, not
                                                         ' captured when the handler was attached.
                                                         ShowResult(exeResult, _currentDialog)
                                                     End Sub)
+                                                    If exeResult IsNot Nothing AndAlso exeResult.IsSuccess AndAlso undoContext IsNot Nothing Then
+                                                        AddInUndoSupport.CompleteFeatureExecution(undoContext)
+                                                    End If
                                                 End Sub
             AddHandler _currentDialog.FormClosed, Sub(sender As Object, e As FormClosedEventArgs)
                                                     _currentDialog = Nothing

@@ -145,10 +145,11 @@ Namespace 零星工具箱.小写转大写
                     ' 壹仟零壹 and 1000 gives 壹仟.
                     If digit = 0 Then
                         zeroFlag = True
-                        ' A zero on a group's lowest digit still emits the group name once, so
-                        ' 100000 gives 壹拾万元整. unitZeroFlag blocks another group name until a
+                        ' A zero on a group's lowest digit still emits the group name once when
+                        ' the group holds a nonzero digit, so 100000 gives 壹拾万元整 and 100005000
+                        ' gives 壹亿零伍仟元整. unitZeroFlag blocks another group name until a
                         ' nonzero digit clears it.
-                        If scaleIndex = 0 AndAlso groupIndex > 0 AndAlso Not unitZeroFlag Then
+                        If scaleIndex = 0 AndAlso groupIndex > 0 AndAlso Not unitZeroFlag AndAlso (integerPart \ CLng(10 ^ pos)) Mod 10000 <> 0 Then
                             resultStr &= groups(groupIndex)
                             unitZeroFlag = True
                         End If

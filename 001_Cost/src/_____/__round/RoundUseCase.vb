@@ -717,8 +717,8 @@ Public NotInheritable Class RoundUseCase
     End Function
 
     ''' <summary>
-    ''' A formula becomes =ROUND(formula,digits). A constant is wrapped as it is, so 3.14159 with
-    ''' 2 digits becomes =ROUND(3.14159,2) and 取消Round gives it back. Any write failure leaves the cell unchanged.
+    ''' A formula becomes =ROUND(formula,digits). A constant is rounded first and then wrapped, so
+    ''' 3.14159 with 2 digits becomes =ROUND(3.14,2). Any write failure leaves the cell unchanged.
     ''' </summary>
     Private Shared Sub ApplyFormulaMode(cell As Excel.Range, numericValue As Double, digits As Integer)
         Try
@@ -732,7 +732,8 @@ Public NotInheritable Class RoundUseCase
                 Dim innerExpression As String = currentFormula.Substring(1)
                 cell.Formula = String.Format("=ROUND({0},{1})", innerExpression, digits)
             Else
-                cell.Formula = String.Format("=ROUND({0},{1})", numericValue, digits)
+                Dim roundedValue As Double = Math.Round(numericValue, digits, MidpointRounding.AwayFromZero)
+                cell.Formula = String.Format("=ROUND({0},{1})", roundedValue, digits)
             End If
         Catch
         End Try

@@ -247,10 +247,10 @@ Namespace Microsoft.Office.Interop.Excel
             For Each ws In SheetMap.Values
                 ws.StoreViewState()
             Next
-            Using buffer As New MemoryStream()
-                Xl.SaveAs(buffer)
-                File.WriteAllBytes(target, buffer.ToArray())
-            End Using
+            ' ClosedXML reads the stream it saved to again at its next save, so it stays open.
+            Dim buffer As New MemoryStream()
+            Xl.SaveAs(buffer)
+            File.WriteAllBytes(target, buffer.ToArray())
         End Sub
 
         Public Sub Close(Optional SaveChanges As Object = Nothing, Optional Filename As Object = Nothing, Optional RouteWorkbook As Object = Nothing)

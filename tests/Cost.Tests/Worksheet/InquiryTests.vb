@@ -36,30 +36,32 @@ Public Class InquiryTests
         Return dlg
     End Function
 
-    <Theory>
-    <InlineData(0)>
-    <InlineData(1)>
-    Public Sub Organizer_SavesUnderTheBuiltName_IntoTheCategoryFolders(modeIndex As Integer)
+    <Fact>
+    Public Sub Organizer_SavesUnderTheBuiltName_IntoTheCategoryFolders_InEachModeInTurn()
         WorksheetHost.App()
         Dim root = WorksheetHost.NewFolder("inquiry")
-        Dim dlg = OpenFilledDialog(root, modeIndex)
-        Using answers As New ModalAnswerer()
-            WorksheetHost.Click(dlg, "SaveAndClassify")
-            Assert.Single(answers.Messages)
-        End Using
-
+        Dim dlg = OpenFilledDialog(root, 0)
         Dim fileName = "给排水_格兰富_变频水泵_BJXM_20240501.xlsx"
         Dim master = Path.Combine(root, "询价单总库", fileName)
-        Assert.True(File.Exists(master))
-        Assert.Equal(master, WorksheetHost.App().ActiveWorkbook.FullName)
-        For Each folder In {"按专业\给排水", "按品牌\格兰富", "按产品\变频水泵", "按项目\BJXM"}
-            Dim dir = Path.Combine(root, folder.Replace("\"c, Path.DirectorySeparatorChar))
-            If modeIndex = 0 Then
-                Dim link = Path.Combine(dir, "给排水_格兰富_变频水泵_BJXM_20240501.url")
-                Assert.Contains(New Uri(master).AbsoluteUri, File.ReadAllText(link))
-            Else
-                Assert.Equal(File.ReadAllBytes(master), File.ReadAllBytes(Path.Combine(dir, fileName)))
-            End If
+        ' The second mode saves the same workbook again in the same session.
+        For Each modeIndex In {0, 1}
+            WorksheetHost.Field(Of ComboBox)(dlg, "cmbMode").SelectedIndex = modeIndex
+            Using answers As New ModalAnswerer()
+                WorksheetHost.Click(dlg, "SaveAndClassify")
+                Assert.StartsWith("询价单已整理完成。", Assert.Single(answers.Messages))
+            End Using
+
+            Assert.True(File.Exists(master))
+            Assert.Equal(master, WorksheetHost.App().ActiveWorkbook.FullName)
+            For Each folder In {"按专业\给排水", "按品牌\格兰富", "按产品\变频水泵", "按项目\BJXM"}
+                Dim dir = Path.Combine(root, folder.Replace("\"c, Path.DirectorySeparatorChar))
+                If modeIndex = 0 Then
+                    Dim link = Path.Combine(dir, "给排水_格兰富_变频水泵_BJXM_20240501.url")
+                    Assert.Contains(New Uri(master).AbsoluteUri, File.ReadAllText(link))
+                Else
+                    Assert.Equal(File.ReadAllBytes(master), File.ReadAllBytes(Path.Combine(dir, fileName)))
+                End If
+            Next
         Next
     End Sub
 

@@ -100,6 +100,9 @@ Public Class BillPivotTests
         Assert.Equal(1, texts.Where(Function(t) t = "给水管DN25").Count())
         Assert.Contains("15.5", texts)
         Assert.Contains("闸阀DN50", texts)
+        ' The bill's headers after the 序号 column, and the codes kept beside the numbers.
+        Assert.Equal({"序号", "编码", "名称", "单位", "工程量"}, Enumerable.Range(1, 5).Select(Function(c) WorksheetHost.Text(results(0), 1, c)))
+        Assert.Equal({"1", "A01", "2", "B01"}, {WorksheetHost.Text(results(0), 2, 1), WorksheetHost.Text(results(0), 2, 2), WorksheetHost.Text(results(0), 3, 1), WorksheetHost.Text(results(0), 3, 2)})
     End Sub
     <Fact>
     Public Sub Pivot_MergesLikeItems_IntoACostTemplateSheet()

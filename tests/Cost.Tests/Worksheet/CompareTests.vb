@@ -134,6 +134,9 @@ Public Class CompareTests
         Dim results = lookup.Values.OrderBy(Function(r) r.ResultSheetName).ToList()
         Assert.Equal(3, results(0).TotalDiffs)
         Assert.Equal(0, results(1).TotalDiffs)
+        ' The pane opens on the result of the report sheet left active, the last pair's.
+        Assert.Equal(results(1).ResultSheetName, CType(WorksheetHost.App().ActiveSheet, Excel.Worksheet).Name)
+        Assert.Same(results(1), WorksheetHost.Field(Of CompareResultData)(ComparePanel(), "_data"))
 
         ' Activating a report sheet shows its own result in the pane.
         Dim reportBook = WorksheetHost.App().Workbooks.Cast(Of Excel.Workbook)().

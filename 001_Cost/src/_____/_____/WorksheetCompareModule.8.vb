@@ -35,11 +35,13 @@ Partial Public Class WorksheetCompareModule
     End Sub
 
     ''' <summary>
-    ''' 批量对比：按结果表名登记每组结果，激活结果表时切换任务窗格内容
+    ''' 批量对比：任务窗格先显示活动结果表的结果；按结果表名登记每组结果，激活结果表时切换任务窗格内容
     ''' </summary>
     Private Shared Sub ShowCompareTaskPaneBatch(ByVal app As Application, ByVal results As List(Of CompareResultData))
         If results Is Nothing OrElse results.Count = 0 Then Return
-        ShowCompareTaskPane(app, results(0))
+        Dim activeSheet As Worksheet = TryCast(app.ActiveSheet, Worksheet)
+        Dim activeResult As CompareResultData = results.FirstOrDefault(Function(r) activeSheet IsNot Nothing AndAlso String.Equals(r.ResultSheetName, activeSheet.Name, StringComparison.OrdinalIgnoreCase))
+        ShowCompareTaskPane(app, If(activeResult, results(0)))
         _compareResultLookup = New Dictionary(Of String, CompareResultData)(StringComparer.OrdinalIgnoreCase)
         For Each r As CompareResultData In results
             If Not String.IsNullOrEmpty(r.ResultSheetName) Then _compareResultLookup(r.ResultSheetName) = r

@@ -315,6 +315,9 @@ Namespace 工作表工具.清单透视整理
                 If categoryCount > 0 AndAlso quantityColSet.Contains(col.SourceColumnIndex) Then Continue For
                 outputStaticColumns.Add(col)
             Next
+            ' The new sheet starts with a 序号 column, which ApplyHierarchyOutline numbers (seqCol 1);
+            ' the cells read for it here are overwritten there. The cost template has its own.
+            outputStaticColumns.Insert(0, New BillPivotPreviewDialog.PreviewOutputColumn() With {.SourceColumnIndex = pivotCols(0), .HeaderText = "序号"})
             Dim staticColCount As Integer = outputStaticColumns.Count
             Dim totalSummaryQtyColCount As Integer = If(categoryCount > 0, quantityCols.Count, 0)
             Dim afterTotalCols As Integer = staticColCount + categoryQtyColCount + totalSummaryQtyColCount
@@ -819,7 +822,7 @@ Namespace 工作表工具.清单透视整理
         End Function
 
         ''' <summary>
-        ''' 预览确认的输出列（按显示顺序）；单位工程列、标段/区域列不在其中时补在最前面（预览中共用列不显示）。
+        ''' 预览确认的输出列（按显示顺序），未改名的“列N”取清单表头；单位工程列、标段/区域列不在其中时补在最前面（预览中共用列不显示）。
         ''' 没有预览列时按源列顺序输出全部列。
         ''' </summary>
         Private Shared Function BuildHierarchyPreviewOutputColumns(previewOutputColumns As List(Of BillPivotPreviewDialog.PreviewOutputColumn),
@@ -830,6 +833,7 @@ Namespace 工作表工具.清单透视整理
             If previewOutputColumns IsNot Nothing AndAlso previewOutputColumns.Count > 0 Then
                 For Each col In previewOutputColumns.OrderBy(Function(c) c.DisplayIndex)
                     If col.SourceColumnIndex <= 0 OrElse col.SourceColumnIndex > colCount OrElse Not seen.Add(col.SourceColumnIndex) Then Continue For
+                    If String.Equals(If(col.HeaderText, "").Trim(), "列" & col.SourceColumnIndex.ToString(CultureInfo.InvariantCulture)) Then col.HeaderText = ResolveColumnHeader(colHeaders, col.SourceColumnIndex)
                     result.Add(col)
                 Next
             Else

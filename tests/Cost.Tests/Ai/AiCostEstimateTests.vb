@@ -1,4 +1,5 @@
 Imports System.Windows.Forms
+Imports Cost.DordeLix.Settings
 Imports Cost.知识库.AI成本测算
 Imports Excel = Microsoft.Office.Interop.Excel
 
@@ -8,14 +9,14 @@ Namespace AiTests
 <Collection("Ai")>
 Public Class AiCostEstimateTests
 
-    Private Shared ReadOnly Headers As String() = {"项目名称", "规格", "单位", "单价", "备注"}
+    Private Shared ReadOnly Headers As String() = {"项目名称", "规格", "单位", "单价", "备注", "损耗率", "其他费用单价"}
 
     Friend Shared Sub SaveHvacLibrary()
         LibraryData.Save("暖通库.xlsx", "暖通工程", Headers,
-                         {"70℃常开防火阀", "周长≤2200mm", "个", "120", ""},
-                         {"70℃常开防火阀", "周长2200-3600mm", "个", "180", ""},
-                         {"镀锌钢板风管", "δ=0.75", "m2", "65", ""},
-                         {"单层百叶风口", "", "个", "45", ""})
+                         {"70℃常开防火阀", "周长≤2200mm", "个", "120", "", "0.01", "15"},
+                         {"70℃常开防火阀", "周长2200-3600mm", "个", "180", "", "0.01", "20"},
+                         {"镀锌钢板风管", "δ=0.75", "m2", "65", "", "0.05", "12"},
+                         {"单层百叶风口", "", "个", "45", "", "0.01", "8"})
     End Sub
 
     Friend Shared Function SaveSettings(Optional threshold As Double = 0.5) As AiMatchSettings
@@ -67,6 +68,31 @@ Public Class AiCostEstimateTests
                 grid.FindForm().Close()
             End Try
         End Using
+
+        ' A new user: the key saved only in AI 设置, no settings file of the job; the columns come from
+        ' the bill's header row 3, and 综合单价/合价 are left alone.
+        IO.File.Delete(AiMatchSettingsStore.GetStoragePath())
+        AiGlobalSettingsStore.Save(New AiGlobalSettings() With {.ApiKey = "test-key"})
+        Dim bill = AiHost.NewSheet(
+            New Object() {"暖通工程成本测算"}, New Object() {},
+            New Object() {"项目名称", "项目特征", "计量单位", "工程量", "主材单价", "损耗率", "其他费用单价", "备注", "综合单价", "合价"},
+            New Object() {"防火阀", "70℃常开 500*320", "个", 3},
+            New Object() {"镀锌钢板风管", "δ=0.75", "m2", 40})
+        Using closer As New ModalAnswerer()
+            Dim grid = RunEstimate(closer)
+            Try
+                Assert.Equal("成功", CStr(grid.Rows(1).Cells("Status").Value))
+                Assert.Equal({"120", "0.01", "15"}, {AiHost.Text(bill, 4, 5), AiHost.Text(bill, 4, 6), AiHost.Text(bill, 4, 7)})
+                Assert.Equal({"65", "0.05", "12"}, {AiHost.Text(bill, 5, 5), AiHost.Text(bill, 5, 6), AiHost.Text(bill, 5, 7)})
+                Assert.Contains("定额:镀锌钢板风管", AiHost.Text(bill, 5, 8))
+                Assert.Equal({"", ""}, {AiHost.Text(bill, 5, 9), AiHost.Text(bill, 5, 10)})
+            Finally
+                grid.FindForm().Close()
+            End Try
+        End Using
+        ' 撤回插件操作 gives the empty cells back.
+        Assert.True(Global.Cost.AddInUndoSupport.TryUndoLastOperation())
+        Assert.True(AiHost.WaitFor(Function() AiHost.Text(bill, 5, 5) = "" AndAlso AiHost.Text(bill, 5, 8) = "", 5000))
     End Sub
 
     <Fact>

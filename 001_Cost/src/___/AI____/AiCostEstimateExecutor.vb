@@ -13,7 +13,8 @@ Namespace 知识库.AI成本测算
                                        progressCallback As Action(Of Integer, Integer, RowMatchResult),
                                        Optional pauseGate As ManualResetEventSlim = Nothing,
                                        Optional cancellationToken As CancellationToken = Nothing,
-                                       Optional skipAlreadyEstimated As Boolean = True) As List(Of RowMatchResult)
+                                       Optional skipAlreadyEstimated As Boolean = True,
+                                       Optional uiInvoke As Action(Of Action) = Nothing) As List(Of RowMatchResult)
             If app Is Nothing Then Throw New ArgumentNullException(NameOf(app))
             If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
 
@@ -138,7 +139,11 @@ Namespace 知识库.AI成本测算
                         ' The undo session is completed only when at least one cell was written.
                         ' Cancellation and match failures still reach this Finally, so anything
                         ' already written stays undoable.
-                        If anyWritten Then
+                        ' The undo support keeps its request window on the thread that records
+                        ' the first step, so a caller on a pool thread records it through uiInvoke.
+                        If anyWritten AndAlso uiInvoke IsNot Nothing Then
+                            uiInvoke(Sub() AddInUndoSupport.CompleteFeatureExecution(writeSessionCapture))
+                        ElseIf anyWritten Then
                             AddInUndoSupport.CompleteFeatureExecution(writeSessionCapture)
                         End If
                     Catch
@@ -271,8 +276,8 @@ Namespace 知识库.AI成本测算
         ''' </summary>
         Private Shared Function CollectWritebackColumnIndexes(settings As AiMatchSettings) As List(Of Integer)
             Dim result As New List(Of Integer)()
-            If settings Is Nothing OrElse settings.WritebackMappings Is Nothing Then Return result
-            For Each m In settings.WritebackMappings
+            If settings Is Nothing Then Return result
+            For Each m In settings.ResolveWritebackMappings()
                 If m Is Nothing OrElse Not m.IsComplete() Then Continue For
                 Dim idx = CostTemplateReader.ColumnLetterToIndex(m.TargetColumnLetter)
                 If idx > 0 AndAlso Not result.Contains(idx) Then
@@ -309,16 +314,7 @@ Namespace 知识库.AI成本测算
             Dim targets As New List(Of Range)()
             If ws Is Nothing OrElse billRows Is Nothing OrElse billRows.Count = 0 Then Return targets
 
-            Dim writeColumns As New List(Of Integer)()
-            If settings.WritebackMappings IsNot Nothing Then
-                For Each mapping In settings.WritebackMappings
-                    If mapping Is Nothing OrElse Not mapping.IsComplete() Then Continue For
-                    Dim idx = CostTemplateReader.ColumnLetterToIndex(mapping.TargetColumnLetter)
-                    If idx > 0 AndAlso Not writeColumns.Contains(idx) Then
-                        writeColumns.Add(idx)
-                    End If
-                Next
-            End If
+            Dim writeColumns As List(Of Integer) = CollectWritebackColumnIndexes(settings)
 
             ' The name column is captured for undo as well as the mapped target columns.
             Dim nameColumnIndex = CostTemplateReader.ColumnLetterToIndex(settings.NameColumnLetter)

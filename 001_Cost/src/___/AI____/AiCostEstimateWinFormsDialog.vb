@@ -199,10 +199,11 @@ Public Class AiCostEstimateWinFormsDialog
         Try
             Dim token = _cts.Token
             ' The executor runs on a pool thread so the form stays responsive. Progress is posted
-            ' with BeginInvoke, so the worker never waits on the UI. The same token is passed to
-            ' StartNew, so a cancel before the task starts also ends as cancellation.
+            ' with BeginInvoke; the worker waits on the UI only to record the undo step at the end.
+            ' The same token is passed to StartNew, so a cancel before the task starts also ends
+            ' as cancellation.
             Dim values = Await Task(Of List(Of RowMatchResult)).Factory.StartNew(
-                Function() AiCostEstimateExecutor.Execute(_app, _settings, Sub(d, t, r) BeginInvoke(New Action(Sub() UpdateProgress(d, t, r))), Nothing, token, True),
+                Function() AiCostEstimateExecutor.Execute(_app, _settings, Sub(d, t, r) BeginInvoke(New Action(Sub() UpdateProgress(d, t, r))), Nothing, token, True, Sub(a) Invoke(a)),
                 token)
             lblStatus.Text = "完成：" & values.Count.ToString() & " 行"
         Catch ex As OperationCanceledException

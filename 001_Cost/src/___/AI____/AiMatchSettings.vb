@@ -34,6 +34,17 @@ Namespace 知识库.AI成本测算
         Public Property VectorFieldKeys As List(Of String) = New List(Of String)()
         Public Property WritebackMappings As List(Of WritebackFieldMapping) = New List(Of WritebackFieldMapping)()
         Public Property WritebackMap As Dictionary(Of String, String) = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        ''' <summary>回填映射：有保存的映射时用保存的；否则按四个回填列字母给出（主材单价、损耗率、其他费用、备注），未定列的不给。</summary>
+        Public Function ResolveWritebackMappings() As List(Of WritebackFieldMapping)
+            If WritebackMappings IsNot Nothing AndAlso WritebackMappings.Count > 0 Then Return WritebackMappings
+            Return New List(Of WritebackFieldMapping) From {
+                New WritebackFieldMapping("主材单价", "主材单价", MaterialPriceWritebackLetter),
+                New WritebackFieldMapping("损耗率", "损耗率", LossRateWritebackLetter),
+                New WritebackFieldMapping("其他费用", "其他费用", OtherPriceWritebackLetter),
+                New WritebackFieldMapping("备注", WritebackFieldMapping.RemarkSourceKey, RemarkWritebackLetter)
+            }.FindAll(Function(m) m.IsComplete())
+        End Function
     End Class
 
 End Namespace

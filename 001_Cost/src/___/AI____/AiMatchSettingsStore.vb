@@ -31,8 +31,7 @@ Namespace 知识库.AI成本测算
             Try
                 Dim path = GetStoragePath()
                 If Not IO.File.Exists(path) Then
-                    ' This early return skips the assignments of WritebackMappings and ApiKey
-                    ' below, so they keep whatever the constructor set.
+                    settings.ApiKey = AiCredentialStore.Load()
                     Return settings
                 End If
                 For Each line In IO.File.ReadAllLines(path, Text.Encoding.UTF8)

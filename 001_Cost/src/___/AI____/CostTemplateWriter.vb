@@ -2,7 +2,7 @@ Imports Microsoft.Office.Interop.Excel
 
 Namespace 知识库.AI成本测算
     ''' <summary>
-    ''' 把一个 QuotaMatchResult 按 settings.WritebackMappings 写回到工作表。
+    ''' 把一个 QuotaMatchResult 按 settings.ResolveWritebackMappings() 写回到工作表。
     '''
     ''' 列位置由 WritebackFieldMapping 显式指定。用户可以任意组织回填字段，列也不必
     ''' 连续、不必从某列起——只要映射里写了就会写。
@@ -39,7 +39,7 @@ Namespace 知识库.AI成本测算
                 Return 0
             End If
 
-            Dim mappings = settings.WritebackMappings
+            Dim mappings = settings.ResolveWritebackMappings()
             ' This return also skips the review highlight.
             If mappings Is Nothing OrElse mappings.Count = 0 Then
                 AppendReason(skipReasons, "『回填字段映射』为空 — 请在『设置…→6. 回填字段映射』添加至少一行（SourceKey + 目标列）")

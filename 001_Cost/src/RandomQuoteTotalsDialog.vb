@@ -143,10 +143,9 @@ Friend Class RandomQuoteTotalsDialog
     Private Sub AddAdjustedRow(summary As RandomQuoteTotalRow)
         Dim values As New List(Of Object) From {"调整后报价", ""}
         For Each quoteName In _quoteNames
-            Dim amount = GetQuoteTotal(summary, quoteName)
-            ' Adjusted amount is the summary quote total times the applied factor, for example
-            ' 1000 * 1.05 = 1050.00.
-            values.Add(FormatMoney(amount * GetAppliedFactor(quoteName)))
+            ' The summary total already holds the applied factors: the ApplyRequested handler
+            ' scales the sheet before the rows are rebuilt.
+            values.Add(FormatMoney(GetQuoteTotal(summary, quoteName)))
         Next
 
         Dim rowIndex = _grid.Rows.Add(values.ToArray())
@@ -192,16 +191,17 @@ Friend Class RandomQuoteTotalsDialog
                 MessageBox.Show(Me, quoteName & " 的调价系数必须大于 0。", "总造价", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
+            ' The handler scales the values already in the sheet, so Factors gets the change from
+            ' the last applied factor; only changes other than 1 go in, so a subscriber sees just
+            ' the quotes to change, and pressing again with the same factors changes nothing.
+            Dim change = factor / GetAppliedFactor(quoteName)
             _appliedFactors(quoteName) = factor
-            ' Only factors other than 1 go into Factors, so a subscriber sees just the quotes to
-            ' change, while _appliedFactors keeps every parsed value for the adjusted row.
-            If factor <> 1D Then
-                Factors(quoteName) = factor
+            If change <> 1D Then
+                Factors(quoteName) = change
             End If
         Next
 
-        ' All factors were 1 or blank, so no event is raised, but the adjusted row is still
-        ' redrawn because _appliedFactors may have been reset to 1.
+        ' No factor changed since the last apply, so no event is raised.
         If Factors.Count = 0 Then
             RefreshAdjustedRow()
             MessageBox.Show(Me, "没有需要应用的调价系数。", "总造价", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -220,8 +220,7 @@ Friend Class RandomQuoteTotalsDialog
         If adjustedRow Is Nothing Then Return
 
         For Each quoteName In _quoteNames
-            Dim amount = GetQuoteTotal(summary, quoteName)
-            adjustedRow.Cells(GetQuoteColumnName(quoteName)).Value = FormatMoney(amount * GetAppliedFactor(quoteName))
+            adjustedRow.Cells(GetQuoteColumnName(quoteName)).Value = FormatMoney(GetQuoteTotal(summary, quoteName))
         Next
     End Sub
 

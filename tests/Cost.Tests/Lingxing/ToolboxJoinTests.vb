@@ -182,6 +182,20 @@ Public Class ToolboxJoinTests
             Assert.True(thirdUnitPrice > 0, String.Join(" / ", host.Messages))
             Dim prices = Enumerable.Range(3, 3).Select(Function(r) CStr(LingxingHost.Call(dlg, "GetCellText", sheet, r, thirdUnitPrice))).ToArray()
             Assert.All(prices, Sub(p) Assert.True(Decimal.Parse(p) > 0D, p))
+
+            ' 一键调价 with 1.05 shows the total times 1.05, and pressing it again changes nothing.
+            Dim adjusted As New List(Of String)()
+            host.OnModal("RandomQuoteTotalsDialog", Sub(f)
+                                                       Dim grid = LingxingHost.Field(Of DataGridView)(f, "_grid")
+                                                       adjusted.Add((Decimal.Parse(CStr(grid.Rows(0).Cells("Quote_副1").Value)) * 1.05D).ToString("0.00"))
+                                                       grid.Rows(1).Cells("Quote_副1").Value = "1.05"
+                                                       For press = 1 To 2
+                                                           LingxingHost.Call(f, "ApplyButton_Click", Nothing, EventArgs.Empty)
+                                                           adjusted.Add(CStr(grid.Rows(2).Cells("Quote_副1").Value))
+                                                       Next
+                                                   End Sub)
+            LingxingHost.Call(dlg, "BtnTotals_Click", Nothing, EventArgs.Empty)
+            Assert.Equal({adjusted(0), adjusted(0)}, adjusted.Skip(1).ToArray())
         End Using
     End Sub
 

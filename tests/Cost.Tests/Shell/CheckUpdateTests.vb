@@ -23,6 +23,7 @@ Public Class CheckUpdateTests
             Dim newer = New Version(current.Major, current.Minor + 1, 0, 0)
             Dim installer = Path.Combine(releases, "CostSetup-" & newer.ToString() & ".exe")
             File.WriteAllBytes(installer, Enumerable.Range(0, 4096).Select(Function(i) CByte(i Mod 251)).ToArray())
+            File.WriteAllText(Path.ChangeExtension(installer, ".txt"), "修复一" & vbCrLf & "修复二")
             Dim downloaded = Path.Combine(Path.GetTempPath(), "TorveMexTools", "Updates", newer.ToString(), "CostSetup-" & newer.ToString() & ".exe")
             If File.Exists(downloaded) Then File.Delete(downloaded)
 
@@ -30,6 +31,7 @@ Public Class CheckUpdateTests
                 ShellHost.Call(dialog, "CheckNow")
                 Assert.Equal("最新版本：" & newer.ToString(), ShellHost.Field(Of Label)(dialog, "lblAvailableVersion").Text)
                 Assert.True(ShellHost.Field(Of Button)(dialog, "btnUpdate").Enabled)
+                Assert.Equal({"修复一", "修复二"}, ShellHost.Field(Of TextBox)(dialog, "txtReleaseNotes").Lines)
 
                 ShellHost.Click(dialog, "btnUpdate_Click")
                 Assert.True(File.Exists(downloaded))

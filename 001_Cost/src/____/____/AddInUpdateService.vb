@@ -442,7 +442,7 @@ Namespace 帮助中心.检查更新
             Dim pattern = """" & Regex.Escape(name) & """\s*:\s*(?:""(?<v>(?:\\""|[^""])*)""|null)"
             Dim match = Regex.Match(json, pattern, RegexOptions.IgnoreCase)
             If Not match.Success Then Return ""
-            Return match.Groups("v").Value.Replace("\""", """").Replace("\\", "\")
+            Return Regex.Unescape(match.Groups("v").Value)
         End Function
 
         Private Shared Function FirstJsonBoolean(json As String, name As String) As Boolean

@@ -6,7 +6,7 @@ Imports System.Text.Json
 Imports Microsoft.Win32
 
 Public Class CommandLineJobTests
-    Private Shared ReadOnly PayloadFiles As String() = {"Cost.vsto", "Cost.dll", "Cost.dll.manifest", "Office.dll", "Microsoft.Office.Interop.Excel.dll"}
+    Private Shared ReadOnly PayloadFiles As String() = {"Cost.vsto", "Cost.dll", "Cost.dll.manifest", "Office.dll", "Microsoft.Office.Interop.Excel.dll", "System.Data.SQLite.dll", "libe_sqlite3.so", "Microsoft.Web.WebView2.WinForms.dll"}
 
     <Fact>
     Public Sub Install_ExtractsPayloadAndRegistersAddin()
@@ -153,8 +153,8 @@ Public Class CommandLineJobTests
     End Sub
 
     ''' <summary>
-    ''' The downloaded update (App.exe with the files it loads, in Updates\) waits for the old
-    ''' manager to end, then puts itself in the manager's place and makes the shortcut.
+    ''' The downloaded update (App.exe alone, in Updates\) waits for the old manager to end, then
+    ''' puts itself in the manager's place, makes the shortcut and starts the new manager.
     ''' </summary>
     <Fact>
     Public Sub ApplyUpdate_ReplacesManagerWithVerifiedUpdate()
@@ -170,6 +170,9 @@ Public Class CommandLineJobTests
 
             Assert.Equal(File.ReadAllBytes(updatePath), File.ReadAllBytes(managerPath))
             Assert.True(File.Exists(Path.Combine(root.Root, "Desktop", "造价工具箱.lnk")))
+            ' The new manager opens its window and stays; the test ends it.
+            PumpUntil(Function() SetupTestRoot.FindProcess(managerPath) IsNot Nothing, "the new manager")
+            SetupTestRoot.FindProcess(managerPath).Kill()
         End Using
     End Sub
 
@@ -190,9 +193,6 @@ Public Class CommandLineJobTests
     Private Shared Function PrepareUpdate(root As SetupTestRoot) As String
         Dim updateDirectory = Path.Combine(root.Root, "Updates")
         Directory.CreateDirectory(updateDirectory)
-        For Each dependency In {"System.*.dll", "Microsoft.Bcl.AsyncInterfaces.dll", "WScriptShell.dll"}.SelectMany(Function(pattern) Directory.GetFiles(SetupTestRoot.AppDirectory, pattern))
-            File.Copy(dependency, Path.Combine(updateDirectory, Path.GetFileName(dependency)))
-        Next
         Dim updatePath = Path.Combine(updateDirectory, "ZaojiaToolbox-x64-9.9.9.exe")
         File.Copy(Path.Combine(SetupTestRoot.AppDirectory, "App.exe"), updatePath)
         Return updatePath

@@ -68,6 +68,17 @@ Public NotInheritable Class SetupTestRoot
         End Using
     End Function
 
+    ''' <summary>A running process whose command line names the program, or Nothing.</summary>
+    Public Shared Function FindProcess(exePath As String) As Process
+        For Each candidate In Process.GetProcesses()
+            Try
+                If File.ReadAllText($"/proc/{candidate.Id}/cmdline").Contains(exePath) Then Return candidate
+            Catch ex As IOException
+            End Try
+        Next
+        Return Nothing
+    End Function
+
     Public Function RunSetup(ParamArray args As String()) As Integer
         Return Run(Path.Combine(AppDirectory, "App.exe"), args)
     End Function

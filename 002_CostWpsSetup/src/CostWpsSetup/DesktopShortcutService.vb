@@ -62,7 +62,7 @@ Friend NotInheritable Class DesktopShortcutService
 
     Private Sub InstallStableExecutable()
         Dim sourcePath = Reflection.Assembly.GetEntryAssembly()?.Location
-        ' ProcessPath can be null, so that case gets the same error as a missing file.
+        ' GetEntryAssembly can be Nothing, so that case gets the same error as a missing file.
         If String.IsNullOrWhiteSpace(sourcePath) OrElse Not File.Exists(sourcePath) Then
             Throw New FileNotFoundException("无法定位当前程序文件。")
         End If

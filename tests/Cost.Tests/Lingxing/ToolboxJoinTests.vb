@@ -193,6 +193,7 @@ Public Class ToolboxJoinTests
                                                            LingxingHost.Call(f, "ApplyButton_Click", Nothing, EventArgs.Empty)
                                                            adjusted.Add(CStr(grid.Rows(2).Cells("Quote_副1").Value))
                                                        Next
+                                                       f.Close()
                                                    End Sub)
             LingxingHost.Call(dlg, "BtnTotals_Click", Nothing, EventArgs.Empty)
             Assert.Equal({adjusted(0), adjusted(0)}, adjusted.Skip(1).ToArray())

@@ -118,7 +118,8 @@ Public Class HostForm
 
     Private Sub ClickRibbonButton(button As RibbonButton)
         button.PerformClick()
-        RefreshView()
+        ' Queued, so it comes after work the click queued (the undo runs through BeginInvoke).
+        QueueRefresh()
     End Sub
 
     Public Sub InvalidateRibbon() Implements Microsoft.Office.Core.IRibbonUI.Invalidate
@@ -135,7 +136,7 @@ Public Class HostForm
         Next
     End Sub
 
-    ' ---- view refresh (after a click, an Excel event, a pane change) ----
+    ' ---- view refresh (after a click, an Excel event, a pane change, the pointer's return to the grid) ----
 
     Private Sub QueueRefresh(Optional ribbonChanged As Boolean = False)
         If ribbonChanged Then _ribbonDirty = True
@@ -265,6 +266,12 @@ Public Class HostForm
             cell.Value2 = text
         End If
         QueueRefresh()
+    End Sub
+
+    ' Jobs write with EnableEvents off (no SheetChange), often from a modeless dialog: the grid reloads
+    ' when the pointer comes back to it, unless a cell is being edited.
+    Private Sub grid_MouseEnter(sender As Object, e As EventArgs) Handles grid.MouseEnter
+        If Not grid.IsCurrentCellInEditMode Then QueueRefresh()
     End Sub
 
     ' A double-click raises SheetBeforeDoubleClick on the clicked cell; editing starts unless a handler cancels.

@@ -574,8 +574,11 @@ Friend NotInheritable Class AddInExecutionGuard
         ' 最后一个异常到达全局处理器后，直接清掉插件侧所有临时开关。
         Try
             ' Without this, a command that crashed would leave Excel with our temporary settings,
-            ' and every later Run would be refused as busy.
-            ResetGuardState()
+            ' and every later Run would be refused as busy. A command that is still running
+            ' releases its own state in the Finally of Run, so the reset is skipped while busy.
+            If Not IsBusy() Then
+                ResetGuardState()
+            End If
         Catch
         End Try
     End Sub

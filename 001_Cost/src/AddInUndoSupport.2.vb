@@ -141,16 +141,29 @@ Partial Friend NotInheritable Class AddInUndoSupport
                         If book Is Nothing Then
                             Continue For
                         End If
-                        book.Close(False, Missing.Value, Missing.Value)
+                        Try
+                            book.Close(False, Missing.Value, Missing.Value)
+                        Finally
+                            Marshal.ReleaseComObject(book)
+                        End Try
                     Catch
                     End Try
                 Next
+                Try
+                    Marshal.ReleaseComObject(books)
+                Catch
+                End Try
             End If
         Catch
         End Try
 
         Try
             comparisonApp.Quit()
+        Catch
+        End Try
+
+        Try
+            Marshal.ReleaseComObject(comparisonApp)
         Catch
         End Try
     End Sub

@@ -67,6 +67,13 @@ Partial Friend NotInheritable Class AddInUndoSupport
         Next
 
         Try
+            ' References to sheets copied later were written as links to the backup workbook; they
+            ' are pointed back at the target workbook so they resolve to its own sheets.
+            targetWorkbook.ChangeLink(Name:=backupWorkbook.FullName, NewName:=targetWorkbook.FullName, Type:=XlLinkType.xlLinkTypeExcelLinks)
+        Catch
+        End Try
+
+        Try
             tempSheet.Delete()
         Catch
         End Try

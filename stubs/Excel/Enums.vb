@@ -230,6 +230,11 @@ Namespace Microsoft.Office.Interop.Excel
         xlPageBreakNone = -4142
     End Enum
 
+    Public Enum XlLinkType
+        xlLinkTypeExcelLinks = 1
+        xlLinkTypeOLELinks = 2
+    End Enum
+
     Public Enum XlMousePointer
         xlDefault = -4143
         xlNorthwestArrow = 1

@@ -237,6 +237,19 @@ Namespace Microsoft.Office.Interop.Excel
             Saved = True
         End Sub
 
+        ' ChangeLink: formulas that refer to the workbook Name ("[file]Sheet!A1", with or without its
+        ' folder) refer to NewName instead, or to this workbook's own sheets when NewName is this workbook.
+        Public Sub ChangeLink(Name As String, NewName As String, Optional Type As XlLinkType = XlLinkType.xlLinkTypeExcelLinks)
+            Dim link As New Text.RegularExpressions.Regex("(?:" & Text.RegularExpressions.Regex.Escape(IO.Path.GetDirectoryName(Name)) & "[\\/])?\[" &
+                Text.RegularExpressions.Regex.Escape(IO.Path.GetFileName(Name)) & "\]", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim replacement = If(String.Equals(NewName, FullName, StringComparison.OrdinalIgnoreCase), "", "[" & IO.Path.GetFileName(NewName) & "]")
+            For Each ws In Xl.Worksheets
+                For Each c In ws.CellsUsed(XLCellsUsedOptions.Contents).Where(Function(x) x.HasFormula AndAlso link.IsMatch(x.FormulaA1))
+                    c.FormulaA1 = link.Replace(c.FormulaA1, replacement.Replace("$", "$$"))
+                Next
+            Next
+        End Sub
+
         Public Sub SaveCopyAs(Optional Filename As Object = Nothing)
             WriteTo(IO.Path.GetFullPath(CStr(Filename)))
         End Sub

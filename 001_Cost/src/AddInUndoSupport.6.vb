@@ -58,12 +58,15 @@ Partial Friend NotInheritable Class AddInUndoSupport
 
         Try
             ' Find with "*" over formulas matches any cell holding something, including a
-            ' formula that shows an empty result. Starting after the first cell, xlNext wraps
-            ' round and reaches the earliest content, while xlPrevious wraps to the sheet's
-            ' end and walks back to the latest content.
+            ' formula that shows an empty result. Starting after the sheet's last cell, xlNext
+            ' wraps round to the first cell and reaches the earliest content, while xlPrevious,
+            ' starting before the first cell, wraps to the sheet's end and walks back to the
+            ' latest content.
             Return allCells.Find(
                 What:="*",
-                After:=allCells(1, 1),
+                After:=If(searchDirection = Excel.XlSearchDirection.xlNext,
+                    allCells(allCells.Rows.Count, allCells.Columns.Count),
+                    allCells(1, 1)),
                 LookIn:=Excel.XlFindLookIn.xlFormulas,
                 LookAt:=Excel.XlLookAt.xlPart,
                 SearchOrder:=searchOrder,

@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class AddInUndoSupport
         If GetUndoSnapshot() Is Nothing Then
             NotifyUndoStateChanged()
         Else
-            LogUndoLine("invalidate undo snapshot for non-undoable operation: " & If(normalizedFeature, "unknown"))
+            LogUndoLine("invalidate undo snapshot for non-undoable operation: " & If(normalizedFeature.Length > 0, normalizedFeature, "unknown"))
             ClearUndoSnapshots()
         End If
     End Sub

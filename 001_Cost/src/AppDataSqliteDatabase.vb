@@ -56,8 +56,13 @@ Public NotInheritable Class AppDataSqliteDatabase
 
         Dim connectionString = String.Format(CultureInfo.InvariantCulture, "Data Source={0};Version=3;Pooling=False;", databaseFilePath)
         Dim connection As New SQLiteConnection(connectionString)
-        connection.Open()
-        EnsureSchema(connection)
+        Try
+            connection.Open()
+            EnsureSchema(connection)
+        Catch
+            connection.Dispose()
+            Throw
+        End Try
         Return connection
     End Function
 

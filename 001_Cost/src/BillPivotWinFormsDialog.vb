@@ -187,7 +187,7 @@ Public Class BillPivotWinFormsDialog
                     clampedSelection = Nothing
                 End Try
 
-                If clampedSelection IsNot Nothing Then Return clampedSelection
+                If clampedSelection IsNot Nothing Then Return ClampSelectionRange(clampedSelection, MAX_SELECTION_COLUMNS)
             End If
 
             ' For example, a used range 10 columns wide gives a cap of 10, and a used range 200

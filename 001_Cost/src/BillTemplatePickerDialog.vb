@@ -262,7 +262,7 @@ Friend Class BillTemplatePickerDialog
     End Sub
 
     Private Sub ExportTemplate(sender As Object, e As EventArgs)
-        ExportWorkbook(True, "一键提量清单模板.xlsx", "导出模板完成")
+        ExportWorkbook(False, "一键提量清单模板.xlsx", "导出模板完成")
     End Sub
 
     Private Sub ExportWorkbook(includeExistingData As Boolean, defaultFileName As String, successPrefix As String)

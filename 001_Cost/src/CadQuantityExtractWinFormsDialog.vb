@@ -823,7 +823,8 @@ Public Class CadQuantityExtractWinFormsDialog
 
             ' 在 DataGridView 中显示明细，每行：标签 | 数值 | 图元ID | 时间
             For Each r In records
-                grdTraceItems.Rows.Add(r.Label, CadQuantityExtractModule.FormatValue(r.Value), r.Handle, r.ExtractTime)
+                Dim rowIdx As Integer = grdTraceItems.Rows.Add(r.Label, CadQuantityExtractModule.FormatValue(r.Value), r.Handle, r.ExtractTime)
+                grdTraceItems.Rows(rowIdx).Tag = records.IndexOf(r)
             Next
 
             lblStatus.Text = $"找到 {records.Count} 条反查记录，双击定位到 CAD"
@@ -842,9 +843,9 @@ Public Class CadQuantityExtractWinFormsDialog
         Try
             ' 获取用户双击的行
             If _traceRecords Is Nothing OrElse grdTraceItems.CurrentRow Is Nothing Then Return
-            ' The row index is used directly as the index into _traceRecords. Grid rows must
-            ' therefore stay in the order they were added from that list, one row per record.
-            Dim idx As Integer = grdTraceItems.CurrentRow.Index
+            ' Each grid row keeps its index into _traceRecords in Tag, so the lookup still matches
+            ' after the rows are sorted by a column.
+            Dim idx As Integer = CInt(grdTraceItems.CurrentRow.Tag)
             ' This guards against a grid row with no matching record, which would otherwise cause
             ' an index error.
             If idx >= _traceRecords.Count Then Return
@@ -953,7 +954,8 @@ Public Class CadQuantityExtractWinFormsDialog
             grdTraceItems.Rows.Clear()
             _traceRecords = records
             For Each rr In records
-                grdTraceItems.Rows.Add(rr.Label, CadQuantityExtractModule.FormatValue(rr.Value), rr.Handle, rr.ExtractTime)
+                Dim rowIdx As Integer = grdTraceItems.Rows.Add(rr.Label, CadQuantityExtractModule.FormatValue(rr.Value), rr.Handle, rr.ExtractTime)
+                grdTraceItems.Rows(rowIdx).Tag = records.IndexOf(rr)
             Next
 
             lblPreview.Text = $"DWG: {System.IO.Path.GetFileName(If(rec.DwgPath, ""))}"

@@ -108,6 +108,28 @@ Public Class CadExtractTests
         Assert.Equal("4", WorksheetHost.Text(sheet, 2, 2))
     End Sub
     <Fact>
+    Public Sub TraceBack_AfterSortingTheList_ZoomsToTheEntityOfTheClickedRow()
+        WorksheetHost.App()
+        UseDrawing(
+            "AcDbLine" & vbTab & "handle=L1" & vbTab & "layer=给水" & vbTab & "pts=0,0;3000,0",
+            "AcDbLine" & vbTab & "handle=L2" & vbTab & "layer=给水" & vbTab & "pts=20000,0;20000,4000")
+        Dim book = WorksheetHost.NewBook("工程量", New Object() {Nothing})
+        Dim sheet = CType(book.Worksheets(1), Excel.Worksheet)
+        Dim dlg = OpenDialog()
+        Extract(dlg, "rbLength", sheet.Range("B2"))
+
+        sheet.Range("B2").Select()
+        WorksheetHost.Click(dlg, "btnTraceBack_Click")
+        Dim grid = WorksheetHost.Field(Of DataGridView)(dlg, "grdTraceItems")
+        grid.Sort(grid.Columns(2), System.ComponentModel.ListSortDirection.Descending)
+        Assert.Equal("L2", CStr(grid.Rows(0).Cells(2).Value))
+        grid.CurrentCell = grid.Rows(0).Cells(0)
+        WorksheetHost.Click(dlg, "grdTraceItems_DoubleClick")
+        Dim zoom = DirectCast(WorksheetHost.Field(Of Object)(dlg, "_acadApp").LastZoomWindow, Double())
+        Assert.True(zoom(0) > 10000 AndAlso zoom(2) > 20000)
+    End Sub
+
+    <Fact>
     Public Sub TraceBack_OnACellWithoutRecords_SaysSo()
         WorksheetHost.App()
         Dim book = WorksheetHost.NewBook("工程量", New Object() {"手填"})

@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports Excel = Microsoft.Office.Interop.Excel
 
 ''' <summary>
@@ -112,9 +113,12 @@ Public NotInheritable Class CostLibraryCellWritebackService
             If hasFormula AndAlso Not String.IsNullOrWhiteSpace(oldFormula) Then
                 ' An existing formula keeps working, e.g. =A1*2 with 5 becomes =A1*2+5.
                 cell.Formula = oldFormula & "+" & newValue
+            ElseIf Double.TryParse(oldValueText, NumberStyles.Float, CultureInfo.InvariantCulture, Nothing) AndAlso Double.TryParse(newValue, NumberStyles.Float, CultureInfo.InvariantCulture, Nothing) Then
+                ' An existing number is summed with a new number, e.g. 12 and 5 are written as
+                ' =12+5.
+                cell.Formula = "=" & oldValueText & "+" & newValue
             ElseIf Not String.IsNullOrWhiteSpace(oldValueText) Then
-                ' An existing constant is joined with the new value, e.g. 12 and 5 are written as
-                ' 12+5.
+                ' Existing text is joined with the new value as text, e.g. a and b become a+b.
                 cell.Value2 = oldValueText & "+" & newValue
             Else
                 cell.Value2 = newValue

@@ -117,9 +117,11 @@ Public Class CostLibraryTests
             DoubleClickRow(panel, grid, 0)
             Assert.Equal("周长≤2200mm", AiHost.Text(sheet, 2, 2))
             Assert.Equal("120", AiHost.Text(sheet, 2, 4))
-            ' A second write adds onto the value already there.
+            ' A second write adds onto the value already there: numbers are summed, text is joined.
             DoubleClickRow(panel, grid, 1)
-            Assert.Equal("120+180", AiHost.Text(sheet, 2, 4))
+            Assert.Equal("=120+180", CStr(CType(sheet.Cells(2, 4), Excel.Range).Formula))
+            Assert.Equal("300", AiHost.Text(sheet, 2, 4))
+            Assert.Equal("周长≤2200mm+周长2200-3600mm", AiHost.Text(sheet, 2, 2))
 
             ' 定额模式: a child row is inserted under the selected parent row.
             Configure(panel, "风阀库.xlsx", 2, "工程量", "损耗", New Dictionary(Of String, String) From {{"项目名称", "名称"}, {"单价", "单价"}})

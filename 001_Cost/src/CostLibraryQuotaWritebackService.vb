@@ -201,15 +201,15 @@ Public NotInheritable Class CostLibraryQuotaWritebackService
         Dim lastChildRow = firstChildRow
         Dim firstNonChildRow = maximumRow + 1
         Dim [step] As Long = 1
-        ' Galloping search assumes the children form one unbroken block of rows deeper than the
-        ' parent. Probes run at firstChildRow+1, +2, +4, +8 and so on. Example: with the first
-        ' child at row 11, rows 12, 13, 15 and 19 are probed, and if row 19 is not a child, rows
-        ' 16 to 18 are then binary searched.
+        ' The children form one unbroken block of rows deeper than the parent. Rows are probed one
+        ' by one from firstChildRow+1, and the first row that is not deeper ends the block, even
+        ' when deeper rows of a sibling follow it. Example: with the first child at row 11 and a
+        ' sibling at row 14, rows 12, 13 and 14 are probed and row 13 is the last child.
         While firstChildRow + [step] <= maximumRow
             Dim candidateRow = CInt(firstChildRow + [step])
             If GetRowOutlineLevel(worksheet, candidateRow) > parentOutlineLevel Then
                 lastChildRow = candidateRow
-                [step] *= 2
+                [step] += 1
             Else
                 firstNonChildRow = candidateRow
                 Exit While

@@ -140,6 +140,39 @@ Public Class CostLibraryTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub QuotaWriteBackGoesAfterTheParentsOwnChildrenNotIntoTheNextGroup()
+        AiHost.App()
+        LibraryData.Save("风阀库.xlsx", "风阀", {"项目名称", "规格", "单位", "单价"},
+                         {"70℃常开防火阀", "周长≤2200mm", "个", "120"})
+        Dim sheet = AiHost.NewSheet(
+            New Object() {"名称", "规格", "单位", "单价", "工程量", "损耗"},
+            New Object() {"防火阀", Nothing, "个", Nothing, 2, 0.05},
+            New Object() {"子1"}, New Object() {"子2"}, New Object() {"子3"},
+            New Object() {"风管", Nothing, "m2", Nothing, 10, 0.05},
+            New Object() {"子4"}, New Object() {"子5"}, New Object() {"子6"},
+            New Object() {"子7"}, New Object() {"子8"}, New Object() {"子9"})
+        ' 防火阀 (row 2) has its children on rows 3-5; the next parent 风管 (row 6) has its own on rows 7-12.
+        CType(sheet.Rows("3:5"), Excel.Range).OutlineLevel = 2
+        CType(sheet.Rows("7:12"), Excel.Range).OutlineLevel = 2
+
+        Using closer As New ModalAnswerer(), form As New Form() With {.Width = 1100, .Height = 640}
+            Dim panel = NewPanel(form)
+            panel.ReloadData()
+            Assert.True(AiHost.WaitFor(Function() Not AiHost.Field(Of Boolean)(panel, "_toolbarBusy") AndAlso CurrentItems(panel).Count = 1))
+            Dim grid = AiHost.Field(Of DataGridView)(panel, "dataGrid")
+            CType(sheet.Range("A2"), Excel.Range).Select()
+            ' As 写回设置 does before it opens: the Excel headers are read first.
+            AiHost.Call(panel, "EnsureExcelColumnOptions", True)
+            Configure(panel, "风阀库.xlsx", 2, "工程量", "损耗", New Dictionary(Of String, String) From {{"项目名称", "名称"}})
+            DoubleClickRow(panel, grid, 0)
+            Assert.Equal("70℃常开防火阀", AiHost.Text(sheet, 6, 1))
+            Assert.Equal("风管", AiHost.Text(sheet, 7, 1))
+            Assert.Empty(closer.Messages)
+            Unhook(panel)
+        End Using
+    End Sub
+
     ''' <summary>Fills the 写回设置 dialog (mode 0/1/2, quantity/loss columns, field → Excel header) and confirms it.</summary>
     Private Shared Sub Configure(panel As CostLibraryWinFormsControl, fileKey As String, modeIndex As Integer,
                                  qtyHeader As String, lossHeader As String, mapping As Dictionary(Of String, String))

@@ -1,3 +1,4 @@
+Imports System.Data
 Imports System.Data.OleDb
 Imports System.IO
 Imports System.IO.Compression
@@ -251,11 +252,26 @@ Partial Public Class CostLibraryWinFormsControl
         Dim extProp As String = If(Path.GetExtension(filePath).ToLowerInvariant() = ".xls", "Excel 8.0;HDR=NO;IMEX=1", "Excel 12.0 Xml;HDR=NO;IMEX=1")
         Dim connStr As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & filePath & ";Extended Properties='" & extProp & "';"
         Try
+            ' The schema table is sorted by name, so the workbook's own sheet order decides
+            ' which worksheet is first.
+            Dim firstSheet As String = GetFirstWorksheetName(filePath)
             Using conn As New OleDbConnection(connStr)
                 conn.Open()
                 Dim dtSchema = conn.GetOleDbSchemaTable(OleDbSchemaGuid.Tables, Nothing)
                 If dtSchema Is Nothing OrElse dtSchema.Rows.Count = 0 Then Return New List(Of List(Of String))
-                Dim sheetName As String = dtSchema.Rows(0)("TABLE_NAME").ToString()
+                Dim sheetName As String = Nothing
+                For Each schemaRow As DataRow In dtSchema.Rows
+                    Dim tableName As String = schemaRow("TABLE_NAME").ToString()
+                    Dim bareName As String = tableName.Trim("'"c).Replace("''", "'")
+                    ' Worksheet tables end in "$"; named ranges do not.
+                    If Not bareName.EndsWith("$", StringComparison.Ordinal) Then Continue For
+                    If sheetName Is Nothing Then sheetName = tableName
+                    If firstSheet IsNot Nothing AndAlso String.Equals(bareName, firstSheet & "$", StringComparison.OrdinalIgnoreCase) Then
+                        sheetName = tableName
+                        Exit For
+                    End If
+                Next
+                If sheetName Is Nothing Then sheetName = dtSchema.Rows(0)("TABLE_NAME").ToString()
                 Using cmd As New OleDbCommand("SELECT * FROM [" & sheetName & "]", conn)
                     Using reader As OleDbDataReader = cmd.ExecuteReader()
                         Dim table As New List(Of List(Of String))
@@ -276,6 +292,22 @@ Partial Public Class CostLibraryWinFormsControl
             ' Every failure, not only a missing driver, is rewrapped with the driver hint, and the
             ' original message is appended.
             Throw New Exception("读取 .xls 失败：可能未安装 Microsoft Access Database Engine(ACE) 驱动。建议安装后重试，或将文件另存为 .xlsx。" & vbCrLf & ex.Message)
+        End Try
+    End Function
+
+    Private Function GetFirstWorksheetName(filePath As String) As String
+        If _excelApp Is Nothing Then Return Nothing
+        Dim wb As Excel.Workbook = Nothing
+        Try
+            wb = _excelApp.Workbooks.Open(filePath, UpdateLinks:=0, ReadOnly:=True, AddToMru:=False)
+            Return DirectCast(wb.Worksheets(1), Excel.Worksheet).Name
+        Catch
+            Return Nothing
+        Finally
+            Try
+                If wb IsNot Nothing Then wb.Close(False)
+            Catch
+            End Try
         End Try
     End Function
 

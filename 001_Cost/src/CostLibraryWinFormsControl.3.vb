@@ -123,7 +123,7 @@ Partial Public Class CostLibraryWinFormsControl
 
         ' Tab-joined key of the trimmed headers, used to recognise header rows repeated later in
         ' the table.
-        Dim headerKey As String = String.Join(vbTab, fileNode.Headers)
+        Dim headerKey As String = String.Join(vbTab, headerRow.Take(lastHeaderColIndex + 1).Select(Function(h) (If(h, "")).Trim()))
 
         ' 4) 构建树：以星号个数为层级，其余行作为最近节点的条目
         Dim stack As New Stack(Of CostNode)

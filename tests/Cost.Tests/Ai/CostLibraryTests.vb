@@ -96,6 +96,26 @@ Public Class CostLibraryTests
     End Sub
 
     <Fact>
+    Public Sub ImportSkipsARepeatedHeaderRowWithABlankHeaderCell()
+        AiHost.App()
+        LibraryData.SaveEmpty()
+        Dim libraryFile = AiHost.SaveWorkbook("风管库.xlsx",
+            New Object() {"清单编码", "项目名称", Nothing, "单位", "单价"},
+            New Object() {"* 风管"},
+            New Object() {"A01", "镀锌钢板风管", "δ=0.75", "m2", "65"},
+            New Object() {"清单编码", "项目名称", Nothing, "单位", "单价"},
+            New Object() {"A02", "不锈钢风管", "δ=1.0", "m2", "120"})
+
+        Using closer As New ModalAnswerer(), form As New Form() With {.Width = 1100, .Height = 640}
+            Dim panel = NewPanel(form)
+            Assert.Contains("已导入 1 个文件", panel.ImportFiles({libraryFile}))
+            ' The header row repeated on the page break is not an item.
+            Assert.Equal({"A01", "A02"}, CurrentItems(panel).Select(Function(i) i("清单编码")).ToArray())
+            Unhook(panel)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DoubleClickWritesBackInMultiColumnAndQuotaModes()
         AiHost.App()
         LibraryData.Save("风阀库.xlsx", "风阀", {"项目名称", "规格", "单位", "单价"},

@@ -54,6 +54,15 @@ Public Class KnowledgeAiTests
     End Sub
 
     <Fact>
+    Public Sub QueryRewriteReadsUnicodeEscapedKeywords()
+        ' A chat reply that writes non-ASCII text as \u escapes.
+        Dim reply = "{""choices"":[{""message"":{""role"":""assistant"",""content"":""{\""keywords\"":[\""\u9632\u706b\u9600\""],\""synonyms\"":[]}""}}]}"
+        Dim rewrite As New Global.Cost.DordeLix.Rag.QueryRewriteResult()
+        Assert.True(CBool(AiHost.CallShared(GetType(Global.Cost.DordeLix.Rag.LlmQueryRewriteService).FullName, "ParseLlmResponse", reply, rewrite)))
+        Assert.Equal({"防火阀"}, rewrite.Keywords)
+    End Sub
+
+    <Fact>
     Public Sub SettingsDialogSavesKeyAndOptionsAndVectorizesLibrary()
         AiHost.App()
         AiHost.StartAiServer()

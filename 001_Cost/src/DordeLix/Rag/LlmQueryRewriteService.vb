@@ -195,6 +195,14 @@ Public NotInheritable Class LlmQueryRewriteService
                         sb.Append(vbCr)
                     Case "t"c
                         sb.Append(vbTab)
+                    Case "u"c
+                        Dim code As Integer
+                        If i + 4 < json.Length AndAlso Integer.TryParse(json.Substring(i + 1, 4), System.Globalization.NumberStyles.AllowHexSpecifier, System.Globalization.CultureInfo.InvariantCulture, code) Then
+                            sb.Append(ChrW(code))
+                            i += 4
+                        Else
+                            sb.Append(json(i))
+                        End If
                     Case Else
                         sb.Append(json(i))
                 End Select

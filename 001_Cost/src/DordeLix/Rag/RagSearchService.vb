@@ -127,6 +127,9 @@ Namespace DordeLix.Rag
                 End Try
             End If
 
+            If finalCandidates.Count > finalTopK Then
+                finalCandidates = finalCandidates.GetRange(0, finalTopK)
+            End If
             result.Candidates = finalCandidates
             Return result
         End Function

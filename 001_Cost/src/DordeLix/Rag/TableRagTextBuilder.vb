@@ -354,7 +354,8 @@ Public NotInheritable Class TableRagTextBuilder
     End Function
 
     ''' <summary>
-    ''' True on an exact or substring match, so "主材综合单价" matches "综合单价".
+    ''' True on an exact match, or a substring match for candidates longer than one character, so
+    ''' "主材综合单价" matches "综合单价".
     ''' </summary>
     Private Shared Function MatchesAny(normalizedKey As String, candidates As IEnumerable(Of String)) As Boolean
         If String.IsNullOrWhiteSpace(normalizedKey) OrElse candidates Is Nothing Then Return False
@@ -362,7 +363,7 @@ Public NotInheritable Class TableRagTextBuilder
             Dim normalizedCandidate As String = NormalizeFieldKey(candidate)
             If normalizedCandidate.Length = 0 Then Continue For
             If String.Equals(normalizedKey, normalizedCandidate, StringComparison.OrdinalIgnoreCase) Then Return True
-            If normalizedKey.IndexOf(normalizedCandidate, StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
+            If normalizedCandidate.Length > 1 AndAlso normalizedKey.IndexOf(normalizedCandidate, StringComparison.OrdinalIgnoreCase) >= 0 Then Return True
         Next
         Return False
     End Function

@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Text.RegularExpressions
 Imports Microsoft.Office.Interop.Excel
 
 Public Class ExternalLinkRule
@@ -29,10 +30,9 @@ Public Class ExternalLinkRule
             For c = 1 To cCount
                 Dim f = If(fA1(r, c), "").ToString()
                 If String.IsNullOrWhiteSpace(f) Then Continue For
-                ' An external reference is recognised by a '[' followed later by ']', as in
-                ' [Book.xlsx]Sheet1!A1. The full formula goes into Detail.
-                If f.StartsWith("=") AndAlso f.IndexOf("[", StringComparison.Ordinal) >= 0 _
-                   AndAlso f.IndexOf("]", StringComparison.Ordinal) > f.IndexOf("[", StringComparison.Ordinal) Then
+                ' An external reference is recognised by a ']' closing a workbook name and followed by
+                ' a sheet name and '!', as in [Book.xlsx]Sheet1!A1. The full formula goes into Detail.
+                If f.StartsWith("=") AndAlso Regex.IsMatch(f, "\](?:[\w.]*|(?:[^']|'')*')!") Then
                     context.AddIssue(DefaultSeverity, Name, context.GetCellFromArray(r, c),
                                      "公式包含外部工作簿引用，可能导致口径/路径问题",
                                      f,
@@ -61,6 +61,7 @@ Public Class ExternalLinkRule
             rng.ClearContents()
             ' Value2 carries dates as serial numbers. Formats survive ClearContents, so the frozen
             ' value displays as before.
+            If TypeOf v Is Integer Then v = New System.Runtime.InteropServices.ErrorWrapper(CInt(v))
             If v IsNot Nothing Then rng.Value2 = v
             Try
                 ' Yellow marks frozen links, distinct from the pink used for cleared #REF cells. A

@@ -178,6 +178,47 @@ Namespace SelrerenTests
         End Sub
 
         <Fact>
+        Public Sub SumRule_StopsAtTheHeaderRightAboveTheDetailRows()
+            Dim ws = BuildCostSheet()
+            Try
+                ws.Range("I4").Value2 = "数量"
+                ws.Range("I9").Formula = "=SUM(I5:I8)"
+                Assert.Empty(Scan(ws, New Global.Cost.SumRangeRule()))
+            Finally
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub ExternalLinkRule_FlagsALinkToAnotherBook_ButNotBracketsInText()
+            Dim ws = BuildCostSheet()
+            Try
+                ws.Range("R5").Formula = "=B5&""[含税]"""
+                ws.Range("R6").Formula = "='D:\价格\[价格库.xlsx]主材'!$B$2*I6"
+                Assert.Equal({"R6"}, Scan(ws, New Global.Cost.ExternalLinkRule()).Select(Function(i) i.Address).ToArray())
+            Finally
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub HardcodedNumberRule_SkipsDigitsOfASheetNameButNotANumberBeforeOne()
+            Dim ws = BuildCostSheet()
+            Try
+                Dim book = CType(ws.Parent, Excel.Workbook)
+                CType(book.Worksheets.Add(After:=ws), Excel.Worksheet).Name = "2024年(调整)"
+                CType(book.Worksheets.Add(After:=ws), Excel.Worksheet).Name = "调整"
+                ws.Range("R5").Formula = "='2024年(调整)'!B3*I5"
+                ws.Range("R6").Formula = "=(I6*1.13)-(调整!B3)"
+                Dim found = Scan(ws, New Global.Cost.HardcodedNumberRule())
+                Assert.Equal({"R6"}, found.Select(Function(i) i.Address).ToArray())
+                Assert.Contains("1.13", found(0).Summary)
+            Finally
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub AutoFix_WidensTheShortSumAndClearsTheBrokenReference()
             Dim ws = BuildCostSheet()
             Try
@@ -192,6 +233,46 @@ Namespace SelrerenTests
                 Assert.Equal(21.0, CDbl(ws.Range("I9").Value2))
                 Assert.False(CBool(ws.Range("P7").HasFormula))
             Finally
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub UnitPriceCheck_AppliesAndRestoresInTheCheckedWorkbookWhenAnotherIsActive()
+            Dim ws = TestHost.NewSheet(New Object() {"名称", "单价"}, New Object() {"钢筋", 10}, New Object() {"钢筋", 12}, New Object() {"水泥", 5})
+            Dim other As Excel.Worksheet = Nothing
+            Dim dlg As Global.Cost.UnitPriceConsistencyCheckWinFormsDialog = Nothing
+            Try
+                ws.Range("A1:B4").Select()
+                Global.Cost.零星工具箱.同材异价.UnitPriceConsistencyCheckModule.Execute()
+                dlg = TestHost.OpenForm(Of Global.Cost.UnitPriceConsistencyCheckWinFormsDialog)()
+                TestHost.Call(dlg, "LoadColumnsFromSelection")
+                TestHost.Field(Of CheckedListBox)(dlg, "clbKeyColumns").SetItemChecked(0, True)
+                TestHost.Call(dlg, "btnDetect_Click", Nothing, EventArgs.Empty)
+                Dim unmarked = CDbl(ws.Range("B4").Interior.Color)
+                Assert.NotEqual(unmarked, CDbl(ws.Range("B2").Interior.Color))
+
+                ' Another workbook, whose sheet has the same name, is now the active one.
+                other = TestHost.NewSheet(New Object() {"名称", "单价"}, New Object() {"其他", 1}, New Object() {"其他", 2})
+                Dim grid = TestHost.Field(Of DataGridView)(dlg, "dataGridView")
+                grid.ClearSelection()
+                grid.Rows(0).Selected = True
+                Using ModalAnswerer.Returning(Function(f) DialogResult.Yes)
+                    TestHost.Call(dlg, "ContextMenu_ApplyToGroup", Nothing, EventArgs.Empty)
+                End Using
+                Assert.Equal(CDbl(ws.Range("B2").Value2), CDbl(ws.Range("B3").Value2))
+                Assert.Equal({1.0, 2.0}, {CDbl(other.Range("B2").Value2), CDbl(other.Range("B3").Value2)})
+
+                ' Checking the other workbook first takes the marks off the first one.
+                other.Range("A1:B3").Select()
+                TestHost.Call(dlg, "LoadColumnsFromSelection")
+                TestHost.Field(Of CheckedListBox)(dlg, "clbKeyColumns").SetItemChecked(0, True)
+                TestHost.Call(dlg, "btnDetect_Click", Nothing, EventArgs.Empty)
+                Assert.Equal(unmarked, CDbl(ws.Range("B2").Interior.Color))
+                Assert.Equal(unmarked, CDbl(ws.Range("B3").Interior.Color))
+            Finally
+                If dlg IsNot Nothing Then dlg.Close()
+                If other IsNot Nothing Then CType(other.Parent, Excel.Workbook).Close(SaveChanges:=False)
                 CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
             End Try
         End Sub

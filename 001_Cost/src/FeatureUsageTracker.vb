@@ -141,8 +141,14 @@ Friend NotInheritable Class FeatureUsageTracker
 
             ' The response is opened only so the request completes, and it is disposed at once
             ' so the connection is freed. Its body is ignored.
-            Using response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
-            End Using
+            Try
+                Using response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
+                End Using
+            Catch ex As WebException
+                If ex.Response IsNot Nothing Then
+                    ex.Response.Close()
+                End If
+            End Try
         Catch
         End Try
     End Sub

@@ -48,7 +48,7 @@ Public Class HardcodedNumberRule
                 body = Regex.Replace(body, """[^""]*""", "")
                 ' Removes cell references, with an optional sheet prefix that may contain Chinese
                 ' characters, e.g. '成本表'!$B$3.
-                body = Regex.Replace(body, "('?[A-Za-z0-9\s\u4e00-\u9fff]+?'?!)?[$]?[A-Z]{1,3}[$]?\d+", "", RegexOptions.IgnoreCase)
+                body = Regex.Replace(body, "('(?:[^']|'')+'!|[A-Za-z0-9_.\u4e00-\u9fff]+!)?[$]?[A-Z]{1,3}[$]?\d+", "", RegexOptions.IgnoreCase)
                 body = Regex.Replace(body, "[$]?[A-Z]{1,3}[$]?\d+:[$]?[A-Z]{1,3}[$]?\d+", "", RegexOptions.IgnoreCase)
 
                 Dim matches = NumberInFormulaPattern.Matches(body)

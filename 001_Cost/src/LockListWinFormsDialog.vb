@@ -21,6 +21,9 @@ Public Class LockListWinFormsDialog
         If _columnsPanel Is Nothing Then Return
         ' Both collections are cleared together so the checkbox list and the panel stay in step.
         _columnsPanel.Controls.Clear()
+        For Each oldChk As System.Windows.Forms.CheckBox In _columnChecks
+            oldChk.Dispose()
+        Next
         _columnChecks.Clear()
 
         Dim ws As Excel.Worksheet = Nothing

@@ -16,6 +16,9 @@ Public Class MaterialLossRateWinFormsDialog
     Private ReadOnly _viewModel As SELREREN.主材损耗率表.MaterialLossRateViewModel
 
     Dim _lastContentWidth As Integer = -1
+    Private ReadOnly _headerFont As New Drawing.Font("Microsoft YaHei UI", 8.5F, FontStyle.Bold)
+    Private ReadOnly _rateFont As New Drawing.Font("Microsoft YaHei UI", 9.0F, FontStyle.Bold)
+    Private ReadOnly _cellFont As New Drawing.Font("Microsoft YaHei UI", 8.75F)
 
     Public Sub New(viewModel As SELREREN.主材损耗率表.MaterialLossRateViewModel)
         _viewModel = viewModel
@@ -161,6 +164,13 @@ Public Class MaterialLossRateWinFormsDialog
         rootLayout.Controls.Add(footerPanel, 0, 3)
 
         AddHandler Me.Resize, AddressOf HandleDialogResize
+        AddHandler Me.Disposed, AddressOf DisposeTableFonts
+    End Sub
+
+    Private Sub DisposeTableFonts(sender As Object, e As EventArgs)
+        _headerFont.Dispose()
+        _rateFont.Dispose()
+        _cellFont.Dispose()
     End Sub
 
     Private Sub HandleDialogResize(sender As Object, e As EventArgs)
@@ -201,7 +211,15 @@ Public Class MaterialLossRateWinFormsDialog
 
     Private Sub BuildSectionedTable(parent As Panel, tableWidth As Integer)
         parent.SuspendLayout()
+        Dim oldControls(parent.Controls.Count - 1) As Control
+        parent.Controls.CopyTo(oldControls, 0)
         parent.Controls.Clear()
+        For Each oldControl As Control In oldControls
+            For Each oldChild As Control In oldControl.Controls
+                _cellToolTip.SetToolTip(oldChild, Nothing)
+            Next
+            oldControl.Dispose()
+        Next
 
         Dim sections As List(Of SELREREN.主材损耗率表.MaterialLossRateSection) =
             If(_viewModel Is Nothing, New List(Of SELREREN.主材损耗率表.MaterialLossRateSection), _viewModel.Sections)
@@ -253,7 +271,7 @@ Public Class MaterialLossRateWinFormsDialog
                     .Text = headerCaptions(i),
                     .Location = New Point(headerX, 32),
                     .Size = New Size(widths(i), HeaderHeight),
-                    .Font = New Drawing.Font("Microsoft YaHei UI", 8.5F, FontStyle.Bold),
+                    .Font = _headerFont,
                     .ForeColor = Color.FromArgb(76, 84, 80),
                     .BackColor = Color.FromArgb(244, 249, 246),
                     .TextAlign = headerAlignments(i),
@@ -302,13 +320,13 @@ Public Class MaterialLossRateWinFormsDialog
                     }
 
                     If colIndex = 2 AndAlso hasRate Then
-                        cellLabel.Font = New Drawing.Font("Microsoft YaHei UI", 9.0F, FontStyle.Bold)
+                        cellLabel.Font = _rateFont
                         cellLabel.ForeColor = RateColor
                     ElseIf colIndex = 0 Then
-                        cellLabel.Font = New Drawing.Font("Microsoft YaHei UI", 8.75F)
+                        cellLabel.Font = _cellFont
                         cellLabel.ForeColor = Color.FromArgb(34, 34, 34)
                     Else
-                        cellLabel.Font = New Drawing.Font("Microsoft YaHei UI", 8.75F)
+                        cellLabel.Font = _cellFont
                         cellLabel.ForeColor = Color.FromArgb(82, 82, 82)
                     End If
                     WinFormsDialogHelper.AttachLabelTextToolTip(cellLabel, _cellToolTip, cellValues(colIndex))

@@ -141,6 +141,9 @@ Partial Public Class NavigationWinFormsPanel
                 ' Set only after the loop finishes, so a COM failure partway through discards
                 ' the partial list.
                 headerOk = True
+            ElseIf _excelApp IsNot Nothing Then
+                ' No open workbook: the empty list is a complete result.
+                headerOk = True
             End If
 
         Catch
@@ -746,6 +749,10 @@ Partial Public Class NavigationWinFormsPanel
            (e.ColumnIndex = 1 AndAlso info IsNot Nothing AndAlso info.IsActive) Then
             drawFont.Dispose()
         End If
+        ' The insert line is drawn again over the painted cells once the last column is done.
+        If e.ColumnIndex = _sheetListView.Columns.Count - 1 Then
+            ListView_DrawItem(sender, New DrawListViewItemEventArgs(e.Graphics, e.Item, e.Item.Bounds, e.ItemIndex, e.ItemState))
+        End If
     End Sub
 
     ' ===== Excel 事件处理器（带 InvokeRequired 保护） =====
@@ -1169,10 +1176,12 @@ Partial Public Class NavigationWinFormsPanel
         renameTextBox.SelectAll()
         renameTextBox.Focus()
 
-        If renameForm.ShowDialog() <> DialogResult.OK Then Return
+        Dim renameResult As DialogResult = renameForm.ShowDialog()
+        Dim newName = renameTextBox.Text.Trim()
+        renameForm.Dispose()
+        If renameResult <> DialogResult.OK Then Return
 
         ' Compared ordinally, so a change of letter case alone is still applied.
-        Dim newName = renameTextBox.Text.Trim()
         If String.IsNullOrEmpty(newName) OrElse newName = selectedInfo.SheetName Then Return
 
         Dim prog As New ExportProgressDialog("重命名")
@@ -1535,7 +1544,9 @@ Partial Public Class NavigationWinFormsPanel
         Dim exportDialogScale As Single = WinFormsDialogHelper.GetAdaptiveFontScale(dlg, New Size(contentWidth, contentY + 44), 0.9F, 1.08F)
         WinFormsDialogHelper.ApplyResponsiveFontScaling(dlg, exportDialogScale, 8.0F, 10.5F)
 
-        If dlg.ShowDialog() <> DialogResult.OK Then Return
+        Dim exportResult As DialogResult = dlg.ShowDialog()
+        dlg.Dispose()
+        If exportResult <> DialogResult.OK Then Return
 
         If radioMerge.Checked Then
             DoExportMerge(selectedSheets, chkFastMode.Checked)
@@ -1663,12 +1674,14 @@ Partial Public Class NavigationWinFormsPanel
         Dim copiedCount = 0
         Dim targetWb As Excel.Workbook = Nothing
         Dim exportSuccess = False
+        Dim calcWas As Excel.XlCalculation = Excel.XlCalculation.xlCalculationAutomatic
+        Try : calcWas = _excelApp.Calculation : Catch : End Try
         Try
             DetachExcelEvents()
             Try : _excelApp.ScreenUpdating = False : Catch : End Try
             Try : _excelApp.DisplayAlerts = False : Catch : End Try
             Try : _excelApp.EnableEvents = False : Catch : End Try
-            ' Calculation stays manual while copying; Finally sets it back to automatic.
+            ' Calculation stays manual while copying; Finally restores the previous setting.
             Try : _excelApp.Calculation = Excel.XlCalculation.xlCalculationManual : Catch : End Try
 
             prog.UpdateStatus("正在准备导出...", 5)
@@ -1692,7 +1705,7 @@ Partial Public Class NavigationWinFormsPanel
         Finally
             ' The progress dialog closes before any message box is shown.
             Try : prog.Close() : Catch : End Try
-            Try : _excelApp.Calculation = Excel.XlCalculation.xlCalculationAutomatic : Catch : End Try
+            Try : _excelApp.Calculation = calcWas : Catch : End Try
             Try : _excelApp.EnableEvents = True : Catch : End Try
             Try : _excelApp.ScreenUpdating = True : Catch : End Try
             Try : _excelApp.DisplayAlerts = True : Catch : End Try
@@ -1771,7 +1784,7 @@ Partial Public Class NavigationWinFormsPanel
             End If
             If sheetsToList.Count = 0 Then
                 For Each info In _allSheets
-                    sheetsToList.Add(info.SheetName)
+                    If Not String.Equals(info.SheetName, "目录", StringComparison.OrdinalIgnoreCase) Then sheetsToList.Add(info.SheetName)
                 Next
             End If
             If sheetsToList.Count = 0 Then
@@ -1941,21 +1954,26 @@ Partial Public Class NavigationWinFormsPanel
                         Dim ws2 = TryCast(wb.Worksheets(sheetsToList(i)), Excel.Worksheet)
                         If ws2 IsNot Nothing Then
                             Dim lastCol As Long = 1
+                            Dim reuseBackCol As Boolean = False
                             Try
                                 ' Searching backwards by columns from A1 wraps round to the
                                 ' rightmost used column. The back link goes one column to its
-                                ' right and never before column B. For example, data up to
+                                ' right, or reuses an existing back link found there, and
+                                ' never before column B. For example, data up to
                                 ' column E puts the link in F1, and an empty sheet gets it in
                                 ' B1.
                                 Dim foundCell = ws2.Cells.Find("*",
                                     SearchOrder:=Excel.XlSearchOrder.xlByColumns,
                                     SearchDirection:=Excel.XlSearchDirection.xlPrevious,
                                     After:=ws2.Cells(1, 1))
-                                If foundCell IsNot Nothing Then lastCol = foundCell.Column
+                                If foundCell IsNot Nothing Then
+                                    lastCol = foundCell.Column
+                                    reuseBackCol = (foundCell.Row = 1 AndAlso String.Equals(CStr(foundCell.Value2), "返回目录", StringComparison.Ordinal))
+                                End If
                             Catch
                             End Try
                             ' lastCol stays 1 when Find returns Nothing or throws.
-                            Dim backColIdx As Integer = Math.Max(CInt(lastCol) + 1, 2)
+                            Dim backColIdx As Integer = If(reuseBackCol, CInt(lastCol), Math.Max(CInt(lastCol) + 1, 2))
                             Dim backCell As Excel.Range = ws2.Cells(1, backColIdx)
                             backCell.Value2 = "返回目录"
                             Try

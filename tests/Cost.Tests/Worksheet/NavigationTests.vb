@@ -112,6 +112,41 @@ Public Class NavigationTests
         Next
     End Sub
     <Fact>
+    Public Sub Navigation_ContentsBuiltTwice_ListsNoContentsSheetAndKeepsOneBackLink()
+        WorksheetHost.App()
+        Dim book = WorksheetHost.NewBook("一区", New Object() {1})
+        WorksheetHost.AddSheet(book, "二区", New Object() {2})
+        Dim panel = OpenPanel()
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 2)
+        SelectOnly(panel)
+        Using answers As New ModalAnswerer()
+            WorksheetHost.Call(panel, "GenerateTableOfContents")
+        End Using
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Contains("目录"))
+        SelectOnly(panel)
+        Using answers As New ModalAnswerer()
+            WorksheetHost.Call(panel, "GenerateTableOfContents")
+        End Using
+
+        ' The rebuilt contents list the two sheets only, and each sheet keeps its one back link in B1.
+        Dim toc = WorksheetHost.Sheet(book, "目录")
+        Assert.Equal({"一区", "二区", ""}, {WorksheetHost.Text(toc, 6, 3), WorksheetHost.Text(toc, 7, 3), WorksheetHost.Text(toc, 8, 3)})
+        Dim first = WorksheetHost.Sheet(book, "一区")
+        Assert.Equal({"1", "返回目录", ""}, {WorksheetHost.Text(first, 1, 1), WorksheetHost.Text(first, 1, 2), WorksheetHost.Text(first, 1, 3)})
+    End Sub
+    <Fact>
+    Public Sub Navigation_ClosingTheLastWorkbook_EmptiesTheList()
+        WorksheetHost.App()
+        WorksheetHost.CloseAll()
+        Dim book = WorksheetHost.NewBook("一区", New Object() {1})
+        WorksheetHost.AddSheet(book, "二区", New Object() {2})
+        Dim panel = OpenPanel()
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 2)
+        book.Close(False)
+        WorksheetHost.WaitFor(Function() ListedNames(panel).Count = 0, 3000)
+        Assert.Empty(ListedNames(panel))
+    End Sub
+    <Fact>
     Public Sub BatchRename_NamesEachSelectedSheetFromItsProjectNameCell()
         WorksheetHost.App()
         Dim book = WorksheetHost.NewBook("Sheet1", New Object() {"分部分项工程量清单"}, New Object() {Nothing, "工程名称：滨江花园\1#楼给排水"})

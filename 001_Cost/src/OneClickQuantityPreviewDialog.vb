@@ -315,6 +315,9 @@ Friend Class OneClickQuantityPreviewDialog
         Dim row As OneClickQuantityMergedRow = TryCast(_grid.CurrentRow.Tag, OneClickQuantityMergedRow)
         If row Is Nothing Then Return
         Try
+            ' Rebuilds _rows from grid order first, so LoadRows keeps the displayed order and the
+            ' captured index still points at the same row.
+            CommitRows()
             BillTemplateApplyService.ApplyTemplateToRow(row, e.Item)
             BillTemplateApplyService.EnsureUniqueProjectCodes(_rows)
             LoadRows()

@@ -608,6 +608,7 @@ Public Class ParameterExtractWinFormsDialog
     End Sub
 
     Private Sub BtnClearMemory_Click(_sender As Object, _e As EventArgs)
+        If _isBusy Then Return
         _suppressRowRecalc = True
         Try
             txtRule.Text = "2*1*1"
@@ -1341,7 +1342,11 @@ Public Class ParameterExtractWinFormsDialog
         Try
             ' Only visible cells are read, so rows hidden by a filter are not extracted.
             ' SpecialCells throws when nothing matches, and then the unfiltered range is used.
-            visibleCells = rng.SpecialCells(Excel.XlCellType.xlCellTypeVisible)
+            ' On a single cell SpecialCells would search the whole used range, so it is only
+            ' applied to multi-cell ranges.
+            If CLng(rng.CountLarge) > 1 Then
+                visibleCells = rng.SpecialCells(Excel.XlCellType.xlCellTypeVisible)
+            End If
         Catch
             visibleCells = Nothing
         End Try

@@ -30,6 +30,7 @@ Public Class PipeFittingTableWinFormsDialog
     Private _innerPanel As Panel
     Private _footerLabel As Label
     Private _cellToolTip As ToolTip
+    Private ReadOnly _tableFonts As New List(Of Font)()
     ''' <summary>
     ''' Starts at -1 so the first layout always counts as a width change. After that it lets
     ''' PerformSectionLayout skip rebuilding when only the height changed.
@@ -217,7 +218,9 @@ Public Class PipeFittingTableWinFormsDialog
 
     Private Sub BuildSectionedTable(parent As Panel, tableWidth As Integer)
         parent.SuspendLayout()
+        Dim oldControls As Control() = parent.Controls.Cast(Of Control)().ToArray()
         parent.Controls.Clear()
+        ReleaseTableControls(oldControls)
 
         Dim sections As List(Of SELREREN.管件表.PipeFittingTableSection) =
             If(_viewModel Is Nothing, New List(Of SELREREN.管件表.PipeFittingTableSection)(), _viewModel.Sections)
@@ -271,6 +274,7 @@ Public Class PipeFittingTableWinFormsDialog
                     .Padding = New Padding(8, 0, 8, 0),
                     .AutoEllipsis = True
                 }
+                _tableFonts.Add(headerLabel.Font)
                 sectionPanel.Controls.Add(headerLabel)
                 WinFormsDialogHelper.AttachWheelScrollProxy(headerLabel, _scrollPanel)
                 headerX += columnWidths(i) + ColumnGap
@@ -328,6 +332,7 @@ Public Class PipeFittingTableWinFormsDialog
                         cellLabel.Font = New Font("Microsoft YaHei UI", 8.75F)
                         cellLabel.ForeColor = Color.FromArgb(82, 82, 82)
                     End If
+                    _tableFonts.Add(cellLabel.Font)
                     WinFormsDialogHelper.AttachLabelTextToolTip(cellLabel, _cellToolTip, cellValue)
 
                     If rowHasFormula Then
@@ -371,6 +376,24 @@ Public Class PipeFittingTableWinFormsDialog
         ' PerformSectionLayout reads it.
         parent.Height = yPos + 4
         parent.ResumeLayout(True)
+    End Sub
+
+    Private Sub ReleaseTableControls(oldControls As Control())
+        For Each oldControl As Control In oldControls
+            ReleaseToolTips(oldControl)
+            oldControl.Dispose()
+        Next
+        For Each oldFont As Font In _tableFonts
+            oldFont.Dispose()
+        Next
+        _tableFonts.Clear()
+    End Sub
+
+    Private Sub ReleaseToolTips(ctrl As Control)
+        If _cellToolTip IsNot Nothing Then _cellToolTip.SetToolTip(ctrl, Nothing)
+        For Each child As Control In ctrl.Controls
+            ReleaseToolTips(child)
+        Next
     End Sub
 
     ''' <summary>

@@ -8,6 +8,7 @@ Friend Class RandomQuoteTotalsDialog
     Private _quoteNames As List(Of String)
     Private ReadOnly _grid As DataGridView
     Private ReadOnly _appliedFactors As Dictionary(Of String, Decimal)
+    Private _adjustedRowFont As Font
 
     Public ReadOnly Property Factors As Dictionary(Of String, Decimal)
 
@@ -18,6 +19,12 @@ Friend Class RandomQuoteTotalsDialog
         _quoteNames = ResolveQuoteNames(_rows)
         _appliedFactors = New Dictionary(Of String, Decimal)(StringComparer.OrdinalIgnoreCase)
         _Factors = New Dictionary(Of String, Decimal)(StringComparer.OrdinalIgnoreCase)
+        AddHandler Disposed, Sub()
+                                 If _adjustedRowFont IsNot Nothing Then
+                                     _adjustedRowFont.Dispose()
+                                     _adjustedRowFont = Nothing
+                                 End If
+                             End Sub
 
         WinFormsDialogHelper.ApplyFeatureDialogBaseStyle(Me, "总造价", New Size(860, 500), New Size(680, 380), Nothing, True, True)
         ' Set after the base style call so that this border style is the one that takes effect.
@@ -151,7 +158,8 @@ Friend Class RandomQuoteTotalsDialog
         Dim rowIndex = _grid.Rows.Add(values.ToArray())
         Dim row = _grid.Rows(rowIndex)
         row.DefaultCellStyle.BackColor = Color.FromArgb(240, 247, 243)
-        row.DefaultCellStyle.Font = New Font(_grid.Font, FontStyle.Bold)
+        If _adjustedRowFont Is Nothing Then _adjustedRowFont = New Font(_grid.Font, FontStyle.Bold)
+        row.DefaultCellStyle.Font = _adjustedRowFont
         For Each cell As DataGridViewCell In row.Cells
             cell.ReadOnly = True
         Next
@@ -282,7 +290,7 @@ Friend Class RandomQuoteTotalsDialog
             factor = 1D
             Return True
         End If
-        Return Decimal.TryParse(text, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.CurrentCulture, factor) OrElse
+        Return Decimal.TryParse(text, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, factor) OrElse
                Decimal.TryParse(text, System.Globalization.NumberStyles.Any, System.Globalization.CultureInfo.InvariantCulture, factor)
     End Function
 

@@ -64,6 +64,26 @@ Namespace SelrerenTests
         End Sub
 
         <Fact>
+        Public Sub DoubleClickRule_OnAMergedCell_WrapsItOnce()
+            Dim ws = TestHost.NewSheet()
+            Dim dialog = OpenDialog()
+            Try
+                Dim key = PipeFittingTableCatalog.BuildFormulaKey("暖通专业", "无缝钢管", 0)
+                ws.Range("B2").Value2 = 10
+                ws.Range("B2:C2").Merge()
+                ws.Range("B2:C2").Select()
+                TestHost.Call(dialog, "Cell_DoubleClick", RuleLabel(dialog, key), EventArgs.Empty)
+
+                Assert.Equal("=ROUND((10)*1.25,2)", CStr(ws.Range("B2").Formula))
+                Assert.Equal(12.5, CDbl(ws.Range("B2").Value2))
+            Finally
+                dialog.Close()
+                dialog.Dispose()
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub DoubleClickRule_OnTextOnlySelection_SaysSoAndWritesNothing()
             Dim ws = TestHost.NewSheet()
             Dim dialog = OpenDialog()

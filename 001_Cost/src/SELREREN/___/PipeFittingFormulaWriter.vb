@@ -76,8 +76,8 @@ Public NotInheritable Class PipeFittingFormulaWriter
                 isMerged = False
             End Try
 
-            ' A merged cell is redirected to the top-left cell of its merge area, so the read and
-            ' the write both use that cell.
+            ' Only the top-left cell of a merge area is read and written; the other cells of the
+            ' area are skipped so the merge is changed once.
             If isMerged Then
                 Dim mergeArea As Microsoft.Office.Interop.Excel.Range = Nothing
                 Try
@@ -95,6 +95,7 @@ Public NotInheritable Class PipeFittingFormulaWriter
                     End Try
 
                     If anchorCell IsNot Nothing Then
+                        If anchorCell.Row <> cell.Row OrElse anchorCell.Column <> cell.Column Then Return False
                         targetCell = anchorCell
                     End If
                 End If

@@ -199,7 +199,7 @@ Public NotInheritable Class PipeFittingTableCatalog
 
         ' The invariant culture is tried first. The current culture is only used when the
         ' invariant parse fails.
-        Return Double.TryParse(text, NumberStyles.Any, CultureInfo.InvariantCulture, multiplier) OrElse
+        Return Double.TryParse(text, NumberStyles.Float, CultureInfo.InvariantCulture, multiplier) OrElse
                Double.TryParse(text, NumberStyles.Any, CultureInfo.CurrentCulture, multiplier)
     End Function
 
@@ -231,23 +231,27 @@ Public NotInheritable Class PipeFittingTableCatalog
     ''' treated the same as a failed read.
     ''' </summary>
     Private Shared Function LoadImportedSections() As List(Of PipeFittingTableSection)
+        Dim sqliteReadFailed As Boolean = False
         Try
             Dim sqliteSections = LoadImportedSectionsFromSqlite()
             If sqliteSections IsNot Nothing AndAlso sqliteSections.Count > 0 Then
                 Return sqliteSections
             End If
         Catch
+            sqliteReadFailed = True
         End Try
 
         Dim importedSections = LoadImportedSectionsFromLegacyXml()
         If importedSections Is Nothing OrElse importedSections.Count = 0 Then Return Nothing
 
-        ' Successfully read XML data is copied into SQLite so later loads use the database. If the
-        ' copy fails, the XML is simply read again next time.
-        Try
-            SaveImportedSectionsToSqlite(importedSections)
-        Catch
-        End Try
+        ' Successfully read XML data is copied into SQLite so later loads use the database, but only
+        ' when the database read itself succeeded. If the copy fails, the XML is simply read again next time.
+        If Not sqliteReadFailed Then
+            Try
+                SaveImportedSectionsToSqlite(importedSections)
+            Catch
+            End Try
+        End If
 
         Return importedSections
     End Function

@@ -66,5 +66,21 @@ Namespace SelrerenTests
                 book.Close(SaveChanges:=False)
             End Try
         End Sub
+
+        <Fact>
+        Public Sub Execute_AgainOverTheSameSheet_KeepsTheFilterButtonsOn()
+            Dim ws = TestHost.NewSheet()
+            Dim book = CType(ws.Parent, Excel.Workbook)
+            Try
+                For run = 1 To 2
+                    Using Answers("通风", DialogResult.No)
+                        CostTemplateModule.Execute()
+                    End Using
+                    Assert.True(CBool(ws.AutoFilterMode), "run " & run)
+                Next
+            Finally
+                book.Close(SaveChanges:=False)
+            End Try
+        End Sub
     End Class
 End Namespace

@@ -81,7 +81,7 @@ Namespace SELREREN.成本模板
                     End If
 
                     ' 使用进度对话框
-                    Dim progressForm As New CostTemplateProgressDialog()
+                    Using progressForm As New CostTemplateProgressDialog()
                     progressForm.Show()
                     progressForm.UpdateStatus("正在生成模板...", 5)
                     AddInExecutionGuard.Pulse()
@@ -90,6 +90,7 @@ Namespace SELREREN.成本模板
                     AddInExecutionGuard.Pulse()
                     System.Threading.Thread.Sleep(300) ' 短暂显示完成状态
                     progressForm.Close()
+                    End Using
                     Try
                         DirectCast(targetSheet, _Worksheet).Activate()
                         ' A6 is the second data row.
@@ -262,7 +263,7 @@ Namespace SELREREN.成本模板
                 Try
                     ' A failure here is ignored, so the template is still produced without a
                     ' filter.
-                    ws.Range("A3:S104").AutoFilter(Field:=1, Criteria1:="")
+                    ws.Range("A3:S104").AutoFilter(Field:=1)
                 Catch
                     ' 静默处理
                 End Try

@@ -83,6 +83,37 @@ Namespace SelrerenTests
         End Sub
 
         <Fact>
+        Public Sub ExtractFromOneCell_AndWriteBackAFormulaWithDerivedNames_GivesAWorkingSheetFormula()
+            TestHost.App()
+            Dim custom = ParameterFormulaStore.LoadCustomDefinitions().Where(Function(f) f.Name <> "风管周长价").ToList()
+            custom.Add(New ParameterFormulaDefinition With {.Category = "主材", .Name = "风管周长价", .Kind = "直接公式", .ResultFormula = "ROUND(周长*P3/7)"})
+            ParameterFormulaStore.SaveCustomDefinitions(custom)
+            Dim ws = TestHost.NewSheet()
+            Dim dialog = OpenDialog()
+            Try
+                ws.Range("A2").Value2 = "矩形风管 500*300*2"
+                ws.Range("A5").Value2 = "矩形风管 400*200*1"
+                ws.Range("A2").Select()
+                TestHost.Field(Of TextBox)(dialog, "txtRule").Text = "2*1*1"
+                TestHost.Click(dialog, "BtnExtract_Click")
+                Assert.Equal({"A2"}, Rows(dialog).Select(Function(r) r.Address).ToArray())
+
+                TestHost.Field(Of ComboBox)(dialog, "cmbFormula").SelectedIndex = 0
+                TestHost.Field(Of ComboBox)(dialog, "cmbMaterialFormulaName").SelectedItem = "风管周长价"
+                Assert.Equal(457.0, Rows(dialog)(0).ResultValue.Value, 6)
+
+                ws.Range("B2").Select()
+                TestHost.Click(dialog, "BtnPriceWriteback_Click")
+                Assert.True(CBool(ws.Range("B2").HasFormula))
+                Assert.Equal(457.0, CDbl(ws.Range("B2").Value2), 6)
+            Finally
+                dialog.Close()
+                dialog.Dispose()
+                CType(ws.Parent, Excel.Workbook).Close(SaveChanges:=False)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub FormulaLibrary_SaveOfADirectFormulaWithoutResult_IsRefusedAndStaysOpen()
             Using library As New Global.Cost.ParameterFormulaManagerDialog()
                 Dim formulas = TestHost.Field(Of BindingList(Of ParameterFormulaDefinition))(library, "_formulas")

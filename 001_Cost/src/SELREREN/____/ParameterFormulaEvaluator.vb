@@ -253,8 +253,8 @@ Namespace SELREREN.参数提取
         End Function
 
         ''' <summary>
-        ''' Substitutes numbers for every alias of the entered inputs, so the written formula holds
-        ''' constants only.
+        ''' Substitutes numbers for every alias of the entered inputs and for the values derived
+        ''' from them, so the written formula holds constants only.
         ''' </summary>
         Private Shared Function BuildExcelFormulaExpression(expression As String, variables As Dictionary(Of String, Double)) As String
             Dim result = NormalizeExpressionText(expression)
@@ -281,7 +281,46 @@ Namespace SELREREN.参数提取
                         result = ReplaceIdentifier(result, "加工费", valueText)
                         result = ReplaceIdentifier(result, "ProcessFee", valueText)
                         result = ReplaceIdentifier(result, "Fee", valueText)
+                    ' The area name is a substring of the longer derived names, so it is
+                    ' replaced after the loop.
+                    Case "周长", "投影面积", "展开面积"
+                        result = ReplaceIdentifier(result, item.Key, valueText)
                 End Select
+            Next
+            If variables.ContainsKey("面积") Then
+                result = ReplaceIdentifier(result, "面积", FormatNumber(variables("面积")))
+            End If
+            Return AddRoundDigits(result)
+        End Function
+
+        ''' <summary>
+        ''' Gives every one-argument ROUND call an explicit 0 digits argument, which the sheet needs.
+        ''' </summary>
+        Private Shared Function AddRoundDigits(text As String) As String
+            Dim positions As New List(Of Integer)()
+            For Each m As Match In Regex.Matches(text, "(?<![A-Za-z0-9_])ROUND\s*\(", RegexOptions.IgnoreCase)
+                Dim depth = 0
+                Dim hasComma = False
+                For j = m.Index + m.Length To text.Length - 1
+                    Dim ch = text(j)
+                    If ch = "("c Then
+                        depth += 1
+                    ElseIf ch = ","c AndAlso depth = 0 Then
+                        hasComma = True
+                    ElseIf ch = ")"c Then
+                        If depth = 0 Then
+                            If Not hasComma Then positions.Add(j)
+                            Exit For
+                        End If
+                        depth -= 1
+                    End If
+                Next
+            Next
+            positions.Sort()
+            positions.Reverse()
+            Dim result = text
+            For Each p In positions
+                result = result.Insert(p, ",0")
             Next
             Return result
         End Function
@@ -306,7 +345,7 @@ Namespace SELREREN.参数提取
 
         ''' <summary>
         ''' Recursive descent parser. Precedence runs + - below * / below ^ below unary sign. ^
-        ''' groups to the right (2^3^2 = 512), and the sign binds tighter than ^ (-2^2 = 4).
+        ''' groups to the left (2^3^2 = 64), and the sign binds tighter than ^ (-2^2 = 4).
         ''' </summary>
         Private Class ArithmeticExpressionParser
             Private ReadOnly _text As String
@@ -366,10 +405,11 @@ Namespace SELREREN.参数提取
 
             Private Function ParsePower() As Double
                 Dim result = ParseUnary()
-                SkipWhiteSpace()
-                If MatchChar("^"c) Then
-                    result = Math.Pow(result, ParsePower())
-                End If
+                Do
+                    SkipWhiteSpace()
+                    If Not MatchChar("^"c) Then Exit Do
+                    result = Math.Pow(result, ParseUnary())
+                Loop
                 Return result
             End Function
 

@@ -114,6 +114,31 @@ Namespace SelrerenTests
         End Sub
 
         <Fact>
+        Public Sub FormulaLibrary_WithAnUnreadableFile_SaysSoAndKeepsTheFile()
+            TestHost.App()
+            Dim configFile = TestHost.GetShared(Of String)("SELREREN.参数提取.ParameterFormulaStore", "ConfigFilePath")
+            Dim saved As String = If(File.Exists(configFile), File.ReadAllText(configFile), Nothing)
+            Directory.CreateDirectory(Path.GetDirectoryName(configFile))
+            File.WriteAllText(configFile, "<FormulaLibrary><Formula")
+            Dim dialog As Form = Nothing
+            Try
+                dialog = OpenDialog()
+                Using answers As New ModalAnswerer()
+                    TestHost.Click(dialog, "BtnFormulaLibrary_Click")
+                    Assert.Equal(1, answers.Messages.Count)
+                    Assert.StartsWith("打开公式库失败：读取自定义公式配置失败：", answers.Messages(0))
+                End Using
+                Assert.Equal("<FormulaLibrary><Formula", File.ReadAllText(configFile))
+            Finally
+                If dialog IsNot Nothing Then
+                    dialog.Close()
+                    dialog.Dispose()
+                End If
+                If saved Is Nothing Then File.Delete(configFile) Else File.WriteAllText(configFile, saved)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub FormulaLibrary_SaveOfADirectFormulaWithoutResult_IsRefusedAndStaysOpen()
             Using library As New Global.Cost.ParameterFormulaManagerDialog()
                 Dim formulas = TestHost.Field(Of BindingList(Of ParameterFormulaDefinition))(library, "_formulas")

@@ -31,7 +31,16 @@ Public NotInheritable Class ParameterFormulaStore
             End If
         Next
 
-        For Each item In LoadCustomDefinitions()
+        Dim customDefinitions As List(Of ParameterFormulaDefinition)
+        Try
+            customDefinitions = LoadCustomDefinitions()
+        Catch
+            ' An unreadable library leaves the built-in formulas in effect; the library dialog
+            ' reports the error and keeps the file.
+            customDefinitions = New List(Of ParameterFormulaDefinition)()
+        End Try
+
+        For Each item In customDefinitions
             If item IsNot Nothing AndAlso item.Enabled Then
                 ' Custom entries are merged second, so one with the same key replaces the built-in
                 ' formula. A disabled custom entry is skipped, which leaves the built-in with that
@@ -159,7 +168,8 @@ Public NotInheritable Class ParameterFormulaStore
                     definitions.Add(definition)
                 End If
             Next
-        Catch
+        Catch ex As Exception
+            Throw New Exception($"读取自定义公式配置失败：{ex.Message}", ex)
         End Try
 
         Return definitions

@@ -60,6 +60,10 @@ Namespace SelrerenTests
                 Dim preview = TestHost.Field(Of PriceSyncPreviewResult)(dialog, "_preview")
                 Assert.Equal(2, preview.MatchedTargetRows)
                 Assert.Equal(1, preview.UnmatchedTargetRows)
+                ' The 目标 column shows the target's current (blank) price beside the source's.
+                Dim valve = TestHost.Field(Of PriceSyncItemPreviewResult)(dialog, "_itemPreview").Rows.Single(Function(r) r.TargetRow = 2)
+                Assert.Equal({"80"}, valve.SourceValues.ToArray())
+                Assert.Equal({""}, valve.TargetValues.ToArray())
 
                 Using answers As New ModalAnswerer()
                     TestHost.Call(dialog, "ExecuteSync")

@@ -1111,7 +1111,7 @@ Namespace SELREREN.价格同步
                 AddWritePreview(tempResult, sourceSheet, targetSheet, sourceRow, targetRow, key, mapping, emptyHeaders, emptyHeaders, options)
                 Dim row As PriceSyncPreviewRow = tempResult.Rows(tempResult.Rows.Count - 1)
                 item.SourceValues.Add(row.NewValueText)
-                item.TargetValues.Add(row.NewValueText)
+                item.TargetValues.Add(row.OldValueText)
                 fragments.Add(ColumnIndexToLetter(mapping.SourceColumnIndex) & "→" & ColumnIndexToLetter(mapping.TargetColumnIndex) & "：" & row.Message)
                 If String.Equals(row.Status, "待写入", StringComparison.OrdinalIgnoreCase) Then
                     hasWriteCandidate = True

@@ -794,35 +794,38 @@ Public NotInheritable Class MaterialLossRateCatalog
 
     ''' <summary>
     ''' Tries SQLite first and swallows any error there, so a missing or broken database falls
-    ''' through to the legacy XML file. When that file yields data, the data is copied into SQLite.
+    ''' through to the legacy XML file. When that file yields data and SQLite was read without an
+    ''' error, the data is copied into SQLite.
     ''' A failed copy is also swallowed, and the XML sections are still returned. The XML file is
     ''' left in place, so each later call rereads and retries the copy until SQLite holds rows of
     ''' its own.
     ''' </summary>
     Private Shared Function LoadImportedSections() As List(Of MaterialLossRateSection)
+        Dim sqliteReadFailed = False
         Try
             Dim sqliteSections = LoadImportedSectionsFromSqlite()
             If sqliteSections IsNot Nothing AndAlso sqliteSections.Count > 0 Then
                 Return sqliteSections
             End If
         Catch
+            sqliteReadFailed = True
         End Try
 
-        Dim legacySections = LoadImportedSectionsFromLegacyXml()
+        Dim legacySections = NormalizeSections(LoadImportedSectionsFromLegacyXml())
         If legacySections Is Nothing OrElse legacySections.Count = 0 Then
             Return Nothing
         End If
 
         Try
-            ' Replaces the whole stored table with the legacy data. This runs both when SQLite was
-            ' empty and when reading it threw, so a table that failed to read is overwritten here.
-            SaveImportedSectionsToSqlite(legacySections)
+            ' Replaces the whole stored table with the legacy data. This runs only when SQLite was
+            ' read without error and was empty, so a table that failed to read is left untouched.
+            If Not sqliteReadFailed Then
+                SaveImportedSectionsToSqlite(legacySections)
+            End If
         Catch
         End Try
 
-        ' These sections have not been through NormalizeSections. Fields are trimmed, and only
-        ' untitled or empty sections were dropped, so rows with a blank project name can reach
-        ' callers on this path.
+        ' These sections have been through NormalizeSections, like every other save.
         Return legacySections
     End Function
 

@@ -49,7 +49,7 @@ Public NotInheritable Class MaterialLossRateWriter
             Dim rate As Double
             ' The invariant culture is tried first. The current culture is used only if that
             ' fails.
-            If Not Double.TryParse(tagValue, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, rate) AndAlso
+            If Not Double.TryParse(tagValue, Globalization.NumberStyles.Any And Not Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, rate) AndAlso
                Not Double.TryParse(tagValue, Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture, rate) Then
                 result.ErrorMessage = "无法识别损耗率数值。"
                 Return result

@@ -36,6 +36,10 @@ Partial Public Class BillPivotPreviewDialog
     ''' RestoreLockedColumnOrder again.
     ''' </summary>
     Private _isRestoringColumnOrder As Boolean = False
+    ''' <summary>
+    ''' Display target column whose cells currently hold the section text on 分部 and 子分部 rows.
+    ''' </summary>
+    Private _lastHierarchyDisplayTargetColumn As Integer = -1
 
 
     ''' <summary>
@@ -202,6 +206,8 @@ Partial Public Class BillPivotPreviewDialog
         PopulateHierarchyDisplayTargetOptions()
         BuildGridColumns()
         LoadRows()
+        _lastHierarchyDisplayTargetColumn = ResolveHierarchyDisplayTargetColumn()
+        AddHandler _cboHierarchyDisplayTarget.SelectedIndexChanged, AddressOf CboHierarchyDisplayTarget_SelectedIndexChanged
         WinFormsDialogHelper.EnableTransparentTextBackgrounds(Me)
     End Sub
 
@@ -1065,7 +1071,30 @@ Partial Public Class BillPivotPreviewDialog
     End Sub
 
     Private Sub Grid_ColumnDisplayIndexChanged(sender As Object, e As DataGridViewColumnEventArgs)
-        RestoreLockedColumnOrder()
+        If _isRestoringColumnOrder OrElse Not IsHandleCreated Then Return
+        BeginInvoke(New Action(AddressOf RestoreLockedColumnOrder))
+    End Sub
+
+    Private Sub CboHierarchyDisplayTarget_SelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim oldTarget = _lastHierarchyDisplayTargetColumn
+        Dim newTarget = ResolveHierarchyDisplayTargetColumn()
+        _lastHierarchyDisplayTargetColumn = newTarget
+        If oldTarget = newTarget OrElse _sectionCol <= 0 Then Return
+        _grid.EndEdit()
+        Dim oldIdx = _displayCols.FindIndex(Function(p) p.Key = oldTarget)
+        Dim newIdx = _displayCols.FindIndex(Function(p) p.Key = newTarget)
+        For Each row As DataGridViewRow In _grid.Rows
+            Dim rowType As String = If(row.Cells(1).Value IsNot Nothing, row.Cells(1).Value.ToString(), "分项工程")
+            If rowType <> "分部工程" AndAlso rowType <> "子分部工程" Then Continue For
+            Dim srcRow As Integer = If(row.Tag IsNot Nothing, CInt(row.Tag), 0)
+            If srcRow > _rowCount Then srcRow = 0
+            Dim sectionText As Object = If(srcRow > 0, SafeCellText(srcRow, _sectionCol), "")
+            If oldIdx >= 0 Then
+                sectionText = row.Cells(oldIdx + 2).Value
+                If oldTarget <> _sectionCol Then row.Cells(oldIdx + 2).Value = If(srcRow > 0, SafeCellText(srcRow, oldTarget), "")
+            End If
+            If newIdx >= 0 Then row.Cells(newIdx + 2).Value = sectionText
+        Next
     End Sub
 
     Private Sub MnuRenameColumn_Click(sender As Object, e As EventArgs)
@@ -1236,9 +1265,9 @@ Partial Public Class BillPivotPreviewDialog
                 ElseIf String.IsNullOrWhiteSpace(rowDerivedTarget) AndAlso Not String.IsNullOrWhiteSpace(cellValue) Then
                     rowDerivedTarget = cellValue
                 End If
-                ' For non-分项 rows with a role column, an edited target cell is copied into that
+                ' For 分部 and 子分部 rows with a role column, an edited target cell is copied into that
                 ' role column, overwriting the copied source value.
-                If rowTypeSourceColumn > 0 AndAlso displayTargetColumn > 0 AndAlso actualCol = displayTargetColumn AndAlso Not String.Equals(rowType, "分项工程", StringComparison.OrdinalIgnoreCase) Then
+                If rowTypeSourceColumn > 0 AndAlso displayTargetColumn > 0 AndAlso actualCol = displayTargetColumn AndAlso isHierarchyRowType Then
                     newVals(r + 1, rowTypeSourceColumn) = cellValue
                 End If
             Next

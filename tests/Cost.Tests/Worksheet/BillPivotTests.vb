@@ -132,5 +132,36 @@ Public Class BillPivotTests
         End Using
         Assert.Equal(1, WorksheetHost.App().ActiveWorkbook.Worksheets.Count)
     End Sub
+
+    ''' <summary>The preview of a bill whose 区域 column also names the 单位工程 (shared), with a 分部 column.</summary>
+    Private Shared Function SharedHierarchyPreview() As Global.Cost.BillPivotPreviewDialog
+        Dim values(4, 5) As Object
+        values(1, 1) = "一标段"
+        values(2, 1) = "土建"
+        values(3, 5) = "基础"
+        values(4, 2) = "A01" : values(4, 3) = "挖土" : values(4, 4) = 10
+        Return New Global.Cost.BillPivotPreviewDialog(values, 4, 5, New List(Of Integer) From {2, 3}, New List(Of Integer) From {4}, 1, 5,
+                                                     {"", "区域", "编码", "项目名称", "工程量", "分部"}, 1)
+    End Function
+
+    <Fact>
+    Public Sub PivotPreview_Confirm_KeepsTheAreaAndUnitNames()
+        Using dlg = SharedHierarchyPreview()
+            WorksheetHost.Call(dlg, "BtnConfirm_Click", Nothing, EventArgs.Empty)
+            Assert.True(dlg.Confirmed)
+            Assert.Equal({"一标段", "土建", "基础"}, {CStr(dlg.Values(1, 1)), CStr(dlg.Values(2, 1)), CStr(dlg.Values(3, 5))})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PivotPreview_OtherDisplayColumn_MovesTheSectionNameThere()
+        Using dlg = SharedHierarchyPreview()
+            Dim target = WorksheetHost.Field(Of ComboBox)(dlg, "_cboHierarchyDisplayTarget")
+            target.SelectedIndex = target.Items.Cast(Of Object)().ToList().FindIndex(Function(o) o.ToString().Contains("（列2）"))
+            WorksheetHost.Call(dlg, "BtnConfirm_Click", Nothing, EventArgs.Empty)
+            ' The 分部 row shows 基础 in the 编码 column now; its 项目名称 cell keeps its own (empty) text.
+            Assert.Equal({"基础", "", "基础"}, {CStr(dlg.Values(3, 2)), CStr(dlg.Values(3, 3)), CStr(dlg.Values(3, 5))})
+        End Using
+    End Sub
 End Class
 End Namespace

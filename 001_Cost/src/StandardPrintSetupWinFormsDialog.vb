@@ -8,6 +8,7 @@ Public Class StandardPrintSetupWinFormsDialog
     Private _isUpdatingUI As Boolean = False
     Private _editingSheetName As String = ""
     Private _isCommittingTitleRowsEdit As Boolean = False
+    Private _boldListFont As Font
     ''' <summary>
     ''' Sheet names the user has unchecked, compared without regard to case. Rows are rebuilt on
     ''' every refresh, so this set is what keeps a sheet unchecked across rebuilds. Any sheet not in
@@ -63,6 +64,10 @@ Public Class StandardPrintSetupWinFormsDialog
         ' Attached only after the initial sizing. The constructor already sets column widths
         ' directly, so this avoids a redundant timer run.
         AddHandler Me.SizeChanged, AddressOf OnDialogSizeChanged
+        AddHandler Me.Disposed,
+            Sub()
+                If _boldListFont IsNot Nothing Then _boldListFont.Dispose()
+            End Sub
     End Sub
 
     Private Sub ApplyAdaptivePresentation()
@@ -440,6 +445,12 @@ Public Class StandardPrintSetupWinFormsDialog
             .BackColor = Color.White
         }
         ' Enter commits, Escape discards, and losing focus commits.
+        AddHandler _titleRowsEditBox.PreviewKeyDown,
+            Sub(s, ev)
+                If ev.KeyCode = Keys.Enter OrElse ev.KeyCode = Keys.Escape Then
+                    ev.IsInputKey = True
+                End If
+            End Sub
         AddHandler _titleRowsEditBox.KeyDown, AddressOf OnTitleRowsEditorKeyDown
         AddHandler _titleRowsEditBox.LostFocus, AddressOf OnTitleRowsEditorLostFocus
         _list.Controls.Add(_titleRowsEditBox)
@@ -757,7 +768,8 @@ Public Class StandardPrintSetupWinFormsDialog
                         ' editable column.
                         If item.IsTitleRowsOverridden AndAlso listItem.SubItems.Count > EditableTitleRowsColumnIndex Then
                             listItem.SubItems(EditableTitleRowsColumnIndex).ForeColor = Color.FromArgb(0, 102, 204)
-                            listItem.SubItems(EditableTitleRowsColumnIndex).Font = New Font(_list.Font, FontStyle.Bold)
+                            If _boldListFont Is Nothing Then _boldListFont = New Font(_list.Font, FontStyle.Bold)
+                            listItem.SubItems(EditableTitleRowsColumnIndex).Font = _boldListFont
                         End If
 
                         ' These comparisons depend on the exact status texts produced by the view
@@ -805,7 +817,9 @@ Public Class StandardPrintSetupWinFormsDialog
             Else
                 _lblStatus.Text = validationMessage
             End If
-        Catch
+        Catch ex As Exception
+            _btnOk.Enabled = False
+            _lblStatus.Text = ex.Message
         Finally
             ' EndUpdate runs even after a failure, so the list is not left with redrawing
             ' suspended.

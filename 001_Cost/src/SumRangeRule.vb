@@ -20,7 +20,7 @@ Public Class SumRangeRule
     ''' <summary>
     ''' For each single-column SUM, walks up and down that column from the referenced range. It
     ''' suggests widening the range over adjacent non-blank rows, stopping at a blank cell, another
-    ''' SUM, or the total's own row.
+    ''' SUM, the total's own row, or (walking up) a text cell.
     ''' </summary>
     Public Sub Scan(context As AuditScanContext) Implements IAuditRule.Scan
         Dim formulaA1 = context.FormulaA1
@@ -110,8 +110,8 @@ Public Class SumRangeRule
                 ' ===============================
                 Dim desiredTopRow As Integer = refTopRow
 
-                ' Row 1 is the upper limit. A zero counts as data, since only an empty or
-                ' whitespace value stops the walk.
+                ' Row 1 is the upper limit. A zero counts as data; an empty, whitespace or
+                ' text value stops the walk.
                 For scanRow As Integer = refTopRow - 1 To 1 Step -1
                     ' 如果碰到合计行自身，停止
                     If scanRow = sumRow Then Exit For
@@ -124,6 +124,8 @@ Public Class SumRangeRule
 
                     ' 如果上方空白/None/纯格式，停止
                     If curVal Is Nothing OrElse String.IsNullOrWhiteSpace(curVal.ToString()) Then Exit For
+                    ' 上方是文本（如表头），停止
+                    If TypeOf curVal Is String Then Exit For
 
                     Dim curFormula As String = ""
                     Try

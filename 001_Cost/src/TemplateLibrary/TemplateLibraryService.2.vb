@@ -725,6 +725,7 @@ Public NotInheritable Class TemplateLibraryService
         Dim maxRow As Integer = 0
         Dim maxColumn As Integer = 0
         Dim cellMap As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Dim sharedStrings As List(Of String) = LoadOpenXmlSharedStrings(entry.Archive)
 
         Dim columnsElement As XElement = sheetDocument.Descendants(namespaceMain + "cols").FirstOrDefault()
         If columnsElement IsNot Nothing Then
@@ -756,7 +757,12 @@ Public NotInheritable Class TemplateLibraryService
                     maxColumn = Math.Max(maxColumn, coordinate.Col)
                     ' When an address appears twice, the last value wins. The map ignores case, so
                     ' lowercase addresses still match the uppercase ones built below.
-                    cellMap(address) = ReadOpenXmlCellValue(cellElement, namespaceMain)
+                    Dim cellValue As String = ReadOpenXmlCellValue(cellElement, namespaceMain)
+                    Dim sharedIndex As Integer
+                    If String.Equals(SafeAttributeValue(cellElement, "t"), "s", StringComparison.Ordinal) AndAlso Integer.TryParse(cellValue, NumberStyles.Integer, CultureInfo.InvariantCulture, sharedIndex) AndAlso sharedIndex >= 0 AndAlso sharedIndex < sharedStrings.Count Then
+                        cellValue = sharedStrings(sharedIndex)
+                    End If
+                    cellMap(address) = cellValue
                 Next
             Next
         End If
@@ -788,6 +794,24 @@ Public NotInheritable Class TemplateLibraryService
         Dim valueElement As XElement = cellElement.Element(ns + "v")
         If valueElement Is Nothing Then Return ""
         Return valueElement.Value
+    End Function
+
+    Private Shared Function LoadOpenXmlSharedStrings(archive As ZipArchive) As List(Of String)
+        Dim result As New List(Of String)()
+        If archive Is Nothing Then Return result
+        Dim sharedEntry As ZipArchiveEntry = archive.GetEntry("xl/sharedStrings.xml")
+        If sharedEntry Is Nothing Then Return result
+
+        Dim sharedDocument As XDocument
+        Using stream As Stream = sharedEntry.Open()
+            sharedDocument = XDocument.Load(stream)
+        End Using
+
+        Dim ns As XNamespace = sharedDocument.Root.Name.Namespace
+        For Each item As XElement In sharedDocument.Root.Elements(ns + "si")
+            result.Add(String.Concat(item.Descendants(ns + "t").Where(Function(t) t.Parent IsNot Nothing AndAlso t.Parent.Name <> ns + "rPh").Select(Function(t) t.Value)))
+        Next
+        Return result
     End Function
 
     Private Shared Function ReadVisibleWorksheetNames(filePath As String) As List(Of String)

@@ -56,5 +56,18 @@ Public Class TemplateLibraryTests
             End Try
         End Using
     End Sub
+
+    <Fact>
+    Public Sub FileReadFallbackTakesTextFromTheSharedStrings()
+        AiHost.App()
+        Dim source = AiHost.SaveWorkbook("共享文字模板.xlsx",
+            New Object() {"序号", "项目名称", "单位"},
+            New Object() {1, "防火阀", "个"})
+        ' The sheets as read from the file when Excel cannot open it.
+        Dim sheets = CType(AiHost.CallShared("TemplateLibrary.TemplateLibraryService", "ReadOpenXmlTemplateSheets", source), IList)
+        Dim rows = CType(sheets(0).GetType().GetProperty("Rows").GetValue(sheets(0)), List(Of List(Of String)))
+        Assert.Equal({"序号", "项目名称", "单位"}, rows(0).ToArray())
+        Assert.Equal({"1", "防火阀", "个"}, rows(1).ToArray())
+    End Sub
 End Class
 End Namespace

@@ -101,7 +101,18 @@ Partial Public Class TemplateLibraryWinFormsDialog
         _templatesPanel.SuspendLayout()
 
         Try
+            Dim oldRows(_templatesPanel.Controls.Count - 1) As Control
+            _templatesPanel.Controls.CopyTo(oldRows, 0)
             _templatesPanel.Controls.Clear()
+            ' Old rows are disposed after the current event finishes, because a delete button in
+            ' one of them may still be raising its Click.
+            If oldRows.Length > 0 Then
+                If Me.IsHandleCreated Then
+                    Me.BeginInvoke(New Action(Sub() DisposeControls(oldRows)))
+                Else
+                    DisposeControls(oldRows)
+                End If
+            End If
 
             Dim templates = TemplateLibrary.TemplateLibraryService.GetTemplates()
             For Each item In templates
@@ -328,6 +339,12 @@ Partial Public Class TemplateLibraryWinFormsDialog
 
     Private Sub Refresh_Click(sender As Object, e As EventArgs)
         RefreshTemplateList()
+    End Sub
+
+    Private Shared Sub DisposeControls(controls As Control())
+        For Each c As Control In controls
+            c.Dispose()
+        Next
     End Sub
 
     ''' <summary>

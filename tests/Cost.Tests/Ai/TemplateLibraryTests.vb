@@ -51,6 +51,9 @@ Public Class TemplateLibraryTests
                 AiHost.Call(dialog, "DeleteTemplate_Click", deleteButton, EventArgs.Empty)
                 Assert.Empty(TemplateLibraryService.GetTemplates())
                 Assert.False(File.Exists(item.FilePath))
+                ' The rows the refresh removed are disposed once the click is over.
+                Application.DoEvents()
+                Assert.True(deleteButton.IsDisposed)
             Finally
                 dialog.Close()
             End Try

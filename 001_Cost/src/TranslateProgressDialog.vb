@@ -166,7 +166,8 @@ Public Class TranslateProgressDialog
         Dim elapsed As TimeSpan = DateTime.Now - _startedAt
         Dim dots As String = New String("."c, _animationFrame)
         Dim baseText As String =
-            If(String.IsNullOrWhiteSpace(_lastStatusText), "正在翻译", _lastStatusText)
+            If(_cancelRequested, "正在取消",
+               If(String.IsNullOrWhiteSpace(_lastStatusText), "正在翻译", _lastStatusText))
         _statusLabel.Text = baseText & dots & "  " & CInt(elapsed.TotalSeconds).ToString() & "s"
     End Sub
 End Class

@@ -46,6 +46,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
 
     Private _excelApp As Excel.Application
     Private _lastSelectionAddress As String = "(无)"
+    Private _lastDetectionWorkbook As Excel.Workbook
 
     Private ReadOnly _results As New BindingList(Of UnitPriceInconsistencyRow)()
     Private ReadOnly _lastMarkedCells As New List(Of MarkedCellInfo)()
@@ -452,6 +453,11 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
             ' Old marks must be restored before new ones are painted. Otherwise MarkCell would
             ' record the red fill of a still-marked cell as its "original" colour.
             ClearLastMarks()
+            Try
+                _lastDetectionWorkbook = TryCast(selection.Worksheet.Parent, Excel.Workbook)
+            Catch
+                _lastDetectionWorkbook = Nothing
+            End Try
             _results.Clear()
             _keyTextColorMap.Clear()
             _keyTextColorIndex = 0
@@ -823,7 +829,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
 
                 Dim ws As Excel.Worksheet = Nothing
                 Try
-                    ws = TryCast(_excelApp.Worksheets(mc.WorksheetName), Excel.Worksheet)
+                    ws = GetDetectionWorksheet(mc.WorksheetName)
                 Catch
                     ws = Nothing
                 End Try
@@ -903,7 +909,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
         Try
             Dim ws As Excel.Worksheet = Nothing
             Try
-                ws = TryCast(_excelApp.Worksheets(row.WorksheetName), Excel.Worksheet)
+                ws = GetDetectionWorksheet(row.WorksheetName)
             Catch
                 ws = Nothing
             End Try
@@ -1009,7 +1015,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
                 Try
                     Dim ws As Excel.Worksheet = Nothing
                     Try
-                        ws = TryCast(_excelApp.Worksheets(groupRow.WorksheetName), Excel.Worksheet)
+                        ws = GetDetectionWorksheet(groupRow.WorksheetName)
                     Catch
                         ws = Nothing
                     End Try
@@ -1071,6 +1077,13 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
             MessageBox.Show("操作失败：" & ex.Message, "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
+
+    Private Function GetDetectionWorksheet(name As String) As Excel.Worksheet
+        If _lastDetectionWorkbook IsNot Nothing Then
+            Return TryCast(_lastDetectionWorkbook.Worksheets(name), Excel.Worksheet)
+        End If
+        Return TryCast(_excelApp.Worksheets(name), Excel.Worksheet)
+    End Function
 
     Private Function GetCurrentSelectionRange() As Excel.Range
         If _excelApp Is Nothing Then

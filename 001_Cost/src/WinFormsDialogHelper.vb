@@ -40,6 +40,7 @@ Public Module WinFormsDialogHelper
     End Function
 
     Private ReadOnly HWND_TOP As IntPtr = IntPtr.Zero
+    Private ReadOnly LabelToolTips As New System.Runtime.CompilerServices.ConditionalWeakTable(Of Label, ToolTip)()
     Private Const SWP_NOSIZE As UInteger = &H1UI
     Private Const SWP_NOMOVE As UInteger = &H2UI
     Private Const SWP_NOACTIVATE As UInteger = &H10UI
@@ -280,9 +281,7 @@ Public Module WinFormsDialogHelper
         Try
             Dim excelHandle As IntPtr = New IntPtr(DirectCast(Globals.ThisAddIn.Application, Excel._Application).Hwnd)
             If excelHandle <> IntPtr.Zero Then
-                Dim window As New NativeWindow()
-                window.AssignHandle(excelHandle)
-                Return window
+                Return New ExcelOwnerWindow(excelHandle)
             End If
         Catch
         End Try
@@ -715,6 +714,10 @@ Public Module WinFormsDialogHelper
     End Sub
 
     Private Sub ApplyResponsiveFontScalingCore(ByVal ctrl As Control, ByVal scale As Single, ByVal minSize As Single, ByVal maxSize As Single)
+        For Each child As Control In ctrl.Controls
+            ApplyResponsiveFontScalingCore(child, scale, minSize, maxSize)
+        Next
+
         If ctrl.Font IsNot Nothing Then
             ' The scale is applied to each control's current font size, so repeated calls
             ' compound. For example, 9 pt times 1.08 is 9.72, and a second call hits the 10.5 cap.
@@ -722,10 +725,6 @@ Public Module WinFormsDialogHelper
             Dim newSize = CSng(Math.Max(minSize, Math.Min(maxSize, ctrl.Font.Size * scale)))
             ctrl.Font = New Font(ctrl.Font.FontFamily, newSize, ctrl.Font.Style, GraphicsUnit.Point)
         End If
-
-        For Each child As Control In ctrl.Controls
-            ApplyResponsiveFontScalingCore(child, scale, minSize, maxSize)
-        Next
     End Sub
 
     Public Sub ApplyAdaptiveDialogBounds(ByVal form As Form, ByVal preferredClientSize As Size, ByVal minimumClientSize As Size)
@@ -1015,13 +1014,18 @@ Public Module WinFormsDialogHelper
     Public Sub AttachLabelTextToolTip(ByVal label As Label, Optional ByVal toolTip As ToolTip = Nothing, Optional ByVal text As String = Nothing)
         If label Is Nothing Then Return
 
-        ' A new ToolTip is created for each call when none is passed.
+        ' When none is passed, a ToolTip is created on the first call for a label and reused later.
         Dim targetToolTip As ToolTip = toolTip
         If toolTip Is Nothing Then
-            targetToolTip = New ToolTip()
-            targetToolTip.InitialDelay = 350
-            targetToolTip.ReshowDelay = 100
-            targetToolTip.ShowAlways = True
+            If Not LabelToolTips.TryGetValue(label, targetToolTip) Then
+                targetToolTip = New ToolTip()
+                targetToolTip.InitialDelay = 350
+                targetToolTip.ReshowDelay = 100
+                targetToolTip.ShowAlways = True
+                LabelToolTips.Add(label, targetToolTip)
+                Dim ownedToolTip As ToolTip = targetToolTip
+                AddHandler label.Disposed, Sub() ownedToolTip.Dispose()
+            End If
         End If
 
         ' The text is read once at this point, so later changes to label.Text are not reflected.
@@ -1049,5 +1053,18 @@ Public Module WinFormsDialogHelper
         Public Right As Integer
         Public Bottom As Integer
     End Structure
+
+    Private NotInheritable Class ExcelOwnerWindow
+        Implements IWin32Window
+        Private ReadOnly _handle As IntPtr
+        Public Sub New(ByVal handle As IntPtr)
+            _handle = handle
+        End Sub
+        Public ReadOnly Property Handle As IntPtr Implements IWin32Window.Handle
+            Get
+                Return _handle
+            End Get
+        End Property
+    End Class
 
 End Module

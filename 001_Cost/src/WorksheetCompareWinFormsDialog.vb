@@ -1373,6 +1373,11 @@ Public Class WorksheetCompareWinFormsDialog
         scrollPanel.Controls.Remove(_extraLabels(index))
         scrollPanel.Controls.Remove(_extraCombos(index))
         scrollPanel.Controls.Remove(_extraRemBtns(index))
+        _extraLabels(index).Dispose()
+        _extraCombos(index).Dispose()
+        ' The button may be the one whose Click is running, so it is disposed after the click ends.
+        Dim remBtn As Button = _extraRemBtns(index)
+        Me.BeginInvoke(New MethodInvoker(AddressOf remBtn.Dispose))
         ' Remove from lists
         _extraLabels.RemoveAt(index)
         _extraCombos.RemoveAt(index)
@@ -1716,7 +1721,7 @@ Public Class WorksheetCompareWinFormsDialog
     End Sub
 
     ''' <summary>
-    ''' Shared and free of control access because it runs on a worker thread. .xlsx, .xlsm and .xlsb
+    ''' Shared and free of control access because it runs on a worker thread. .xlsx and .xlsm
     ''' files are opened as zip packages and read from xl/workbook.xml; other extensions go through
     ''' the ACE OLEDB provider, which must be installed. Any failure ends the read and returns the
     ''' names collected so far, possibly none.
@@ -1725,7 +1730,7 @@ Public Class WorksheetCompareWinFormsDialog
         Dim sheetNames As New List(Of String)
         Try
             Dim ext = Path.GetExtension(filePath).ToLowerInvariant()
-            If ext = ".xlsx" OrElse ext = ".xlsm" OrElse ext = ".xlsb" Then
+            If ext = ".xlsx" OrElse ext = ".xlsm" Then
                 ' FileShare.ReadWrite lets the file be read while Excel has it open.
                 Using fs As New FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     Using zip As New System.IO.Compression.ZipArchive(fs, System.IO.Compression.ZipArchiveMode.Read)
@@ -1755,7 +1760,7 @@ Public Class WorksheetCompareWinFormsDialog
                     End Using
                 End Using
             Else
-                Dim connStr As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & filePath & ";Extended Properties=""Excel 8.0;HDR=No;IMEX=1"""
+                Dim connStr As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & filePath & ";Extended Properties=""" & If(ext = ".xlsb", "Excel 12.0", "Excel 8.0") & ";HDR=No;IMEX=1"""
                 Using conn As New OleDb.OleDbConnection(connStr)
                     conn.Open()
                     Dim schema = conn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, Nothing)
@@ -1764,6 +1769,11 @@ Public Class WorksheetCompareWinFormsDialog
                             ' The null-conditional call plus the empty-string concatenation turns
                             ' a missing value into an empty string.
                             Dim tableName = row("TABLE_NAME")?.ToString() & ""
+                            ' Names with spaces or special characters come back wrapped in single
+                            ' quotes, with inner quotes doubled; the wrapping is removed first.
+                            If tableName.Length >= 2 AndAlso tableName.StartsWith("'") AndAlso tableName.EndsWith("'") Then
+                                tableName = tableName.Substring(1, tableName.Length - 2).Replace("''", "'")
+                            End If
                             ' Worksheets appear as table names ending in "$"; entries without it
                             ' are skipped.
                             If tableName.EndsWith("$") Then

@@ -177,8 +177,14 @@ Namespace 知识库.AI成本测算
 
         Private Shared Function UnescapeJson(s As String) As String
             If String.IsNullOrEmpty(s) Then Return ""
-            Dim bs As String = ChrW(92)
-            Return s.Replace(bs & Chr(34), Chr(34)).Replace(bs & bs, bs).Replace(bs & "n", Chr(10)).Replace(bs & "r", Chr(13)).Replace(bs & "t", Chr(9))
+            Return Regex.Replace(s, "\\([nrt\\" & Chr(34) & "])",
+                Function(m As Match) As String
+                    Dim c As String = m.Groups(1).Value
+                    If c = "n" Then Return ChrW(10).ToString()
+                    If c = "r" Then Return ChrW(13).ToString()
+                    If c = "t" Then Return ChrW(9).ToString()
+                    Return c
+                End Function)
         End Function
 
         Private Shared Function Sha1Hex(s As String) As String

@@ -33,9 +33,10 @@ Namespace 知识库.AI成本测算
             If ws Is Nothing OrElse result Is Nothing OrElse settings Is Nothing Then Return 0
 
             Dim bestCandidate As QuotaCandidate = result.BestCandidate
-            ' Without a best candidate, nothing is written, no reason is recorded and the review
-            ' highlight is not applied.
+            ' Without a best candidate, nothing is written and the review highlight is not applied;
+            ' only a reason is recorded.
             If bestCandidate Is Nothing Then
+                AppendReason(skipReasons, "无最佳候选定额 — 未回填")
                 Return 0
             End If
 

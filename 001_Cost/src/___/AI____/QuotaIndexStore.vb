@@ -71,7 +71,9 @@ Namespace 知识库.AI成本测算
                 ' Rebuilds only when the storage time is strictly later than the cached one, so an
                 ' equal or older time keeps the current list.
                 If _candidates Is Nothing OrElse storageUtc > _snapshotTimeUtc Then
-                    _candidates = BuildCandidates()
+                    Dim built As List(Of QuotaCandidate) = BuildCandidates()
+                    If built Is Nothing Then Return If(_candidates, New List(Of QuotaCandidate)())
+                    _candidates = built
                     _snapshotTimeUtc = storageUtc
                 End If
                 ' Every caller receives the same list instance, so a change made by one caller is
@@ -171,12 +173,12 @@ Namespace 知识库.AI成本测算
         Private Shared Function BuildCandidates() As List(Of QuotaCandidate)
             Dim result As New List(Of QuotaCandidate)()
             Dim snapshot As LoadSnapshot = Nothing
-            ' A failed load yields an empty list. GetCandidates caches it under the current
-            ' storage time until storage changes or Invalidate is called.
+            ' A failed load yields Nothing. GetCandidates then caches nothing for it and loads
+            ' again on the next call.
             Try
                 snapshot = CostLibrarySqliteStore.LoadSnapshotState()
             Catch
-                Return result
+                Return Nothing
             End Try
             If snapshot Is Nothing OrElse snapshot.Data Is Nothing Then Return result
 

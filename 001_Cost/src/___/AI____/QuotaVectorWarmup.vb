@@ -111,17 +111,19 @@ Namespace 知识库.AI成本测算
                         info.Failed += take
                     Else
                         Dim toSave As New List(Of KeyValuePair(Of String, Single()))()
+                        Dim emptyCount As Integer = 0
                         For i As Integer = 0 To take - 1
                             If vectors(i) IsNot Nothing AndAlso vectors(i).Length > 0 Then
                                 toSave.Add(New KeyValuePair(Of String, Single())(hashes(i), vectors(i)))
-                                info.Embedded += 1
                             Else
-                                info.Failed += 1
+                                emptyCount += 1
                             End If
                         Next
                         If toSave.Count > 0 Then
                             QuotaVectorStore.SaveMany(toSave, modelId)
                         End If
+                        info.Embedded += toSave.Count
+                        info.Failed += emptyCount
                     End If
                 Catch ex As OperationCanceledException
                     Throw

@@ -73,6 +73,17 @@ Public Class MatchingRuleTests
     End Sub
 
     <Fact>
+    Public Sub RuleMatchEngineGivesRainproofLouvreItsOwnFamily()
+        Dim pool As New List(Of QuotaCandidate) From {
+            New QuotaCandidate() With {.Name = "单层百叶风口", .Spec = "周长≤2000mm", .NodePath = "暖通工程"},
+            New QuotaCandidate() With {.Name = "防雨百叶", .Spec = "周长≤2000mm", .NodePath = "暖通工程"}}
+
+        Dim rainproof = RuleMatchEngine.TryPrecheck(New BillRow() With {.Name = "防雨百叶风口", .Spec = "400*200"}, pool)
+        Assert.Equal(RuleMatchEngine.RulePrecheckOutcome.UniqueMatch, rainproof.Outcome)
+        Assert.Same(pool(1), rainproof.MatchResult.BestCandidate)
+    End Sub
+
+    <Fact>
     Public Sub PipelineFlagsReviewBelowThresholdAndFiltersUnits()
         AiHost.App()
         AiHost.StartAiServer()

@@ -108,7 +108,7 @@ Friend NotInheritable Class RuleMatchEngine
             New FamilyDefinition With {
                 .Key = "百叶风口",
                 .BillMustContain = {"百叶", "风口"},
-                .BillMustNotContain = {"净化"},
+                .BillMustNotContain = {"净化", "防雨"},
                 .CandidateMustContain = {"百叶风口"},
                 .MetricType = FamilyMetricType.Perimeter
             },
@@ -419,8 +419,8 @@ Friend NotInheritable Class RuleMatchEngine
     ''' <summary>
     ''' Tokens are normalized the same way as the text, so a key word written with brackets or
     ''' spaces still matches. Empty tokens are ignored, and with no required words any non-empty
-    ''' text matches. Matching is plain substring, so a bill reading 防雨百叶风口 also satisfies the plain
-    ''' louvre entry, which comes earlier.
+    ''' text matches. Matching is plain substring, so a bill reading 防雨百叶风口 contains every word the plain
+    ''' louvre entry requires; only that entry's excluded words keep it out.
     ''' </summary>
     Private Shared Function MatchesDefinition(ByVal text As String, ByVal mustContain() As String, ByVal mustNotContain() As String) As Boolean
         If String.IsNullOrWhiteSpace(text) Then Return False

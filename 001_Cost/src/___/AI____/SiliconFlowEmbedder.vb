@@ -167,7 +167,17 @@ Namespace 知识库.AI成本测算
             If String.IsNullOrEmpty(s) Then Return ""
             ' Backslashes are escaped first so the backslashes added by later replacements are not
             ' doubled.
-            Return s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
+            Dim r = s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
+            ' Any other control characters are written as \u escapes.
+            Dim sb As New StringBuilder(r.Length)
+            For Each c As Char In r
+                If c < ChrW(32) Then
+                    sb.Append("\u").Append(AscW(c).ToString("x4", CultureInfo.InvariantCulture))
+                Else
+                    sb.Append(c)
+                End If
+            Next
+            Return sb.ToString()
         End Function
 
         Private Shared Function Truncate(s As String, maxLen As Integer) As String

@@ -107,7 +107,9 @@ Namespace 知识库.AI成本测算
 
         Private Shared Function EscapeJson(s As String) As String
             If String.IsNullOrEmpty(s) Then Return ""
-            Return s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
+            Dim escaped As String = s.Replace("\", "\\").Replace("""", "\""").Replace(vbCr, "\r").Replace(vbLf, "\n").Replace(vbTab, "\t")
+            Return System.Text.RegularExpressions.Regex.Replace(escaped, "[\x00-\x1F]",
+                Function(c) "\u" & AscW(c.Value(0)).ToString("x4", CultureInfo.InvariantCulture))
         End Function
 
         Private Shared Function Truncate(s As String, maxLen As Integer) As String

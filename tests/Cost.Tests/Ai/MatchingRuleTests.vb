@@ -84,6 +84,15 @@ Public Class MatchingRuleTests
     End Sub
 
     <Fact>
+    Public Sub RerankerReplyWithoutIndexIsNoMatch()
+        Dim candidates As New List(Of QuotaCandidate) From {Damper("周长≤2200mm"), Damper("周长2200-3600mm")}
+        Dim reply = CType(AiHost.CallShared(GetType(SiliconFlowReranker).FullName, "ParseResponse",
+                                            "两条候选都可能适用，请人工确认。", candidates), QuotaMatchResult)
+        Assert.False(reply.IsSuccess)
+        Assert.Null(reply.BestCandidate)
+    End Sub
+
+    <Fact>
     Public Sub PipelineFlagsReviewBelowThresholdAndFiltersUnits()
         AiHost.App()
         AiHost.StartAiServer()

@@ -367,11 +367,14 @@ Namespace 知识库.AI成本测算
             Dim analysisMatch = Regex.Match(content, """analysis""\s*:\s*""((?:\\.|[^""])*)""",
                                             RegexOptions.Singleline)
 
-            ' -1 means no index was found. That is not abstention, so unless confidence is about 0
-            ' it falls through to the clamp below and picks candidate 1.
+            ' -1 means no index was found. That is not a match, so the reply is reported as a
+            ' failure instead of picking a candidate.
             Dim idx As Integer = -1
             ' On overflow, Integer.TryParse sets idx to 0, which is treated as abstention.
             If idxMatch.Success Then Integer.TryParse(idxMatch.Groups(1).Value, idx)
+            If idx < 0 Then
+                Return QuotaMatchResult.Failure("LLM 响应无法解析（未找到 index），建议人工选择")
+            End If
 
             Dim conf As Double = 0.5
             If confMatch.Success Then

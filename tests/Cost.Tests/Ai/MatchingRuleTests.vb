@@ -41,6 +41,14 @@ Public Class MatchingRuleTests
         Assert.False(unknown.IsSatisfied OrElse unknown.IsViolated)
     End Sub
 
+    <Fact>
+    Public Sub SpecConstraintEngineReadsValveAsPipeNotOpening()
+        ' 阀门 holds 门, yet a valve on a pipe is sized by its diameter.
+        Dim ctx = SpecConstraintEngine.InferContext("法兰阀门", "管道 DN80")
+        Assert.Equal(SpecConstraintEngine.SpecContextKind.Pipe, ctx)
+        Assert.Equal(80.0, SpecConstraintEngine.ParseBillSpec("DN80", ctx).Diameter.Value, 3)
+    End Sub
+
     Private Shared Function Damper(spec As String, Optional nodePath As String = "暖通工程 / 风阀") As QuotaCandidate
         Return New QuotaCandidate() With {.Name = "70℃常开防火阀", .Spec = spec, .Unit = "个", .NodePath = nodePath}
     End Function

@@ -119,7 +119,7 @@ Namespace 知识库.AI成本测算
                             "饰面砖") Then
                 Return SpecContextKind.Tile
             End If
-            If ContainsAny(ctx, "门", "窗", "洞口", "卷帘") Then
+            If ContainsAny(ctx, "门", "窗", "洞口", "卷帘") AndAlso Not ContainsAny(ctx, "阀门") Then
                 Return SpecContextKind.OpeningRect
             End If
             If ContainsAny(ctx, "钢管", "管道", "pvc管", "pe管", "镀锌管") OrElse

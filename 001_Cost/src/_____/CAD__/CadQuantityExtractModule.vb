@@ -32,6 +32,8 @@ Partial Public Class CadQuantityExtractModule
     Private Shared _dialog As CadQuantityExtractWinFormsDialog = Nothing  ' 引用当前对话框，方便外部关闭
     ' 块定义文字缓存（Key = 块名, Value = 聚合文本），批量选中时复用
     Private Shared _blockTextCache As New Dictionary(Of String, String)
+    ' 已提示过无法创建反查数据表的工作簿（每个工作簿只提示一次）
+    Private Shared _traceWarnedWb As Excel.Workbook = Nothing
 
     ''' <summary>最近一次标注模式下记录的标注图层名（供数量模式放宽筛选用）</summary>
     Public Shared LastAnnotationLayer As String = ""
@@ -1807,9 +1809,10 @@ Partial Public Class CadQuantityExtractModule
         Catch : End Try
 
         If targetSheet Is Nothing Then
+            Dim excelApp As Excel.Application = Nothing
+            Dim prevAlert As Boolean = True
             Try
-                Dim excelApp As Excel.Application = wb.Application
-                Dim prevAlert As Boolean = True
+                excelApp = wb.Application
                 Try : prevAlert = excelApp.DisplayAlerts : Catch : End Try
                 ' Alerts are turned off while the sheet is added and restored afterwards.
                 Try : excelApp.DisplayAlerts = False : Catch : End Try
@@ -1828,9 +1831,19 @@ Partial Public Class CadQuantityExtractModule
                 targetSheet.Cells(1, 5).Value2 = "提取类型"
                 targetSheet.Cells(1, 6).Value2 = "值"
                 targetSheet.Cells(1, 7).Value2 = "提取时间"
-
-                Try : excelApp.DisplayAlerts = prevAlert : Catch : End Try
             Catch ex As Exception
+                If targetSheet IsNot Nothing Then
+                    Try : targetSheet.Delete() : Catch : End Try
+                    targetSheet = Nothing
+                End If
+                If _traceWarnedWb IsNot wb Then
+                    _traceWarnedWb = wb
+                    MessageBox.Show($"无法创建反查数据表，反查记录未保存：{ex.Message}", "CAD提量", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End If
+            Finally
+                If excelApp IsNot Nothing Then
+                    Try : excelApp.DisplayAlerts = prevAlert : Catch : End Try
+                End If
             End Try
         End If
 
@@ -1985,9 +1998,10 @@ Partial Public Class CadQuantityExtractModule
         Dim records As List(Of TraceRecord) = LoadAllTraceRecords(wb)
         ' With no records, no sheet is created and 0 is returned.
         If records.Count = 0 Then Return 0
+        Dim app As Excel.Application = Nothing
+        Dim prevAlert As Boolean = True
         Try
-            Dim app As Excel.Application = wb.Application
-            Dim prevAlert As Boolean = True
+            app = wb.Application
             Try : prevAlert = app.DisplayAlerts : Catch : End Try
             Try : app.DisplayAlerts = False : Catch : End Try
 
@@ -2033,10 +2047,11 @@ Partial Public Class CadQuantityExtractModule
             Catch : End Try
 
             targetSheet.Activate()
-            Try : app.DisplayAlerts = prevAlert : Catch : End Try
             Return records.Count
-        Catch
-            Return 0
+        Finally
+            If app IsNot Nothing Then
+                Try : app.DisplayAlerts = prevAlert : Catch : End Try
+            End If
         End Try
     End Function
 

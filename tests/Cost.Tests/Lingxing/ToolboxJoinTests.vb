@@ -240,6 +240,29 @@ Public Class ToolboxJoinTests
     End Sub
 
     <Fact>
+    Public Sub Translate_KeepsTheWholeTranslationOfATextWithBraces()
+        Dim previousDatabase = Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride
+        Using host As New LingxingHost()
+            TestHost.StartAiServer()
+            Global.Cost.DordeLix.Settings.AiGlobalSettingsStore.Save(New Global.Cost.DordeLix.Settings.AiGlobalSettings() With {.ApiKey = "test-key"})
+            Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride = TestHost.TempFile("braces.sqlite")
+            Try
+                Dim ws = host.Sheet
+                ws.Range("A1").Value2 = "钢管{DN25}安装"
+                ws.Range("A1").Select()
+                翻译.TranslateModule.Execute()
+                Dim dlg = LingxingHost.OpenForm(Of TranslateWinFormsDialog)()
+                LingxingHost.Field(Of RadioButton)(dlg, "_rightRadio").Checked = True
+                LingxingHost.Call(dlg, "ConfirmClicked", Nothing, EventArgs.Empty)
+                Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count = 1), String.Join(" / ", host.Messages))
+                Assert.Matches("^\[.+\] 钢管\{DN25\}安装$", CStr(ws.Range("B1").Text))
+            Finally
+                Global.Cost.AppDataSqliteDatabase.DatabaseFilePathOverride = previousDatabase
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ParameterExtract_ForwardsToTheParameterExtractDialog()
         Using host As New LingxingHost()
             参数提取.ParameterExtractModule.Execute()

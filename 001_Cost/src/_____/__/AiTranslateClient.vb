@@ -137,10 +137,10 @@ Public NotInheritable Class AiTranslateClient
         Dim result = New Dictionary(Of String, String)(StringComparer.Ordinal)
         If String.IsNullOrWhiteSpace(json) Then Return result
 
-        ' Each match runs from a '{' to the nearest '}'. The outer object's opening brace
-        ' therefore falls into the first item's match, which still carries that item's id and
-        ' translation.
-        Dim matches = Regex.Matches(json, "\{[\s\S]*?\}")
+        ' Each match runs from a '{' to its closing '}', skipping braces inside string values. An
+        ' object holding nested objects, such as the outer one, is not matched as a whole, so
+        ' each item object yields its own match.
+        Dim matches = Regex.Matches(json, "\{(?:""(?:\\.|[^""\\])*""|[^{}""])*\}")
         For Each match As Match In matches
             Dim itemJson = match.Value
             Dim id = ExtractJsonScalarProperty(itemJson, "id")

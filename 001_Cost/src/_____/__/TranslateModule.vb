@@ -128,7 +128,10 @@ Public Class TranslateModule
                                                               finalResult = TryCast(e.Result, TranslateExecutionResult)
                                                           End If
 
-                                                          If finalResult IsNot Nothing AndAlso finalResult.IsSuccess AndAlso Not undoContext Is Nothing Then
+                                                          ' 没有写入任何单元格时丢弃撤销记录，避免留下空的撤销步骤。
+                                                          If Not undoContext Is Nothing AndAlso e.Error Is Nothing AndAlso finalResult IsNot Nothing AndAlso finalResult.TranslatedCount = 0 Then
+                                                              AddInUndoSupport.DiscardFeatureExecution(undoContext)
+                                                          ElseIf Not undoContext Is Nothing Then
                                                               Try
                                                                   AddInUndoSupport.CompleteFeatureExecution(undoContext)
                                                               Catch undoEx As Exception

@@ -53,7 +53,7 @@ Namespace 零星工具箱.翻译
                 EnsureSchema(connection)
                 Using transaction = connection.BeginTransaction()
                     For Each term In terms
-                        If term Is Nothing Then Continue For
+                        If term Is Nothing OrElse String.IsNullOrWhiteSpace(term.SourceText) OrElse String.IsNullOrWhiteSpace(term.TargetText) Then Continue For
                         ' Both directions share category, priority and enabled state. The language
                         ' codes are fixed regardless of the input term's own.
                         Dim zhToEn As New TranslateTerm() With {

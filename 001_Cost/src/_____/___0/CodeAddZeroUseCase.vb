@@ -52,6 +52,7 @@ Public NotInheritable Class CodeAddZeroUseCase
             Dim oldScreenUpdating As Boolean = True
             Dim oldEnableEvents As Boolean = True
             Dim oldCalculation As Microsoft.Office.Interop.Excel.XlCalculation = Microsoft.Office.Interop.Excel.XlCalculation.xlCalculationAutomatic
+            Dim writeFailed As Boolean = False
 
             ' Redraw, events and recalculation are off during the loop so each cell write does not
             ' trigger them. The Finally restores them even if the loop throws.
@@ -75,12 +76,16 @@ Public NotInheritable Class CodeAddZeroUseCase
 
                     t = t.Trim()
 
+                    ' A value too wide for its column is displayed as "#" marks, not its real text.
+                    Dim rawValue As Object = Nothing : Try : rawValue = cell.Value2 : Catch : End Try
+                    If t.Trim("#"c).Length = 0 AndAlso Not TypeOf rawValue Is String Then Continue For
+
                     If ShouldAddLeadingZero(t) Then
                         ' Text format must be set before the write. Otherwise Excel turns "0123"
                         ' back into the number 123.
-                        Try : cell.NumberFormat = "@" : Catch : End Try
-                        ' Per-cell failures are swallowed, so the run still reports success.
-                        Try : cell.Value2 = "0" & t : Catch : End Try
+                        Try : cell.NumberFormat = "@" : Catch : writeFailed = True : End Try
+                        ' Per-cell failures are recorded so the run does not report success.
+                        Try : cell.Value2 = "0" & t : Catch : writeFailed = True : End Try
                     End If
                 Next
             Finally
@@ -88,6 +93,10 @@ Public NotInheritable Class CodeAddZeroUseCase
                 Try : CType(app, Microsoft.Office.Interop.Excel._Application).EnableEvents = oldEnableEvents : Catch : End Try
                 Try : CType(app, Microsoft.Office.Interop.Excel._Application).Calculation = oldCalculation : Catch : End Try
             End Try
+
+            If writeFailed Then
+                Return CodeAddZeroExecutionResult.Fail("部分单元格写入失败，请检查工作表是否受保护。", "错误", CodeAddZeroMessageKind.Error)
+            End If
 
             Return CodeAddZeroExecutionResult.Success()
 

@@ -563,7 +563,7 @@ Namespace 零星工具箱.美化表格
              If printableHeight <= 0.0 Then Return requiredHeightPoints > MaximumExcelRowHeightPoints
 
              ' The threshold is 88% of the printable height. Example: A4 portrait with 54/54/22/22
-             ' margins gives 690 printable and a threshold of 607.2.
+             ' margins gives 734 printable and a threshold of 645.92.
              Return requiredHeightPoints > printableHeight * 0.88
          End Function
 
@@ -576,8 +576,8 @@ Namespace 零星工具箱.美化表格
              If pageSegmentHeightLimit <= 0.0 Then Return Math.Max(1, currentRowSpan)
 
              Dim effectiveRequiredHeight As Double = requiredHeightPoints + 6.0
-             ' The result is never below the current span. Example: required 900 and limit 289.8
-             ' give ceil(906 / 289.8) = 4 rows.
+             ' The result is never below the current span. Example: required 900 and limit 300
+             ' give ceil(906 / 300) = 4 rows.
              Return Math.Max(Math.Max(1, currentRowSpan), CInt(Math.Ceiling(effectiveRequiredHeight / pageSegmentHeightLimit)))
          End Function
 
@@ -586,7 +586,7 @@ Namespace 零星工具箱.美化表格
              If printableHeight <= 0.0 Then Return PrintVisiblePageSegmentMaximumHeightPoints
 
              ' The limit is 42% of the printable height, clamped to 180–300 and never above 403.5.
-             ' Example: 690 × 0.42 gives 289.8.
+             ' Example: 734 × 0.42 gives 308.28, clamped to 300.
              Dim limitHeight As Double = printableHeight * PrintVisiblePageSegmentFillRatio
              limitHeight = Math.Max(PrintVisiblePageSegmentMinimumHeightPoints, limitHeight)
              limitHeight = Math.Min(PrintVisiblePageSegmentMaximumHeightPoints, limitHeight)
@@ -623,9 +623,10 @@ Namespace 零星工具箱.美化表格
                  Catch
                  End Try
 
-                 ' Header and footer margins are subtracted as well as the top and bottom margins.
+                 ' Header and footer margins lie inside the top and bottom margins, so only the
+                 ' top and bottom margins are subtracted.
                  ' The result is floored at 0, which callers read as "unknown".
-                 Dim printableHeight As Double = paperHeightPoints - topMargin - bottomMargin - headerMargin - footerMargin
+                 Dim printableHeight As Double = paperHeightPoints - topMargin - bottomMargin
                  Return Math.Max(0.0, printableHeight)
              Catch
                  Return 0.0

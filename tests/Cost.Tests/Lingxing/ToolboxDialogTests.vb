@@ -29,6 +29,43 @@ Public Class ToolboxDialogTests
     End Sub
 
     <Fact>
+    Public Sub Round_ValueMode_LeavesErrorFormulaAlone()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Formula = "=1/0"
+            ws.Range("A2").Value2 = 1.23456
+            ws.Range("A1:A2").Select()
+            一键round.RoundModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of RoundWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = False
+            LingxingHost.ClickField(dlg, "btnOK")
+            Assert.Equal("=1/0", CStr(ws.Range("A1").Formula))
+            Assert.Equal(1.23, CDbl(ws.Range("A2").Value2))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Round_FormulaMode_WritesAPointDecimalUnderACommaCulture()
+        Dim oldCulture = Threading.Thread.CurrentThread.CurrentCulture
+        Using host As New LingxingHost()
+            host.Sheet.Range("A1").Value2 = 1.23456
+            host.Sheet.Range("A1").Select()
+            一键round.RoundModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of RoundWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtDigits").Text = "2"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkFormulaMode").Checked = True
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                LingxingHost.ClickField(dlg, "btnOK")
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = oldCulture
+            End Try
+            Assert.Equal("=ROUND(1.23,2)", CStr(host.Sheet.Range("A1").Formula))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CodeAddZero_PadsCodesNotStartingWithZeroOrLetter()
         Using host As New LingxingHost()
             Dim ws = host.Sheet
@@ -65,6 +102,12 @@ Public Class ToolboxDialogTests
             ws.Range("A1").Select()
             LingxingHost.ClickField(dlg, "btnConvert")
             Assert.Equal("壹亿零伍仟元整", dlg.ConvertedText)
+
+            ' Cents that round up to 100 carry into the yuan.
+            ws.Range("A1").Value2 = 9.996
+            ws.Range("A1").Select()
+            LingxingHost.ClickField(dlg, "btnConvert")
+            Assert.Equal("壹拾元整", dlg.ConvertedText)
         End Using
     End Sub
 
@@ -80,6 +123,21 @@ Public Class ToolboxDialogTests
             清单排序.BillSortModule.Execute()
             LingxingHost.ClickField(LingxingHost.OpenForm(Of BillSortWinFormsDialog)(), "btnOK")
             Assert.Equal({"010101001001", "010101001002", "010101002001"}, {CStr(ws.Range("A1").Text), CStr(ws.Range("A2").Text), CStr(ws.Range("A3").Text)})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillSort_CodeShownWithLeadingZeroAndAlreadyInOrder_IsNotCounted()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ' A number shown with its leading 0 by the number format, already numbered 001.
+            ws.Range("A1").Value2 = 10101001001.0
+            ws.Range("A1").NumberFormat = "000000000000"
+            ws.Range("A1").Select()
+            清单排序.BillSortModule.Execute()
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of BillSortWinFormsDialog)(), "btnOK")
+            Assert.Equal("010101001001", CStr(ws.Range("A1").Text))
+            Assert.Contains("已更新 0 个编码", host.Messages.Last())
         End Using
     End Sub
 
@@ -133,6 +191,49 @@ Public Class ToolboxDialogTests
     End Sub
 
     <Fact>
+    Public Sub BeautifyRowHeight_SelectionOutsideTheDataIsRefused()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1:B3").Value2 = "清单"
+            Dim before = CDbl(ws.Range("A10").RowHeight)
+            ws.Range("A10:B12").Select()
+            美化表格.BeautifyRowHeightModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of BeautifyRowHeightWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "20"
+            LingxingHost.Field(Of TextBox)(dlg, "txtStartRow").Text = "1"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkHandleOverflow").Checked = False
+            LingxingHost.ClickField(dlg, "btnOK")
+            Assert.Contains("当前选区不在有效数据区域内。", host.Messages.Last())
+            Assert.Equal(before, CDbl(ws.Range("A10").RowHeight))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BeautifyRowHeight_MergeSplitAtAPageBreakKeepsEachLineOnce()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            For r = 1 To 80
+                ws.Cells(r, 1).Value2 = "项" & r
+            Next
+            ' B10:B40 crosses the page break placed at row 36: each part keeps its own lines.
+            Dim lines = Enumerable.Range(1, 8).Select(Function(i) "第" & i & "行说明").ToArray()
+            ws.Range("B10:B40").Merge()
+            ws.Range("B10").Value2 = String.Join(vbLf, lines)
+            ws.Range("A1:B80").Select()
+            美化表格.BeautifyRowHeightModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of BeautifyRowHeightWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtIncrement").Text = "1"
+            LingxingHost.Field(Of TextBox)(dlg, "txtStartRow").Text = "1"
+            LingxingHost.Field(Of CheckBox)(dlg, "chkHandleOverflow").Checked = True
+            LingxingHost.ClickField(dlg, "btnOK")
+            Dim texts = Enumerable.Range(1, 80).Select(Function(r) CStr(ws.Cells(r, 2).Text)).ToList()
+            For Each line In lines
+                Assert.Equal(1, texts.Sum(Function(t) t.Split(ChrW(10)).Count(Function(x) x = line)))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FormulaNesting_WrapsFormulasWithTheTemplate()
         Using host As New LingxingHost()
             Dim ws = host.Sheet
@@ -158,6 +259,39 @@ Public Class ToolboxDialogTests
     End Sub
 
     <Fact>
+    Public Sub FormulaNesting_OneSelectedCellNestsOnlyThatCell()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Formula = "=1+2"
+            ws.Range("A2").Formula = "=A1*2"
+            ws.Range("A1").Select()
+            公式嵌套.FormulaNestingModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of FormulaNestingWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(单元格原值,2)"
+            LingxingHost.ClickField(dlg, "btnOK")
+            Assert.Equal("=ROUND((1+2),2)", CStr(ws.Range("A1").Formula))
+            Assert.Equal("=A1*2", CStr(ws.Range("A2").Formula))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FormulaNesting_RemoveKeepsTextCodesAsText()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Formula = "=ROUND((1+2),2)"
+            ws.Range("A2").Value2 = "'0123"
+            ws.Range("A1:A2").Select()
+            公式嵌套.FormulaNestingModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of FormulaNestingWinFormsDialog)()
+            LingxingHost.Field(Of TextBox)(dlg, "txtTemplate").Text = "ROUND(单元格原值,2)"
+            LingxingHost.Field(Of RadioButton)(dlg, "rdoRemoveNesting").Checked = True
+            LingxingHost.ClickField(dlg, "btnOK")
+            Assert.DoesNotContain("ROUND", CStr(ws.Range("A1").Formula))
+            Assert.Equal("0123", CStr(ws.Range("A2").Value2))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnifyFormat_TrimsAndConvertsSymbolsAndFont()
         Using host As New LingxingHost()
             Dim ws = host.Sheet
@@ -173,6 +307,18 @@ Public Class ToolboxDialogTests
             LingxingHost.ClickField(dlg, "btnOK")
             Assert.Equal("甲，乙", CStr(ws.Range("A1").Value2))
             Assert.Equal(12.0, CDbl(ws.Range("A1").Font.Size))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnifyFormat_TrimmedCodeStaysText()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("A1").Value2 = "'  0123  "
+            ws.Range("A1").Select()
+            统一格式.UnifyFormatModule.Execute()
+            LingxingHost.ClickField(LingxingHost.OpenForm(Of UnifyFormatWinFormsDialog)(), "btnOK")
+            Assert.Equal("0123", CStr(ws.Range("A1").Value2))
         End Using
     End Sub
 
@@ -215,6 +361,39 @@ Public Class ToolboxDialogTests
             LingxingHost.Call(confirm, "Ok_Click", Nothing, EventArgs.Empty)
             Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count > 0))
             Assert.Equal({3, 3, 2, 3}, Enumerable.Range(3, 4).Select(Function(r) CInt(ws.Cells(r, 1).OutlineLevel)).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BillGroupByCode_EveryHeadingOnABlock_TotalsEachBlockOnce()
+        Using host As New LingxingHost()
+            Dim ws = host.Sheet
+            ws.Range("B1:B6").NumberFormat = "@"
+            ws.Range("A1:D6").Value2 = New Object(,) {
+                {"序号", "项目编码", "项目名称", "合价"},
+                {"", "", "土石方工程", ""},
+                {1, "010101001001", "挖土方", 100},
+                {2, "010101002001", "挖沟槽", 200},
+                {"", "", "砌筑工程", ""},
+                {1, "010401001001", "砖基础", 400}}
+            ws.Range("A1").Select()
+            按编码创建分级.BillGroupByCodeModule.Execute()
+            Dim dlg = LingxingHost.OpenForm(Of BillGroupByCodeWinFormsDialog)()
+            LingxingHost.Field(Of CheckBox)(dlg, "chkRunDataClean").Checked = False
+            LingxingHost.Field(Of CheckBox)(dlg, "chkEnableSum").Checked = True
+            Dim sumCombo = LingxingHost.Field(Of ComboBox)(dlg, "cmbSumColumn")
+            sumCombo.SelectedItem = sumCombo.Items.Cast(Of 按编码创建分级.BillGroupByCodeColumnOption)().First(Function(o) o.ColumnIndex = 4)
+            LingxingHost.ClickField(dlg, "btnOK")
+
+            Dim confirm = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.GetType().Name = "BillGroupByCodeAmbiguousRowConfirmDialog")
+            For Each row As DataGridViewRow In LingxingHost.Field(Of DataGridView)(confirm, "_grid").Rows
+                row.Cells("IsOverflow").Value = False
+            Next
+            LingxingHost.Call(confirm, "Ok_Click", Nothing, EventArgs.Empty)
+            Assert.True(LingxingHost.WaitFor(Function() host.Messages.Count > 0))
+            ' Each heading keeps its own block's sum and the grand total counts both blocks once.
+            Assert.Equal({300.0, 400.0, 700.0}, {CDbl(ws.Range("D2").Value2), CDbl(ws.Range("D5").Value2), CDbl(ws.Range("D7").Value2)})
+            Assert.Contains("验证通过", host.Messages.Last())
         End Using
     End Sub
 

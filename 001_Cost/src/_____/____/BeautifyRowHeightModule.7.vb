@@ -264,9 +264,9 @@ Namespace 零星工具箱.美化表格
                 If originalValue IsNot Nothing Then
                     Try
                         Dim topLeftCell = TryCast(ws.Cells(topRow, leftCol), Range)
-                        ' Only a blank top-left cell is written, so a segment never overwrites
-                        ' content that is already there.
-                        If topLeftCell IsNot Nothing AndAlso IsCellBlank(topLeftCell) Then
+                        ' The top-left cell is written when it is blank or holds something other
+                        ' than the segment's value, so a segment replaces the full original text.
+                        If topLeftCell IsNot Nothing AndAlso (IsCellBlank(topLeftCell) OrElse Not Object.Equals(topLeftCell.Value2, originalValue)) Then
                             topLeftCell.Value2 = originalValue
                         End If
                     Catch

@@ -141,7 +141,7 @@ Namespace 零星工具箱.美化表格
 
         Private Shared Function TryResolveBeautifyTargetRange(app As Excel.Application, ws As Excel.Worksheet, selectedRng As Excel.Range, realLastRow As Long, realLastCol As Long, silent As Boolean, handleOverflow As Boolean, ByRef targetRng As Excel.Range) As Boolean
             ' The target defaults to the whole selection. Without overflow handling, it is
-            ' replaced only when the intersection with the used block exists.
+            ' replaced by the intersection with the used block, or cleared when they do not meet.
             targetRng = selectedRng
             If ws Is Nothing OrElse selectedRng Is Nothing Then
                 Return False
@@ -186,6 +186,8 @@ Namespace 零星工具箱.美化表格
                     Dim intersectRng As Excel.Range = app.Intersect(selectedRng, usedRng)
                     If intersectRng IsNot Nothing Then
                         targetRng = intersectRng
+                    Else
+                        targetRng = Nothing
                     End If
                 End If
             Catch

@@ -227,12 +227,6 @@ Public NotInheritable Class BillSortUseCase
             End If
 
             Try
-                ' Text format makes the written code stay a string, so its leading 0 is not
-                ' dropped by numeric conversion.
-                cell.NumberFormat = "@"
-            Catch
-            End Try
-            Try
                 ' This clears any fill, including red shading left on this cell by an earlier run.
                 cell.Interior.ColorIndex = Microsoft.Office.Interop.Excel.XlColorIndex.xlColorIndexNone
             Catch
@@ -280,8 +274,15 @@ Public NotInheritable Class BillSortUseCase
                 End Try
 
                 Try
+                    ' Text format makes the written code stay a string, so its leading 0 is not
+                    ' dropped by numeric conversion.
+                    currentRow.Cell.NumberFormat = "@"
+                Catch
+                End Try
+                Try
                     currentRow.Cell.Value2 = newCode
                 Catch
+                    Throw
                 End Try
 
                 If Not String.Equals(originalText, newCode, StringComparison.OrdinalIgnoreCase) Then

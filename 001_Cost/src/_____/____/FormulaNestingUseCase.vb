@@ -295,7 +295,13 @@ Namespace 零星工具箱.公式嵌套
             End If
 
             Try
-                visibleRange = effectiveTargetRange.SpecialCells(Excel.XlCellType.xlCellTypeVisible)
+                If CLng(effectiveTargetRange.Cells.CountLarge) = 1 Then
+                    If Not CBool(effectiveTargetRange.EntireRow.Hidden) AndAlso Not CBool(effectiveTargetRange.EntireColumn.Hidden) Then
+                        visibleRange = effectiveTargetRange
+                    End If
+                Else
+                    visibleRange = effectiveTargetRange.SpecialCells(Excel.XlCellType.xlCellTypeVisible)
+                End If
             Catch
                 visibleRange = Nothing
             End Try
@@ -503,6 +509,7 @@ Namespace 零星工具箱.公式嵌套
             Dim outputArr(rowCount - 1, colCount - 1) As Object
             Dim changedCount As Integer = 0
             Dim skippedCount As Integer = 0
+            Dim hasTextConstant As Boolean = False
 
             For i = 0 To rowCount - 1
                 If i Mod 200 = 0 Then
@@ -532,6 +539,8 @@ Namespace 零星工具箱.公式嵌套
                         Dim strRaw = TryCast(raw, String)
                         If strRaw IsNot Nothing AndAlso strRaw.Trim.StartsWith("=", StringComparison.Ordinal) Then
                             keep = raw
+                        ElseIf TypeOf value Is String Then
+                            hasTextConstant = True
                         End If
                         outputArr(i, j) = keep
                         skippedCount += 1
@@ -544,13 +553,15 @@ Namespace 零星工具箱.公式嵌套
                 Return True
             End If
 
-            Try
-                area.FormulaR1C1 = outputArr
-                processed += changedCount
-                skipped += skippedCount
-                Return True
-            Catch
-            End Try
+            If Not hasTextConstant Then
+                Try
+                    area.FormulaR1C1 = outputArr
+                    processed += changedCount
+                    skipped += skippedCount
+                    Return True
+                Catch
+                End Try
+            End If
 
             Dim cellCount As Integer = 0
             Try

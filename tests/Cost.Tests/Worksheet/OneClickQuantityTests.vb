@@ -82,6 +82,80 @@ Public Class OneClickQuantityTests
         Assert.Equal("19", texts.Skip(texts.IndexOf("合计") + 1).First(Function(t) t <> ""))
     End Sub
     <Fact>
+    Public Sub MergedNameCell_IsFilledIntoEveryRowOfTheBlock()
+        WorksheetHost.App()
+        Dim book = WorksheetHost.NewBook("一层",
+            New Object() {"名称", "单位", "工程量"},
+            New Object() {"给水管DN25", "m", 10},
+            New Object() {"", "m", 6},
+            New Object() {"水表", "块", 1})
+        Dim source = CType(book.Worksheets(1), Excel.Worksheet)
+        source.Range("A2:A3").Merge()
+        source.Activate()
+        Using answers As New ModalAnswerer(AddressOf Wizard)
+            OneClickQuantityModule.Execute()
+        End Using
+
+        ' The used range is only partly merged; its merged block is still unmerged and filled.
+        Assert.Equal("给水管DN25", WorksheetHost.Text(source, 3, 1))
+        Dim template = WorksheetHost.Sheet(book, "给排水")
+        Assert.NotNull(template)
+        Dim texts As New List(Of String)()
+        For r = 1 To 15
+            For c = 1 To 10
+                texts.Add(WorksheetHost.Text(template, r, c))
+            Next
+        Next
+        Assert.Equal(1, texts.Where(Function(t) t = "给水管DN25").Count())
+        Assert.Contains("16", texts)
+    End Sub
+
+    <Fact>
+    Public Sub BackToASheetAfterASkippedOne_AddsItOnce()
+        WorksheetHost.App()
+        Dim book = WorksheetHost.NewBook("一层",
+            New Object() {"名称", "单位", "工程量"},
+            New Object() {"给水管DN25", "m", 10})
+        WorksheetHost.AddSheet(book, "二层",
+            New Object() {"名称", "单位", "工程量"},
+            New Object() {"闸阀DN50", "个", 2})
+        WorksheetHost.AddSheet(book, "三层",
+            New Object() {"名称", "单位", "工程量"},
+            New Object() {"水表", "块", 1})
+        CType(book.Worksheets(1), Excel._Worksheet).Activate()
+        ' Sheet dialogs in turn: skip 一层, confirm 二层, back from 三层, confirm 二层 again, confirm 三层.
+        Dim sheetStep = 0
+        Using answers As New ModalAnswerer(Function(f)
+                                               If f.GetType().Name <> "OneClickQuantitySheetDialog" Then Return Wizard(f)
+                                               sheetStep += 1
+                                               Select Case sheetStep
+                                                   Case 1
+                                                       f.DialogResult = DialogResult.Cancel
+                                                   Case 3
+                                                       f.GetType().GetProperty("BackRequested", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public).SetValue(f, True)
+                                                       f.DialogResult = DialogResult.Retry
+                                                   Case Else
+                                                       Return Wizard(f)
+                                               End Select
+                                               Return True
+                                           End Function)
+            OneClickQuantityModule.Execute()
+            Assert.Contains(answers.Messages, Function(m) m.Contains("已配置：2 张表") AndAlso m.Contains("已跳过：1 张表"))
+        End Using
+
+        Dim template = WorksheetHost.Sheet(book, "给排水")
+        Assert.NotNull(template)
+        Dim texts As New List(Of String)()
+        For r = 1 To 15
+            For c = 1 To 10
+                texts.Add(WorksheetHost.Text(template, r, c))
+            Next
+        Next
+        Assert.Equal(1, texts.Where(Function(t) t = "闸阀DN50").Count())
+        Assert.Equal("3", texts.Skip(texts.IndexOf("合计") + 1).First(Function(t) t <> ""))
+    End Sub
+
+    <Fact>
     Public Sub SheetDialog_NoQuantityColumn_IsRefused()
         WorksheetHost.App()
         WorksheetHost.NewBook("一层", New Object() {"名称", "单位", "工程量"}, New Object() {"给水管DN25", "m", 10})

@@ -77,6 +77,7 @@ Namespace 工作表工具.一键提量
 
                     configuredSheets = New List(Of OneClickQuantityConfiguredSheet)()
                     Dim i As Integer = 0
+                    Dim skippedIndices As New HashSet(Of Integer)()
                     Dim goBackToSheetSelection As Boolean = False
                     While i < sheetPlans.Count
                         Dim plan = sheetPlans(i)
@@ -91,8 +92,8 @@ Namespace 工作表工具.一键提量
                                     Exit While
                                 End If
                                 i -= 1
-                                If configuredSheets.Count > i Then
-                                    configuredSheets.RemoveRange(i, configuredSheets.Count - i)
+                                If configuredSheets.Count > 0 Then
+                                    configuredSheets.RemoveAll(Function(c) sheetPlans.IndexOf(c.Plan) >= i)
                                 End If
                                 Continue While
                             End If
@@ -100,13 +101,18 @@ Namespace 工作表工具.一键提量
                             ' Cancelling one sheet skips that sheet and moves on rather than
                             ' ending the command.
                             If sheetResult <> DialogResult.OK OrElse dialog.ResultOptions Is Nothing OrElse dialog.ResultOptions.Cancelled Then
-                                skippedCount += 1
+                                If skippedIndices.Add(i) Then
+                                    skippedCount += 1
+                                End If
                                 i += 1
                                 Continue While
                             End If
 
-                            If configuredSheets.Count > i Then
-                                configuredSheets.RemoveRange(i, configuredSheets.Count - i)
+                            If skippedIndices.Remove(i) Then
+                                skippedCount -= 1
+                            End If
+                            If configuredSheets.Count > 0 Then
+                                configuredSheets.RemoveAll(Function(c) sheetPlans.IndexOf(c.Plan) >= i)
                             End If
 
                             configuredSheets.Add(New OneClickQuantityConfiguredSheet() With {
@@ -154,6 +160,7 @@ Namespace 工作表工具.一键提量
                             End If
                             Dim backPlan = configuredSheets(configuredSheets.Count - 1)
                             configuredSheets.RemoveAt(configuredSheets.Count - 1)
+                            Dim pendingSheets As New List(Of OneClickQuantityConfiguredSheet)()
 
                             Dim stillEditing As Boolean = True
                             While stillEditing
@@ -164,6 +171,7 @@ Namespace 工作表工具.一键提量
                                         If configuredSheets.Count = 0 Then
                                             Exit Sub
                                         End If
+                                        pendingSheets.Insert(0, backPlan)
                                         backPlan = configuredSheets(configuredSheets.Count - 1)
                                         configuredSheets.RemoveAt(configuredSheets.Count - 1)
                                         Continue While
@@ -177,6 +185,7 @@ Namespace 工作表工具.一键提量
                                         .Plan = backPlan.Plan,
                                         .Options = sheetDialog.ResultOptions
                                     })
+                                    configuredSheets.AddRange(pendingSheets)
                                     stillEditing = False
                                 End Using
                             End While
@@ -504,6 +513,7 @@ Namespace 工作表工具.一键提量
             Next
 
             Dim progressDialog As New PivotProgressDialog()
+            Try
             progressDialog.Show()
             progressDialog.Activate()
             progressDialog.UpdateStatus("正在写入成本模板...", 20)
@@ -563,7 +573,10 @@ Namespace 工作表工具.一键提量
             Application.DoEvents()
             ' Blocks the UI thread briefly so the 100% status is visible before the dialog closes.
             System.Threading.Thread.Sleep(200)
-            progressDialog.Close()
+            Finally
+                progressDialog.Close()
+                progressDialog.Dispose()
+            End Try
         End Sub
 
         Private Shared Sub ApplyMergedHierarchyStyle(ws As Excel.Worksheet, rows As List(Of OneClickQuantityMergedRow))
@@ -691,7 +704,7 @@ Namespace 工作表工具.一键提量
                     Return value
                 End If
 
-                Dim singleValue(1, 1) As Object
+                Dim singleValue = CType(Array.CreateInstance(GetType(Object), New Integer() {1, 1}, New Integer() {1, 1}), Object(,))
                 singleValue(1, 1) = rawValue
                 Return singleValue
             Catch
@@ -896,7 +909,8 @@ Namespace 工作表工具.一键提量
 
             Dim hasMerged As Boolean = False
             Try
-                hasMerged = CBool(usedRange.MergeCells)
+                Dim mergeState As Object = usedRange.MergeCells
+                hasMerged = Not (TypeOf mergeState Is Boolean AndAlso Not CBool(mergeState))
             Catch
                 hasMerged = False
             End Try

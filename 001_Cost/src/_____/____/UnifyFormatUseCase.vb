@@ -293,7 +293,9 @@ Namespace 零星工具箱.统一格式
                 End If
 
                 If effectiveOptions.SmartAlignment AndAlso ws IsNot Nothing Then
-                    ApplySmartAlignment(ws, firstRow, lastRow, firstCol, lastCol, effectiveOptions.HeaderRowCount)
+                    For Each area As Excel.Range In targetRange.Areas
+                        ApplySmartAlignment(ws, area.Row, area.Row + area.Rows.Count - 1, area.Column, area.Column + area.Columns.Count - 1, effectiveOptions.HeaderRowCount)
+                    Next
                 End If
 
                 For Each cell As Excel.Range In targetRange.Cells
@@ -340,6 +342,10 @@ Namespace 零星工具箱.统一格式
                     ' count.
                     If text <> originalText Then
                         Try
+                            ' Text values are written with a prefix so Excel keeps them as text.
+                            If TypeOf cellValue Is String AndAlso CStr(cell.NumberFormat) <> "@" Then
+                                text = "'" & text
+                            End If
                             cell.Value2 = text
                             modifiedCount += 1
                         Catch

@@ -121,6 +121,10 @@ Namespace 零星工具箱.小写转大写
             ' Cents are the fraction times 100, rounded half to even, which is the Decimal
             ' default. For example, 12.345 gives 34 (叁角肆分) and 12.355 gives 36.
             Dim decimalPart As Integer = CInt(Math.Round((absNumber - integerPart) * 100))
+            If decimalPart = 100 Then
+                integerPart += 1
+                decimalPart = 0
+            End If
 
             Dim resultStr As String = ""
 

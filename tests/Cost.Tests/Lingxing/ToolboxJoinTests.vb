@@ -201,6 +201,24 @@ Public Class ToolboxJoinTests
     End Sub
 
     <Fact>
+    Public Sub RandomQuote_EveryHigherMainPriceGetsAHigherSubPriceThanAllLowerOnes()
+        ' Two items at the same main price are not ordered between themselves, so the next
+        ' higher price must beat the higher of the two, not only its neighbour.
+        Dim rows = Enumerable.Range(1, 12).Select(Function(i) New 随机数报价.RandomQuoteSourceRow With {
+            .RowIndex = i, .MainUnitPrice = If(i Mod 3 = 0, 100.5D, 100D) + (i \ 3) * 2D, .Quantity = 1D,
+            .GroupKey = "管", .SameItemKey = "管" & i.ToString()}).ToList()
+        For supplier = 1 To 10
+            Dim result = New 随机数报价.RandomQuoteConstrainedPricingEngine().Generate(rows, supplier)
+            Dim subPrice = result.Rows.ToDictionary(Function(r) r.RowIndex, Function(r) r.SubUnitPrice)
+            For Each lower In rows
+                For Each higher In rows.Where(Function(r) r.MainUnitPrice > lower.MainUnitPrice)
+                    Assert.True(subPrice(higher.RowIndex) > subPrice(lower.RowIndex), $"supplier {supplier}: row {higher.RowIndex} {subPrice(higher.RowIndex)} <= row {lower.RowIndex} {subPrice(lower.RowIndex)}")
+                Next
+            Next
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Translate_UsesTheGlossaryHitAndTranslatesTheRestThroughTheApi()
         TestHost.StartAiServer()
         Global.Cost.DordeLix.Settings.AiGlobalSettingsStore.Save(New Global.Cost.DordeLix.Settings.AiGlobalSettings() With {.ApiKey = "test-key"})

@@ -144,15 +144,22 @@ Public Class RandomQuoteConstrainedPricingEngine
         Dim byRow = generated.ToDictionary(Function(r) r.RowIndex)
         Dim previousSource As RandomQuoteSourceRow = Nothing
         Dim previousGenerated As RandomQuoteGeneratedRow = Nothing
+        Dim hasLower = False
+        Dim lowerMax As Decimal = 0D
+        Dim seenMax As Decimal = 0D
 
         For Each source In groupRows
             Dim current = byRow(source.RowIndex)
             ' Only a strictly higher main price demands a higher sub price; equal main prices are
-            ' not constrained. Example: previous sub 50.10 and main 50.50 give gap 0.02, required
+            ' not constrained. Example: highest lower sub 50.10 and main 50.50 give gap 0.02, required
             ' 50.12, and a ceiling of 52.02 at rate 0.03.
             If previousSource IsNot Nothing AndAlso source.MainUnitPrice > previousSource.MainUnitPrice Then
+                hasLower = True
+                lowerMax = seenMax
+            End If
+            If hasLower Then
                 Dim minGap = GetMinGap(source.MainUnitPrice)
-                Dim requiredPrice = previousGenerated.SubUnitPrice + minGap
+                Dim requiredPrice = lowerMax + minGap
                 If current.SubUnitPrice < requiredPrice Then
                     Dim maxPrice = RoundPrice(source.MainUnitPrice * (1D + rate))
                     ' A raise above the rate ceiling fails the whole attempt.
@@ -163,6 +170,7 @@ Public Class RandomQuoteConstrainedPricingEngine
                 End If
             End If
             current.SubTotalPrice = RoundAmount(source.Quantity * current.SubUnitPrice)
+            seenMax = Math.Max(seenMax, current.SubUnitPrice)
             previousSource = source
             previousGenerated = current
         Next
@@ -177,9 +185,17 @@ Public Class RandomQuoteConstrainedPricingEngine
         Dim byRow = generated.ToDictionary(Function(r) r.RowIndex)
         Dim previousSource As RandomQuoteSourceRow = Nothing
         Dim previousGenerated As RandomQuoteGeneratedRow = Nothing
+        Dim hasLower = False
+        Dim lowerMax As Decimal = 0D
+        Dim seenMax As Decimal = 0D
         For Each source In groupRows
             Dim current = byRow(source.RowIndex)
-            If previousSource IsNot Nothing AndAlso source.MainUnitPrice > previousSource.MainUnitPrice AndAlso current.SubUnitPrice <= previousGenerated.SubUnitPrice Then Return False
+            If previousSource IsNot Nothing AndAlso source.MainUnitPrice > previousSource.MainUnitPrice Then
+                hasLower = True
+                lowerMax = seenMax
+            End If
+            If hasLower AndAlso current.SubUnitPrice <= lowerMax Then Return False
+            seenMax = Math.Max(seenMax, current.SubUnitPrice)
             previousSource = source
             previousGenerated = current
         Next

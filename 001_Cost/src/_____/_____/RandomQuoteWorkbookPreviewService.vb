@@ -356,8 +356,8 @@ Public Class RandomQuoteWorkbookPreviewService
 
     Private Shared Function ReadColumnPixelWidth(columnRange As Excel.Range) As Double
         Try
-            ' Width is clamped to 28..360 without conversion; a read failure gives 72.
-            Return Math.Max(28, Math.Min(360, CDbl(columnRange.Width)))
+            ' Points are scaled by 1.333 (96/72) to pixels and clamped to 28..360; a read failure gives 72.
+            Return Math.Max(28, Math.Min(360, CDbl(columnRange.Width) * 1.333))
         Catch
             Return 72
         Finally
@@ -497,7 +497,7 @@ Public Class RandomQuoteWorkbookPreviewService
             Dim border = cell.Borders(borderIndex)
             ' A line style of none (-4142) becomes CSS "none".
             If CInt(border.LineStyle) = -4142 Then Return "none"
-            Dim width = If(CInt(border.Weight) >= -4138, 2, 1)
+            Dim width = If(CInt(border.Weight) = -4138 OrElse CInt(border.Weight) = 4, 2, 1)
             Return width.ToString(Globalization.CultureInfo.InvariantCulture) & "px solid " & OleColorToCss(CInt(border.Color))
         Catch
             ' On any read failure, a thin light-grey border is drawn.

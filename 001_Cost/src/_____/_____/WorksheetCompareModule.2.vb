@@ -291,6 +291,10 @@ Partial Public Class WorksheetCompareModule
             Catch
             End Try
             CloseTempWorkbooks(app, tempWbNames)
+            Try
+                If newWb IsNot Nothing Then CType(newWb, Microsoft.Office.Interop.Excel._Workbook).Windows(1).Visible = True
+            Catch
+            End Try
             ShowTopMostMessage(String.Format("工作表对比失败：{0}", ex.Message), "错误", MessageBoxIcon.Error)
         End Try
     End Sub

@@ -211,7 +211,7 @@ Namespace 工作表工具.工作表对比
                 If ColumnHasNoData(ws, headerRow, CInt(lastRow), col) Then
                     Try
                         ' 删除该列
-                        CType(ws.Columns(col), Microsoft.Office.Interop.Excel.Range).Delete(XlDeleteShiftDirection.xlShiftToLeft)
+                        ws.Range(ws.Cells(headerRow, col), ws.Cells(lastRow, col)).Delete(XlDeleteShiftDirection.xlShiftToLeft)
                         deletedColumns.Add(col)
                     Catch
                         ' 删除失败时继续
@@ -256,19 +256,19 @@ Namespace 工作表工具.工作表对比
             Dim selectionRange As Microsoft.Office.Interop.Excel.Range = ws.Range(ws.Cells(headerRow, startCol), ws.Cells(lastRow, endCol))
             Dim mergedRanges As Microsoft.Office.Interop.Excel.Range = Nothing
             Try
-                ' SpecialCells raises an error when no cell in the range matches, so the Catch
-                ' here is the normal path for "nothing to unmerge".
-                mergedRanges = selectionRange.SpecialCells(CType(64, XlCellType))
+                ' Every cell of the range is visited below, and only merged cells are handled.
+                mergedRanges = selectionRange
             Catch
                 Exit Sub
             End Try
             If mergedRanges Is Nothing Then Exit Sub
 
-            ' Every cell of a merged block can appear in the SpecialCells result. Keying on the
+            ' Every cell of a merged block is visited in the range. Keying on the
             ' merge area's address makes each block get handled once.
             Dim processed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             For Each cell As Microsoft.Office.Interop.Excel.Range In mergedRanges
                 Try
+                    If Not CBool(cell.MergeCells) Then Continue For
                     Dim merged As Microsoft.Office.Interop.Excel.Range = cell.MergeArea
                     Dim key As String = merged.Address(ReferenceStyle:=XlReferenceStyle.xlA1, External:=False)
                     If Not processed.Add(key) Then Continue For
@@ -303,12 +303,12 @@ Namespace 工作表工具.工作表对比
 
             Dim adjustedIndex As Integer = columnIndex
             For Each deletedCol As Integer In deletedColumns
-                If deletedCol = adjustedIndex Then
+                If deletedCol = columnIndex Then
                     ' Zero signals that the column itself was deleted. Callers must treat it like
                     ' an unset index.
                     Return 0 ' 列已删除
                 End If
-                If deletedCol < adjustedIndex Then
+                If deletedCol < columnIndex Then
                     ' For example, index 5 with deleted {2, 7} gives 4.
                     adjustedIndex -= 1 ' 该列左移
                 End If

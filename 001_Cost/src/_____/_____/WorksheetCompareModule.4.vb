@@ -341,6 +341,9 @@ Partial Public Class WorksheetCompareModule
             Try
                 newWs.Range(newWs.Cells(1, oldPriceColAbsolute), newWs.Cells(1, deltaColAbsolute)).EntireColumn.Insert(XlInsertShiftDirection.xlShiftToRight)
             Catch
+                oldPriceColAbsolute = 0
+                deltaColAbsolute = 0
+                Return
             End Try
         End If
 

@@ -19,8 +19,8 @@ Partial Public Class WorksheetCompareModule
         Dim n As Integer = 1
         While WorksheetExists(wb, result)
             n += 1
-            result = name & "_" & n.ToString()
-            If result.Length > 31 Then result = result.Substring(0, 31)
+            Dim suffix As String = "_" & n.ToString()
+            result = name.Substring(0, Math.Min(name.Length, 31 - suffix.Length)) & suffix
         End While
         Return result
     End Function
@@ -175,15 +175,15 @@ Partial Public Class WorksheetCompareModule
                 If Not String.Equals(oldVal, newVal, StringComparison.Ordinal) Then
                     ' 字段值较短时输出带引号格式
                     If oldVal.Length <= 80 AndAlso newVal.Length <= 80 Then
-                        changes.Add($"""{oldVal}"" -> ""{newVal}""")
+                        changes.Add($"{k}: ""{oldVal}"" -> ""{newVal}""")
                     Else
-                        changes.Add(GetLineDiff(oldVal, newVal))
+                        changes.Add($"{k}: " & GetLineDiff(oldVal, newVal))
                     End If
                 End If
             Else
                 Dim oldVal As String = If(oldMap(k), "")
                 Dim valText As String = If(oldVal.Length > 20, oldVal.Substring(0, 20) & "...", oldVal)
-                changes.Add($"Deleted ""{valText}""")
+                changes.Add($"{k}: Deleted ""{valText}""")
             End If
         Next
 
@@ -192,7 +192,7 @@ Partial Public Class WorksheetCompareModule
             If Not oldMap.ContainsKey(k) Then
                 Dim newVal As String = If(newMap(k), "")
                 Dim valText As String = If(newVal.Length > 20, newVal.Substring(0, 20) & "...", newVal)
-                changes.Add($"Added ""{valText}""")
+                changes.Add($"{k}: Added ""{valText}""")
             End If
         Next
 

@@ -825,6 +825,7 @@ Namespace 工作表工具.工作表合并
                 If copyJobs.Count = 0 Then
                     If pd IsNot Nothing Then pd.Close()
                     ShowTopMostMessage("没有可合并的数据。", "工作表合并", MessageBoxIcon.Information)
+                    Try : CloseTempWorkbooks(app, tempOpenedWorkbookNames) : Catch : End Try
                     Return Nothing
                 End If
 
@@ -868,6 +869,7 @@ Namespace 工作表工具.工作表合并
                     If newWb Is Nothing Then
                         If pd IsNot Nothing Then pd.Close()
                         ShowTopMostMessage("新建工作簿失败。", "工作表合并", MessageBoxIcon.Warning)
+                        Try : CloseTempWorkbooks(app, tempOpenedWorkbookNames) : Catch : End Try
                         Return Nothing
                     End If
 
@@ -890,6 +892,7 @@ Namespace 工作表工具.工作表合并
                     If targetWs Is Nothing Then
                         If pd IsNot Nothing Then pd.Close()
                         ShowTopMostMessage("创建目标工作表失败。", "工作表合并", MessageBoxIcon.Warning)
+                        Try : CloseTempWorkbooks(app, tempOpenedWorkbookNames) : Catch : End Try
                         Return Nothing
                     End If
 
@@ -961,7 +964,7 @@ Namespace 工作表工具.工作表合并
                             End Try
 
                             Try
-                                targetWs.Cells(1, 1).Font.Bold = True
+                                If includeHeaderRow Then targetWs.Cells(1, 1).Font.Bold = True
                             Catch
                             End Try
                         End If
@@ -1008,8 +1011,8 @@ Namespace 工作表工具.工作表合并
                 If showCompletionMessage Then
                     ShowTopMostMessage("合并完成。", "工作表合并", MessageBoxIcon.Information)
                 End If
-                ' Temporary workbooks are closed only after a successful merge. The result holds
-                ' its own copies or values.
+                ' Temporary workbooks are closed here and on every early or failed exit. The
+                ' result holds its own copies or values.
                 Try : CloseTempWorkbooks(app, tempOpenedWorkbookNames) : Catch : End Try
                 Return targetWs
 
@@ -1018,6 +1021,7 @@ Namespace 工作表工具.工作表合并
                     If pd IsNot Nothing Then pd.Close()
                 Catch
                 End Try
+                Try : CloseTempWorkbooks(app, tempOpenedWorkbookNames) : Catch : End Try
                 ShowTopMostMessage($"工作表合并失败：{ex.Message}", "错误", MessageBoxIcon.Error)
                 Return Nothing
             End Try

@@ -372,12 +372,12 @@ Public NotInheritable Class BatchRenameService
         If String.IsNullOrWhiteSpace(name) Then Return False
 
         Try
-            For Each obj As Object In wb.Worksheets
-                Dim ws As Microsoft.Office.Interop.Excel.Worksheet = TryCast(obj, Microsoft.Office.Interop.Excel.Worksheet)
-                If ws Is Nothing Then Continue For
+            For Each obj As Object In wb.Sheets
+                If obj Is Nothing Then Continue For
                 Dim wsName As String = ""
                 Try
-                    wsName = ws.Name
+                    ' Chart sheets share the name space with worksheets, so every sheet's name is read.
+                    wsName = CStr(CallByName(obj, "Name", CallType.Get))
                 Catch
                     wsName = ""
                 End Try

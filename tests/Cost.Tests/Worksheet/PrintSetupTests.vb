@@ -59,6 +59,30 @@ Public Class PrintSetupTests
     End Sub
 
     <Fact>
+    Public Sub StandardPrintSetup_RowHeightOnAnAlreadySetSheet_IsApplied()
+        WorksheetHost.App()
+        Dim dlg = OpenDialog()
+        Dim book = WorksheetHost.App().ActiveWorkbook
+        For pass = 1 To 2
+            WorksheetHost.Field(Of TextBox)(dlg, "_txtRows").Text = "$1:$2"
+            WorksheetHost.Field(Of ComboBox)(dlg, "_cmbOrientation").SelectedIndex = 2
+            WorksheetHost.Field(Of ComboBox)(dlg, "_cmbBeautifyMargin").SelectedIndex = 2
+            WorksheetHost.Field(Of CheckBox)(dlg, "_chkPageNumber").Checked = True
+            WorksheetHost.Field(Of CheckBox)(dlg, "_chkInvokeBeautifyRowHeight").Checked = (pass = 2)
+            Dim before = CDbl(WorksheetHost.Sheet(book, "电气").Range("A10").RowHeight)
+            Using answers As New ModalAnswerer()
+                WorksheetHost.Call(dlg, "OnOk", Nothing, EventArgs.Empty)
+                Assert.Equal({"完成：已设置 2 个，跳过 0 个，失败 0 个。"}, answers.Messages.ToArray())
+            End Using
+            If pass = 2 Then Assert.True(CDbl(WorksheetHost.Sheet(book, "电气").Range("A10").RowHeight) > before)
+            If pass = 1 Then
+                StandardPrintSetupModule.Execute()
+                dlg = WorksheetHost.GetShared(Of Form)(ModuleType, "_currentDialog")
+            End If
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PrintSetupDialog_NoSheetChecked_IsRefused()
         WorksheetHost.App()
         Dim dlg = OpenDialog()

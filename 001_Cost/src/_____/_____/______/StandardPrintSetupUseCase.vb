@@ -130,9 +130,9 @@ Public NotInheritable Class StandardPrintSetupUseCase
                 If(String.IsNullOrWhiteSpace(failureMessage), "未识别到可打印数据区域", failureMessage))
         End If
 
-        ' This mirrors the skip rule in ExecuteApply, where a requested column-width pass always
-        ' counts as an update.
-        Dim statusText As String = If(options IsNot Nothing AndAlso options.InvokeBeautifyColumnWidth,
+        ' This mirrors the skip rule in ExecuteApply, where a requested column-width or row-height
+        ' pass always counts as an update.
+        Dim statusText As String = If(options IsNot Nothing AndAlso (options.InvokeBeautifyColumnWidth OrElse options.InvokeBeautifyRowHeight),
             "将更新",
             If(IsWorksheetAlreadyConfigured(ws, currentTitleRows, resolved), "无需更改", "将更新"))
 
@@ -305,10 +305,10 @@ Public NotInheritable Class StandardPrintSetupUseCase
                     Continue For
                 End If
 
-                ' A requested column-width pass changes the sheet whatever its page setup already
-                ' is, so only runs without it may be skipped. BuildPreviewItem uses the same rule
-                ' for its status, and the two must stay in step.
-                If Not shouldInvokeBeautifyColumnWidth AndAlso IsWorksheetAlreadyConfigured(targetWs, currentTitleRows, resolved) Then
+                ' A requested column-width or row-height pass changes the sheet whatever its page
+                ' setup already is, so only runs without either may be skipped. BuildPreviewItem
+                ' uses the same rule for its status, and the two must stay in step.
+                If Not shouldInvokeBeautifyColumnWidth AndAlso Not resolved.InvokeBeautifyRowHeight AndAlso IsWorksheetAlreadyConfigured(targetWs, currentTitleRows, resolved) Then
                     result.SkippedCount += 1
                     If progress IsNot Nothing Then progress("跳过：" & targetWs.Name, percent)
                     Continue For

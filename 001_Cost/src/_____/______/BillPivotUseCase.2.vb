@@ -73,8 +73,11 @@ Partial Public Class BillPivotUseCase
 
             ' The fixed column numbers below only line up if the generated sheet has the amount
             ' column at 5 and the remark column four columns later.
-            CostTemplateUseCase.GenerateTemplate(newSheet, templateProgress, professionalName)
-            templateProgress.Close()
+            Try
+                CostTemplateUseCase.GenerateTemplate(newSheet, templateProgress, professionalName)
+            Finally
+                templateProgress.Close()
+            End Try
 
             If includeProjectCode Then
                 Try

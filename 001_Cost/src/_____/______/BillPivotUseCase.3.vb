@@ -176,7 +176,8 @@ Namespace 工作表工具.清单透视整理
                         Dim catName = If(categoryNames(i), "").Trim()
                         Dim pName = If(categoryParentNames(i), "").Trim()
                         Dim col = templateQtyStartCol + i
-                        If String.IsNullOrWhiteSpace(pName) OrElse String.IsNullOrWhiteSpace(catName) Then
+                        Dim inMultiColGroup = Not String.IsNullOrWhiteSpace(pName) AndAlso ((i > 0 AndAlso String.Equals(If(categoryParentNames(i - 1), "").Trim(), pName, StringComparison.Ordinal)) OrElse ((i + 1) < actualQtyColCount AndAlso String.Equals(If(categoryParentNames(i + 1), "").Trim(), pName, StringComparison.Ordinal)))
+                        If String.IsNullOrWhiteSpace(pName) OrElse (String.IsNullOrWhiteSpace(catName) AndAlso Not inMultiColGroup) Then
                             ' 有父无子或有子无父：合并两行写入唯一存在的值
                             Dim singleVal = If(Not String.IsNullOrWhiteSpace(pName), pName, catName)
                             If String.IsNullOrWhiteSpace(singleVal) Then singleVal = "(空)"
@@ -187,7 +188,7 @@ Namespace 工作表工具.清单透视整理
                             rng.HorizontalAlignment = Excel.XlHAlign.xlHAlignCenter
                             rng.VerticalAlignment = Excel.XlVAlign.xlVAlignCenter
                         Else
-                            ' 父子共在：父在第二行已合并，子在第三行
+                            ' 父子共在或父跨多列：父在第二行已合并，子在第三行
                             If String.IsNullOrWhiteSpace(catName) Then catName = "(空)"
                             ws.Cells(3, templateQtyStartCol + i).Value2 = catName
                         End If

@@ -82,8 +82,8 @@ Namespace 工作表工具.清单透视整理
                         ' A new area resets the unit context, so a unit name never carries over
                         ' into the next area.
                         currentCategory = ""
-                    ElseIf rowType = "单位工程" AndAlso categoryCol > 0 Then
-                        currentCategory = SafeToString(values(i, categoryCol)).Trim()
+                    ElseIf rowType = "单位工程" Then
+                        currentCategory = If(categoryCol > 0, SafeToString(values(i, categoryCol)).Trim(), "")
                     ElseIf rowType <> "分部工程" AndAlso rowType <> "子分部工程" Then
                         Dim effectiveCategory As String = ""
                         If categoryCol > 0 Then

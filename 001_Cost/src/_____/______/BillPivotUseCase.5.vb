@@ -423,7 +423,7 @@ Namespace 工作表工具.清单透视整理
                 ' range ends at the last data row, so the summary rows below are never included in
                 ' it.
                 Dim firstSumResultRow As Integer = Math.Max(1, headerRowCount + 1)
-                For Each sc In sumCols
+                For Each sc In If(sumCols, New List(Of Integer)())
                     Dim colLetter = GetColumnLetter(sc)
                     Dim formula As String = $"=SUM({colLetter}{firstSumResultRow}:{colLetter}{dataRows})"
                     ' The pre-pivot total is a fixed number and the post-pivot total is a live

@@ -311,7 +311,7 @@ Namespace 工作表工具.清单透视整理
                 End Try
                 prog = Nothing
 
-                Dim previewDialog As New BillPivotPreviewDialog(throwValues, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, cellHeaders, areaCol)
+                Using previewDialog As New BillPivotPreviewDialog(throwValues, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, cellHeaders, areaCol)
                 Dim parentDialog As BillPivotWinFormsDialog = _currentDialog
                 Dim previewOwner As IWin32Window = Nothing
                 If parentDialog IsNot Nothing AndAlso Not parentDialog.IsDisposed Then
@@ -380,6 +380,7 @@ Namespace 工作表工具.清单透视整理
                     Catch
                     End Try
                 End If
+                End Using
             Catch ex As Exception
                 ' ---- 发生异常时关闭可能已打开的进度窗体 ----
                 Try

@@ -46,6 +46,7 @@ Public NotInheritable Class BillGroupByCodeUseCase
                 End Try
 
                 If cleanDialog IsNot Nothing Then
+                    Try
                     Dim clr As Windows.Forms.DialogResult = Windows.Forms.DialogResult.Cancel
                     Try
                         clr = cleanDialog.ShowDialog()
@@ -86,6 +87,9 @@ Public NotInheritable Class BillGroupByCodeUseCase
                             System.Threading.Thread.Sleep(300)
                         End If
                     End If
+                    Finally
+                        cleanDialog.Dispose()
+                    End Try
                 End If
             End If
 
@@ -337,7 +341,7 @@ Public NotInheritable Class BillGroupByCodeUseCase
             ' Orphans are non-code rows that are not sub-headers and still have a block starting
             ' below them. Non-code rows after the last block are therefore never orphans.
             For rr As Integer = opts.StartRow To totalRows
-                If (Not rowHasCode(rr)) AndAlso (Not subParentRowSet(rr)) Then
+                If (Not rowHasCode(rr)) AndAlso (Not subParentRowSet(rr)) AndAlso (Not overrideParentRows.Contains(rr)) Then
                     Dim connects As Boolean = False
                     For Each cb As CodeBlock In codeBlocks
                         Dim top As Integer = If(cb.SubParentRow > 0, cb.SubParentRow, cb.CodeStartRow)
@@ -361,6 +365,7 @@ Public NotInheritable Class BillGroupByCodeUseCase
 
             ' If there are no orphan rows, the first block's header row (or its first code row)
             ' becomes the single top-level group.
+            Dim topIsFallback As Boolean = (topLevelRows.Count = 0)
             If topLevelRows.Count = 0 Then
                 Dim first As CodeBlock = codeBlocks(0)
                 Dim firstParentRow As Integer = If(first.SubParentRow > 0, first.SubParentRow, first.CodeStartRow)
@@ -491,7 +496,7 @@ Public NotInheritable Class BillGroupByCodeUseCase
                             End If
                         Next
 
-                        If terms.Count > 0 Then
+                        If terms.Count > 0 AndAlso Not topIsFallback Then
                             Dim formula As String = "=" & String.Join("+", terms)
                             Try : ws.Cells(parentRow, colIdx).Formula = formula : Catch : End Try
                         End If
@@ -509,11 +514,18 @@ Public NotInheritable Class BillGroupByCodeUseCase
 
                     ' 用一级分组父行做求和，避免重复计入子分部
                     Dim grandTotalTerms As New List(Of String)
-                    ' Only top-level header cells are added up here. Those cells already include
+                    ' Only top-level header cells are added up here, or each block's own total when
+                    ' there is no top-level header row. Header cells already include
                     ' their sub-headers, so adding the sub-headers again would count them twice.
+                    If topIsFallback Then
+                        For Each cb As CodeBlock In codeBlocks
+                            grandTotalTerms.Add(If(cb.SubParentRow > 0, $"{colLetter}{cb.SubParentRow}", $"SUM({colLetter}{cb.CodeStartRow}:{colLetter}{cb.CodeEndRow})"))
+                        Next
+                    Else
                     For gi As Integer = 0 To topLevelRows.Count - 1
                         grandTotalTerms.Add($"{colLetter}{topLevelRows(gi)}")
                     Next
+                    End If
 
                     If grandTotalTerms.Count > 0 Then
                         Dim grandFormula As String = "=" & String.Join("+", grandTotalTerms)
@@ -548,13 +560,14 @@ Public NotInheritable Class BillGroupByCodeUseCase
 
                     Try
                         ' The scratch formula goes in row 1, column colIdx+100, is read back while
-                        ' calculation is automatic, and is then cleared. It sums every code block
+                        ' calculation is automatic, and the cell's earlier content is then put back. It sums every code block
                         ' directly, independent of the subtotal chain.
                         Dim tmpRow As Integer = colIdx + 100
+                        Dim savedFormula As Object = ws.Cells(1, tmpRow).Formula
                         ws.Cells(1, tmpRow).Formula = "=" & String.Join("+", allTerms)
                         Dim tmpVal As Object = ws.Cells(1, tmpRow).Value2
                         If tmpVal IsNot Nothing AndAlso IsNumeric(tmpVal) Then codeBlockTotal = CDbl(tmpVal)
-                        ws.Cells(1, tmpRow).ClearContents()
+                        ws.Cells(1, tmpRow).Formula = savedFormula
                     Catch
                     End Try
 

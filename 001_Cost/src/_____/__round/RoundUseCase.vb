@@ -692,6 +692,11 @@ Public NotInheritable Class RoundUseCase
             Return False
         End If
 
+        ' Value2 returns error values such as #DIV/0! as Integer codes, not numbers.
+        If TypeOf objValue Is Integer Then
+            Return False
+        End If
+
         If TypeOf objValue Is Double OrElse TypeOf objValue Is Single OrElse TypeOf objValue Is Decimal OrElse TypeOf objValue Is Integer OrElse TypeOf objValue Is Long OrElse TypeOf objValue Is Short Then
             Try
                 numericValue = CDbl(objValue)
@@ -733,7 +738,7 @@ Public NotInheritable Class RoundUseCase
                 cell.Formula = String.Format("=ROUND({0},{1})", innerExpression, digits)
             Else
                 Dim roundedValue As Double = Math.Round(numericValue, digits, MidpointRounding.AwayFromZero)
-                cell.Formula = String.Format("=ROUND({0},{1})", roundedValue, digits)
+                cell.Formula = String.Format(Globalization.CultureInfo.InvariantCulture, "=ROUND({0},{1})", roundedValue, digits)
             End If
         Catch
         End Try

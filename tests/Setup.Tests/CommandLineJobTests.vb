@@ -36,6 +36,21 @@ Public Class CommandLineJobTests
     End Sub
 
     <Fact>
+    Public Sub Install_DisablesAConflictingRegistrationThatCameBack()
+        Using root As New SetupTestRoot()
+            Dim report = Path.Combine(root.Root, "install.txt")
+            For pass = 1 To 2
+                Using conflict = Registry.CurrentUser.CreateSubKey(root.RegistryKeyPath("Microsoft\Office\Excel\Addins\OldCost"))
+                    conflict.SetValue("FriendlyName", "表格造价工具箱")
+                    conflict.SetValue("Manifest", "file:///opt/old/Cost.vsto|vstolocal")
+                End Using
+                Assert.Equal(0, root.RunSetup("--install", "--output", report))
+                Assert.Null(root.OpenKey("Microsoft\Office\Excel\Addins\OldCost"))
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Repair_RestoresRemovedFileAndWhitelist()
         Using root As New SetupTestRoot()
             Dim report = Path.Combine(root.Root, "repair.txt")

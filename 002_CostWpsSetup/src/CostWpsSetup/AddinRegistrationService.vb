@@ -42,18 +42,16 @@ Friend NotInheritable Class AddinRegistrationService
         ' The primary registration and conflicts marked as not auto-resolvable are left in place.
         For Each conflict In conflicts.Where(Function(item) item.CanResolveAutomatically AndAlso Not item.IsPrimaryRegistration)
             Dim item = conflict
-            ' A key that already has a snapshot is skipped, so the first captured values survive
+            ' A key that already has a snapshot is not captured again, so the first captured values survive
             ' repeated disable passes instead of being replaced by an already-altered state.
-            If snapshots.Any(Function(existing) String.Equals(existing.KeyName, item.KeyName, StringComparison.OrdinalIgnoreCase)) Then
-                Continue For
-            End If
-
-            ' The snapshot must be taken before the key and whitelist value are deleted below.
-            ' When the key is missing, nothing is recorded, but the whitelist value is still
-            ' removed.
-            Dim snapshot = CaptureUserRegistration(item.KeyName)
-            If snapshot.KeyExisted Then
-                snapshots.Add(snapshot)
+            If Not snapshots.Any(Function(existing) String.Equals(existing.KeyName, item.KeyName, StringComparison.OrdinalIgnoreCase)) Then
+                ' The snapshot must be taken before the key and whitelist value are deleted below.
+                ' When the key is missing, nothing is recorded, but the whitelist value is still
+                ' removed.
+                Dim snapshot = CaptureUserRegistration(item.KeyName)
+                If snapshot.KeyExisted Then
+                    snapshots.Add(snapshot)
+                End If
             End If
 
             Registry.CurrentUser.DeleteSubKeyTree(CombineRegistryPath(_paths.OfficeAddinsRegistryRoot, item.KeyName), False)

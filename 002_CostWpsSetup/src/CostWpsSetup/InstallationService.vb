@@ -142,6 +142,8 @@ Friend NotInheritable Class InstallationService
 
         Dim previousOfficeRegistration = CaptureOfficeRegistration()
         Dim previousWhitelistRegistration = CaptureRegistryValue(_paths.WpsWhitelistRegistryPath, AddinId)
+        Dim previousTrustUrl = CaptureRegistryValue(_paths.InclusionRegistryPath, "Url")
+        Dim previousTrustPublicKey = CaptureRegistryValue(_paths.InclusionRegistryPath, "PublicKey")
         ' Gather the key names recorded by earlier runs before disabling anything, so that
         ' rollback restores only the registrations this run disabled. Ones disabled by an earlier
         ' successful install stay disabled.
@@ -166,8 +168,18 @@ Friend NotInheritable Class InstallationService
 
         ' Extraction and validation run before the live add-in folder is touched, so a bad payload
         ' leaves the current installation in place.
-        ExtractPayload(stagingDirectory)
-        ValidatePayloadDirectory(stagingDirectory)
+        Try
+            ExtractPayload(stagingDirectory)
+            ValidatePayloadDirectory(stagingDirectory)
+        Catch
+            _registrations.RestoreUserConflicts(disabledUserConflictReferences)
+
+            If Directory.Exists(stagingDirectory) Then
+                DeleteManagedDirectory(stagingDirectory)
+            End If
+
+            Throw
+        End Try
         Dim backupCreated = False
 
         Try
@@ -201,6 +213,8 @@ Friend NotInheritable Class InstallationService
             ' target path.
             RestoreOfficeRegistration(previousOfficeRegistration)
             RestoreRegistryValue(_paths.WpsWhitelistRegistryPath, AddinId, previousWhitelistRegistration)
+            RestoreRegistryValue(_paths.InclusionRegistryPath, "Url", previousTrustUrl)
+            RestoreRegistryValue(_paths.InclusionRegistryPath, "PublicKey", previousTrustPublicKey)
             _registrations.RestoreUserConflicts(disabledUserConflictReferences)
 
             If Directory.Exists(_paths.AddinDirectory) Then

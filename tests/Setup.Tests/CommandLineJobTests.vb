@@ -88,6 +88,15 @@ Public Class CommandLineJobTests
     End Sub
 
     <Fact>
+    Public Sub Diagnose_WithAnUnwritableOutputExits1()
+        Using root As New SetupTestRoot()
+            Dim report = Path.Combine(root.Root, "missing", "diagnostics.json")
+            Assert.Equal(1, root.RunSetup("--diagnose", "--output", report))
+            Assert.Contains("DirectoryNotFoundException", File.ReadAllText(Path.Combine(root.Root, "setup.log")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub LayoutCheck_ReportsEveryWindowSize()
         Using root As New SetupTestRoot()
             Dim report = Path.Combine(root.Root, "layout.json")

@@ -200,7 +200,11 @@ Friend Module CommandRunner
             ' With an output path, the exception text overwrites that file instead of showing a
             ' dialog, so unattended callers can read the failure.
             If Not String.IsNullOrWhiteSpace(options.OutputPath) Then
-                File.WriteAllText(options.OutputPath, ex.ToString())
+                Try
+                    File.WriteAllText(options.OutputPath, ex.ToString())
+                Catch
+                    service.RecordSupportError(ex)
+                End Try
             Else
                 service.RecordSupportError(ex)
                 MessageBox.Show(UserMessageMapper.ToPublicError(ex), "造价工具箱", MessageBoxButtons.OK, MessageBoxIcon.Error)

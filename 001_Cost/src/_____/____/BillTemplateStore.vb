@@ -107,9 +107,9 @@ Namespace 工作表工具.一键提量
             dataSheet.ColumnWidths.Add(26R)
             dataSheet.ColumnWidths.Add(52R)
             dataSheet.ColumnWidths.Add(12R)
-            ' Sample rows are written only when no item is saved at all. A template that has
-            ' sections but no items exports the samples, not its sections.
-            If itemCount > 0 Then
+            ' Sample rows are written when no item is saved at all or only the template is
+            ' exported. A template that has sections but no items exports the samples, not its sections.
+            If includeExistingData AndAlso itemCount > 0 Then
                 For Each node In nodes
                     AppendNodeRows(dataSheet.Rows, node)
                 Next
@@ -119,8 +119,8 @@ Namespace 工作表工具.一键提量
 
             Dim sheets = New List(Of OpenXmlWorkbookTableHelper.WorkbookSheet) From {instructionSheet, dataSheet}
             OpenXmlWorkbookTableHelper.ExportWorkbook(savePath, sheets)
-            ' Returns the number of saved items, so 0 means the sheet holds sample rows.
-            Return itemCount
+            ' Returns the number of exported items, so 0 means the sheet holds sample rows.
+            Return If(includeExistingData, itemCount, 0)
         End Function
 
         Private Shared Function BuildNodesFromTable(table As List(Of List(Of String))) As List(Of BillTemplateNode)

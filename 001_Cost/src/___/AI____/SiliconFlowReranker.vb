@@ -443,12 +443,14 @@ Namespace 知识库.AI成本测算
         ''' </summary>
         Private Shared Function EscapeJson(s As String) As String
             If String.IsNullOrEmpty(s) Then Return ""
-            Return s _
+            Dim escaped As String = s _
                 .Replace("\", "\\") _
                 .Replace("""", "\""") _
                 .Replace(vbCr, "\r") _
                 .Replace(vbLf, "\n") _
                 .Replace(vbTab, "\t")
+            Return Regex.Replace(escaped, "[\x00-\x1F]",
+                Function(c) "\u" & AscW(c.Value(0)).ToString("x4", System.Globalization.CultureInfo.InvariantCulture))
         End Function
 
         ''' <summary>

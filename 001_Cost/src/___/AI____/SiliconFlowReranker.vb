@@ -344,14 +344,16 @@ Namespace 知识库.AI成本测算
             ' "\\" is parked as ChrW(1) first so an escaped backslash is not read as the start of
             ' another escape. For example, raw `\\n` becomes a backslash followed by n, not a
             ' newline.
-            Return raw _
+            Dim unescaped As String = raw _
                 .Replace("\\", ChrW(1)) _
                 .Replace("\n", vbLf) _
                 .Replace("\r", vbCr) _
                 .Replace("\t", vbTab) _
                 .Replace("\/", "/") _
-                .Replace("\""", """") _
-                .Replace(ChrW(1), "\")
+                .Replace("\""", """")
+            unescaped = Regex.Replace(unescaped, "\\u([0-9a-fA-F]{4})",
+                Function(m) ChrW(Convert.ToInt32(m.Groups(1).Value, 16)).ToString())
+            Return unescaped.Replace(ChrW(1), "\")
         End Function
 
         Private Shared Function ParseResponse(content As String,

@@ -1145,7 +1145,7 @@ Namespace 工作表工具.工作表合并
             Dim idx As Integer = 1
             Do While WorksheetExists(wb, candidate)
                 idx += 1
-                candidate = MakeValidWorksheetName(baseTitle & "_" & idx.ToString())
+                candidate = MakeValidWorksheetName(baseTitle.Substring(0, Math.Min(baseTitle.Length, 30 - idx.ToString().Length)) & "_" & idx.ToString())
             Loop
 
             Dim ws As Excel.Worksheet = Nothing

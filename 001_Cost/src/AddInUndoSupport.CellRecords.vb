@@ -314,7 +314,7 @@ Partial Friend NotInheritable Class AddInUndoSupport
 
         ' Once both sides hold the same index and it is -4105 or -4142, the RGB Color is not
         ' compared. Two such states count as equal whatever Color reports.
-        If left.HasColorIndex AndAlso (left.ColorIndex = -4105 OrElse left.ColorIndex = -4142) Then
+        If left.HasColorIndex AndAlso (left.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic OrElse left.ColorIndex = Excel.XlColorIndex.xlColorIndexNone) Then
             Return True
         End If
 
@@ -434,7 +434,7 @@ Partial Friend NotInheritable Class AddInUndoSupport
             ' These two index values are written back as an index, so the cell returns to that
             ' index state rather than to a fixed RGB color. Any other state prefers Color over
             ' ColorIndex. If the first write throws, the catch retries with Color alone.
-            If colorState.HasColorIndex AndAlso (colorState.ColorIndex = -4105 OrElse colorState.ColorIndex = -4142) Then
+            If colorState.HasColorIndex AndAlso (colorState.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic OrElse colorState.ColorIndex = Excel.XlColorIndex.xlColorIndexNone) Then
                 interior.ColorIndex = colorState.ColorIndex
             ElseIf colorState.HasColor Then
                 interior.Color = colorState.Color
@@ -459,7 +459,7 @@ Partial Friend NotInheritable Class AddInUndoSupport
         Try
             ' Unlike the interior, only -4105 is restored by index for fonts; a font index of
             ' -4142 goes to the Color branch when Color was captured.
-            If colorState.HasColorIndex AndAlso colorState.ColorIndex = -4105 Then
+            If colorState.HasColorIndex AndAlso colorState.ColorIndex = Excel.XlColorIndex.xlColorIndexAutomatic Then
                 font.ColorIndex = colorState.ColorIndex
             ElseIf colorState.HasColor Then
                 font.Color = colorState.Color

@@ -145,7 +145,7 @@ Public Class ColumnValueCheckRule
         Try
             Dim diagDown As Border = cell.Borders(XlBordersIndex.xlDiagonalDown)
             If diagDown IsNot Nothing AndAlso diagDown.LineStyle IsNot Nothing AndAlso
-               CInt(diagDown.LineStyle) <> -4142 Then
+               CInt(diagDown.LineStyle) <> XlLineStyle.xlLineStyleNone Then
                 Return True
             End If
         Catch
@@ -153,7 +153,7 @@ Public Class ColumnValueCheckRule
         Try
             Dim diagUp As Border = cell.Borders(XlBordersIndex.xlDiagonalUp)
             If diagUp IsNot Nothing AndAlso diagUp.LineStyle IsNot Nothing AndAlso
-               CInt(diagUp.LineStyle) <> -4142 Then
+               CInt(diagUp.LineStyle) <> XlLineStyle.xlLineStyleNone Then
                 Return True
             End If
         Catch

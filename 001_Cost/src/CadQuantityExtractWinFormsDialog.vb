@@ -703,15 +703,15 @@ Public Class CadQuantityExtractWinFormsDialog
                 End If
                 lblPreview.Text = $"提取 {rowCount} 行 × {colCount} 列，写入 {activeCell.Address(False, False)} 起"
             Else
-                Dim typeStr2 As String = ""
+                Dim unitSuffix As String = ""
                 ' A unit suffix is shown only when mm conversion is on, and only for length and
                 ' area. Counts never get a unit.
                 If chkConvertToMeter.Checked Then
-                    If extractType = CadQuantityExtractModule.ExtractType.Length Then typeStr2 = " m"
-                    If extractType = CadQuantityExtractModule.ExtractType.Area Then typeStr2 = " m²"
+                    If extractType = CadQuantityExtractModule.ExtractType.Length Then unitSuffix = " m"
+                    If extractType = CadQuantityExtractModule.ExtractType.Area Then unitSuffix = " m²"
                 End If
                 Dim valueCount As Integer = If(result.Values IsNot Nothing, result.Values.Count, 0)
-                lblPreview.Text = $"{typeStr} {valueCount} 个值，合计：{result.Total:0.###}{typeStr2}（点击数值可反查）"
+                lblPreview.Text = $"{typeStr} {valueCount} 个值，合计：{result.Total:0.###}{unitSuffix}（点击数值可反查）"
             End If
 
             Me.BringToFront()

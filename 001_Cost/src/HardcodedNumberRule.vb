@@ -55,21 +55,21 @@ Public Class HardcodedNumberRule
                 Dim suspiciousNumbers As New List(Of String)
 
                 For Each m As Match In matches
-                    Dim numVal = m.Value
-                    If SafeNumbers.Contains(numVal) Then Continue For
+                    Dim numberText = m.Value
+                    If SafeNumbers.Contains(numberText) Then Continue For
 
-                    Dim charBefore = m.Index
+                    Dim matchIndex = m.Index
                     ' Whole numbers up to 10 directly after a comma pass, such as the 4 in
                     ' ROUND(x,4). With a space after the comma, as in ROUND(x, 4), the exemption
                     ' does not apply.
-                    If charBefore > 0 AndAlso body(charBefore - 1) = ","c Then
-                        Dim numVal2 As Double = 0
-                        If Double.TryParse(numVal, numVal2) AndAlso numVal2 >= -10 AndAlso numVal2 <= 10 AndAlso Math.Floor(numVal2) = numVal2 Then
+                    If matchIndex > 0 AndAlso body(matchIndex - 1) = ","c Then
+                        Dim parsedNumber As Double = 0
+                        If Double.TryParse(numberText, parsedNumber) AndAlso parsedNumber >= -10 AndAlso parsedNumber <= 10 AndAlso Math.Floor(parsedNumber) = parsedNumber Then
                             Continue For
                         End If
                     End If
 
-                    suspiciousNumbers.Add(numVal)
+                    suspiciousNumbers.Add(numberText)
                 Next
 
                 ' One issue per cell, listing every suspicious number in order of appearance.

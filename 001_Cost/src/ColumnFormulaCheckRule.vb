@@ -149,23 +149,23 @@ Public Class ColumnFormulaCheckRule
             Dim expected As Double = 1.0
             ' The row is skipped only when the target, every factor and the addend are all 0. For
             ' example, target 0 with quantity 2 and price 5 is still checked and flagged.
-            Dim hasEmptyFactor As Boolean = (targetVal = 0)
+            Dim isAllZeroRow As Boolean = (targetVal = 0)
             For Each fac As Integer In factorArrCols
                 Dim fv As Double = SafeDouble(arr(r, fac))
                 ' Example: quantity 2.5 × price 40 = 100. With an addend of 15, the expected value
                 ' is 115.
                 expected *= fv
-                If fv <> 0 Then hasEmptyFactor = False
+                If fv <> 0 Then isAllZeroRow = False
             Next
             ' 加数列加法（如 合计 = 工程量 × 单价 + 其他费用）
             If addendArrCol > 0 Then
                 Dim addendVal As Double = SafeDouble(arr(r, addendArrCol))
                 expected += addendVal
-                If addendVal <> 0 Then hasEmptyFactor = False
+                If addendVal <> 0 Then isAllZeroRow = False
             End If
 
             ' 跳过全空行
-            If hasEmptyFactor Then Continue For
+            If isAllZeroRow Then Continue For
 
             ' 检查目标值 vs 期望值
             Dim delta As Double = Math.Abs(targetVal - expected)

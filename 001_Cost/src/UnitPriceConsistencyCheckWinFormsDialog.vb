@@ -942,15 +942,15 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
             Dim row As UnitPriceInconsistencyRow = TryCast(dataGridView.SelectedRows(0).DataBoundItem, UnitPriceInconsistencyRow)
             If row Is Nothing Then Return
 
-            Dim priceToare As String = If(row.PriceText, "").Trim()
-            If String.IsNullOrWhiteSpace(priceToare) Then
+            Dim priceText As String = If(row.PriceText, "").Trim()
+            If String.IsNullOrWhiteSpace(priceText) Then
                 MessageBox.Show("当前行的单价为空，无法复制。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
 
             Try
-                Clipboard.SetText(priceToare)
-                MessageBox.Show($"单价 {priceToare} 已复制到剪贴板。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Clipboard.SetText(priceText)
+                MessageBox.Show($"单价 {priceText} 已复制到剪贴板。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Catch ex As Exception
                 MessageBox.Show("复制失败：" & ex.Message, "错误", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
@@ -966,8 +966,8 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
             Dim row As UnitPriceInconsistencyRow = TryCast(dataGridView.SelectedRows(0).DataBoundItem, UnitPriceInconsistencyRow)
             If row Is Nothing Then Return
 
-            Dim priceToare As String = If(row.PriceText, "").Trim()
-            If String.IsNullOrWhiteSpace(priceToare) Then
+            Dim priceToApply As String = If(row.PriceText, "").Trim()
+            If String.IsNullOrWhiteSpace(priceToApply) Then
                 MessageBox.Show("当前行的单价为空，无法应用。", "提示", MessageBoxButtons.OK, MessageBoxIcon.Information)
                 Return
             End If
@@ -990,7 +990,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
 
             ' 确认操作
             Dim confirmResult As Integer = MessageBox.Show(
-                $"确定要将单价 {priceToare} 应用到同组的 {targetGroup.Count} 个单元格吗？" & vbCrLf & vbCrLf &
+                $"确定要将单价 {priceToApply} 应用到同组的 {targetGroup.Count} 个单元格吗？" & vbCrLf & vbCrLf &
                 $"被对比内容：{row.KeyText}",
                 "确认应用",
                 MessageBoxButtons.YesNo,
@@ -1040,7 +1040,7 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
                     Try
                         ' This writes the chosen row's trimmed display text, not its normalized
                         ' value.
-                        cell.Value2 = priceToare
+                        cell.Value2 = priceToApply
                         successCount += 1
                     Catch
                         failCount += 1

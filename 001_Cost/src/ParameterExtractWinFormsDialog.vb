@@ -1092,7 +1092,7 @@ Public Class ParameterExtractWinFormsDialog
                                                                           For idx As Integer = 0 To _rows.Count - 1
                                                                               Dim rowItem As ParameterExtractRow = _rows(idx)
                                                                               Dim writeCell As Excel.Range = Nothing
-                                                                              Dim pRow2 As Integer = 0
+                                                                              Dim writeRow As Integer = 0
                                                                               Try
                                                                                   If firstSourceRow > 0 AndAlso rowItem.SourceRow > 0 AndAlso baseRow > 0 Then
                                                                                       ' The write row keeps the source layout: it is the
@@ -1101,8 +1101,8 @@ Public Class ParameterExtractWinFormsDialog
                                                                                       ' and 9 with the start cell on row 20 write to rows
                                                                                       ' 20, 21 and 24, so gaps left by skipped blank rows
                                                                                       ' stay aligned.
-                                                                                      pRow2 = baseRow + (rowItem.SourceRow - firstSourceRow)
-                                                                                      writeCell = TryCast(startCell.Worksheet.Cells(pRow2, baseCol), Excel.Range)
+                                                                                      writeRow = baseRow + (rowItem.SourceRow - firstSourceRow)
+                                                                                      writeCell = TryCast(startCell.Worksheet.Cells(writeRow, baseCol), Excel.Range)
                                                                                   Else
                                                                                       ' Rows with no source row fall back to stacking
                                                                                       ' straight down from the start cell, one row per
@@ -1312,13 +1312,13 @@ Public Class ParameterExtractWinFormsDialog
             If rowItem Is Nothing Then Continue For
 
             Dim cell As Excel.Range = Nothing
-            Dim pRow3 As Integer = 0
+            Dim writeRow As Integer = 0
             Try
                 If firstSourceRow > 0 AndAlso rowItem.SourceRow > 0 AndAlso baseRow > 0 Then
                     ' This must compute the same target cell as the price write-back loop. The
                     ' undo snapshot then covers exactly the cells that will be overwritten.
-                    pRow3 = baseRow + (rowItem.SourceRow - firstSourceRow)
-                    cell = TryCast(targetSheet.Cells(pRow3, baseCol), Excel.Range)
+                    writeRow = baseRow + (rowItem.SourceRow - firstSourceRow)
+                    cell = TryCast(targetSheet.Cells(writeRow, baseCol), Excel.Range)
                 Else
                     cell = startCell.Offset(idx, 0)
                 End If

@@ -1306,7 +1306,7 @@ Partial Public Class NavigationWinFormsPanel
         If selectedNames.Count = 0 Then Return
 
         ' Counts worksheets only; chart sheets are not included.
-        Dim wholeCount = CType(wb.Worksheets.Count, Integer)
+        Dim wholeCount = wb.Worksheets.Count
         If wholeCount <= 1 Then
             MessageBox.Show("当前工作簿只剩 1 个工作表，不能删除。", "删除", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return

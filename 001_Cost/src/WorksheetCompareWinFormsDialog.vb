@@ -118,9 +118,9 @@ Public Class WorksheetCompareWinFormsDialog
         Dim sideMargin As Integer = 16
         Dim rowGap As Integer = 12
 
-        WinFormsDialogHelper.ApplyFeatureDialogBaseStyle(Me, "工作表对比", New Size(860, 160), New Size(760, 160), Size.Empty, True, True)
+        WinFormsDialogHelper.ApplyFeatureDialogBaseStyle(Me, "工作表对比", New Size(BaseDialogClientWidth, CompactDialogMinimumClientHeight), New Size(760, CompactDialogMinimumClientHeight), Size.Empty, True, True)
         Me.MinimizeBox = True
-        Dim clientWidth As Integer = 860
+        Dim clientWidth As Integer = BaseDialogClientWidth
         ' Temporary height; the real height is set from the content by
         ' ApplyCompactContentClientHeight at the end of this method.
         Me.ClientSize = New Size(clientWidth, 100)
@@ -504,7 +504,7 @@ Public Class WorksheetCompareWinFormsDialog
         ApplyAdaptiveLayout(True)
         ApplyCompactContentClientHeight(True)
         AddHandler Me.ClientSizeChanged, AddressOf WorksheetCompareWinFormsDialog_ClientSizeChanged
-        Dim ofsW As Single = WinFormsDialogHelper.GetAdaptiveFontScale(Me, New Size(860, _totalContentHeight), 0.9!, 1.08!)
+        Dim ofsW As Single = WinFormsDialogHelper.GetAdaptiveFontScale(Me, New Size(BaseDialogClientWidth, _totalContentHeight), 0.9!, 1.08!)
         WinFormsDialogHelper.ApplyResponsiveFontScaling(Me, ofsW, 8!, 10.5!)
         UpdateCompareModeUI()
     End Sub
@@ -542,7 +542,7 @@ Public Class WorksheetCompareWinFormsDialog
         Dim requiredHeight As Integer = Math.Max(0, btnY + btnCompare.Height + controlGap)
         ' The scroll extent only grows here: both dimensions keep any larger value already set,
         ' and 860 is the width floor.
-        Me.AutoScrollMinSize = New Size(Math.Max(Me.AutoScrollMinSize.Width, 860), Math.Max(Me.AutoScrollMinSize.Height, requiredHeight))
+        Me.AutoScrollMinSize = New Size(Math.Max(Me.AutoScrollMinSize.Width, BaseDialogClientWidth), Math.Max(Me.AutoScrollMinSize.Height, requiredHeight))
     End Sub
 
     ''' <summary>

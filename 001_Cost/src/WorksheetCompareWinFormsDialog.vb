@@ -504,8 +504,8 @@ Public Class WorksheetCompareWinFormsDialog
         ApplyAdaptiveLayout(True)
         ApplyCompactContentClientHeight(True)
         AddHandler Me.ClientSizeChanged, AddressOf WorksheetCompareWinFormsDialog_ClientSizeChanged
-        Dim ofsW As Single = WinFormsDialogHelper.GetAdaptiveFontScale(Me, New Size(BaseDialogClientWidth, _totalContentHeight), 0.9!, 1.08!)
-        WinFormsDialogHelper.ApplyResponsiveFontScaling(Me, ofsW, 8!, 10.5!)
+        Dim fontScale As Single = WinFormsDialogHelper.GetAdaptiveFontScale(Me, New Size(BaseDialogClientWidth, _totalContentHeight), 0.9!, 1.08!)
+        WinFormsDialogHelper.ApplyResponsiveFontScaling(Me, fontScale, 8!, 10.5!)
         UpdateCompareModeUI()
     End Sub
 

@@ -1043,8 +1043,8 @@ Public Class PriceSyncWinFormsDialog
         Dim selectedColumnIndex As Integer = -1
         If gridPreview.CurrentCell IsNot Nothing Then
             selectedColumnIndex = gridPreview.CurrentCell.ColumnIndex
-            Dim selectedItem2 As 价格同步.PriceSyncItemPreviewRow = TryCast(gridPreview.Rows(gridPreview.CurrentCell.RowIndex).Tag, 价格同步.PriceSyncItemPreviewRow)
-            If selectedItem2 IsNot Nothing Then selectedTargetRow = selectedItem2.TargetRow
+            Dim currentPreviewRow As 价格同步.PriceSyncItemPreviewRow = TryCast(gridPreview.Rows(gridPreview.CurrentCell.RowIndex).Tag, 价格同步.PriceSyncItemPreviewRow)
+            If currentPreviewRow IsNot Nothing Then selectedTargetRow = currentPreviewRow.TargetRow
         End If
 
         Dim scrollingRowIndex As Integer = -1

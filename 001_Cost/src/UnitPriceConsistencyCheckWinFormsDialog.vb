@@ -567,39 +567,39 @@ Public Class UnitPriceConsistencyCheckWinFormsDialog
 
         Dim usedArea As Excel.Range = Nothing
         Try
-            Dim ws0 As Excel.Worksheet = area.Worksheet
-            If ws0 IsNot Nothing Then
+            Dim ws As Excel.Worksheet = area.Worksheet
+            If ws IsNot Nothing Then
                 ' 使用 Find 方法获取真正有值的区域边界（反向搜索）
                 Dim lastRow As Long = 0
                 Dim lastCol As Long = 0
 
                 ' 搜索最后一个有值的行
-                Dim cellWithValue = ws0.Cells.Find("*",
-                                                    ws0.Cells(1, 1),
+                Dim lastRowCell = ws.Cells.Find("*",
+                                                    ws.Cells(1, 1),
                                                     Excel.XlFindLookIn.xlValues,
                                                     Excel.XlLookAt.xlPart,
                                                     Excel.XlSearchOrder.xlByRows,
                                                     Excel.XlSearchDirection.xlPrevious)
 
-                If cellWithValue IsNot Nothing Then
-                    lastRow = cellWithValue.Row
+                If lastRowCell IsNot Nothing Then
+                    lastRow = lastRowCell.Row
                 End If
 
                 ' 搜索最后一个有值的列
-                Dim cellWithValue2 = ws0.Cells.Find("*",
-                                                     ws0.Cells(1, 1),
+                Dim lastColumnCell = ws.Cells.Find("*",
+                                                     ws.Cells(1, 1),
                                                      Excel.XlFindLookIn.xlValues,
                                                      Excel.XlLookAt.xlPart,
                                                      Excel.XlSearchOrder.xlByColumns,
                                                      Excel.XlSearchDirection.xlPrevious)
 
-                If cellWithValue2 IsNot Nothing Then
-                    lastCol = cellWithValue2.Column
+                If lastColumnCell IsNot Nothing Then
+                    lastCol = lastColumnCell.Column
                 End If
 
                 ' 如果找到有值的单元格，创建范围
                 If lastRow > 0 AndAlso lastCol > 0 Then
-                    Dim ur As Excel.Range = ws0.Range(ws0.Cells(1, 1), ws0.Cells(lastRow, lastCol))
+                    Dim ur As Excel.Range = ws.Range(ws.Cells(1, 1), ws.Cells(lastRow, lastCol))
                     ' 求交集，确保只处理被选中的区域且都有值的部分
                     usedArea = _excelApp.Intersect(area, ur)
                 End If

@@ -1951,8 +1951,8 @@ Partial Public Class NavigationWinFormsPanel
                 prog.UpdateStatus("正在添加返回链接...", 72)
                 For i = 0 To sheetsToList.Count - 1
                     Try
-                        Dim ws2 = TryCast(wb.Worksheets(sheetsToList(i)), Excel.Worksheet)
-                        If ws2 IsNot Nothing Then
+                        Dim ws = TryCast(wb.Worksheets(sheetsToList(i)), Excel.Worksheet)
+                        If ws IsNot Nothing Then
                             Dim lastCol As Long = 1
                             Dim reuseBackCol As Boolean = False
                             Try
@@ -1962,10 +1962,10 @@ Partial Public Class NavigationWinFormsPanel
                                 ' never before column B. For example, data up to
                                 ' column E puts the link in F1, and an empty sheet gets it in
                                 ' B1.
-                                Dim foundCell = ws2.Cells.Find("*",
+                                Dim foundCell = ws.Cells.Find("*",
                                     SearchOrder:=Excel.XlSearchOrder.xlByColumns,
                                     SearchDirection:=Excel.XlSearchDirection.xlPrevious,
-                                    After:=ws2.Cells(1, 1))
+                                    After:=ws.Cells(1, 1))
                                 If foundCell IsNot Nothing Then
                                     lastCol = foundCell.Column
                                     reuseBackCol = (foundCell.Row = 1 AndAlso String.Equals(CStr(foundCell.Value2), "返回目录", StringComparison.Ordinal))
@@ -1974,10 +1974,10 @@ Partial Public Class NavigationWinFormsPanel
                             End Try
                             ' lastCol stays 1 when Find returns Nothing or throws.
                             Dim backColIdx As Integer = If(reuseBackCol, CInt(lastCol), Math.Max(CInt(lastCol) + 1, 2))
-                            Dim backCell As Excel.Range = ws2.Cells(1, backColIdx)
+                            Dim backCell As Excel.Range = ws.Cells(1, backColIdx)
                             backCell.Value2 = "返回目录"
                             Try
-                                ws2.Hyperlinks.Add(backCell, "", $"'{tocName}'!A1", , "返回目录")
+                                ws.Hyperlinks.Add(backCell, "", $"'{tocName}'!A1", , "返回目录")
                             Catch
                             End Try
                             backCell.Font.Name = "微软雅黑"

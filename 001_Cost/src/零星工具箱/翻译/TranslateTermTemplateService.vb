@@ -16,41 +16,41 @@ Public NotInheritable Class TranslateTermTemplateService
             Throw New ArgumentException("未指定模板保存路径。", "savePath")
         End If
 
-        Dim workbookSheet = New OpenXmlWorkbookTableHelper.WorkbookSheet()
-        workbookSheet.Name = "导入说明"
-        workbookSheet.BoldRowIndexes.Add(1)
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("中英专业词库导入说明"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow(""))
+        Dim instructionsSheet = New OpenXmlWorkbookTableHelper.WorkbookSheet()
+        instructionsSheet.Name = "导入说明"
+        instructionsSheet.BoldRowIndexes.Add(1)
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("中英专业词库导入说明"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow(""))
         ' These notes restate what ImportTemplate enforces: last duplicate wins, priority 1-1000
         ' defaulting to 100, and blank enabled meaning on. Keep them in step with the parsing
         ' below.
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("1. 仅修改【中英词库】工作表，不要删除第一行表头。"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("2. 必填列：中文、英文；同一个中文术语重复时，以最后一行为准。"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("3. 优先级范围为 1-1000，数值越大越优先；留空时使用 100。"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("4. 启用列支持：是/否、1/0、true/false；留空时默认启用。"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("5. 导入采用新增或更新方式，不会删除模板中未出现的现有术语。"))
-        workbookSheet.Rows.Add(TranslateTermTemplateService.CreateRow("6. 每条记录会自动用于中文→英文及英文→中文两个翻译方向。"))
-        workbookSheet.ColumnWidths.Add(78.0)
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("1. 仅修改【中英词库】工作表，不要删除第一行表头。"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("2. 必填列：中文、英文；同一个中文术语重复时，以最后一行为准。"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("3. 优先级范围为 1-1000，数值越大越优先；留空时使用 100。"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("4. 启用列支持：是/否、1/0、true/false；留空时默认启用。"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("5. 导入采用新增或更新方式，不会删除模板中未出现的现有术语。"))
+        instructionsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("6. 每条记录会自动用于中文→英文及英文→中文两个翻译方向。"))
+        instructionsSheet.ColumnWidths.Add(78.0)
 
-        Dim workbookSheet2 = New OpenXmlWorkbookTableHelper.WorkbookSheet()
-        workbookSheet2.Name = DataSheetName
-        workbookSheet2.BoldRowIndexes.Add(1)
+        Dim termsSheet = New OpenXmlWorkbookTableHelper.WorkbookSheet()
+        termsSheet.Name = DataSheetName
+        termsSheet.BoldRowIndexes.Add(1)
         ' These titles must stay among the aliases in BuildHeaderMap, or re-import cannot find the
         ' header row.
-        workbookSheet2.Rows.Add(TranslateTermTemplateService.CreateRow("中文", "英文", "分类", "优先级", "启用"))
-        workbookSheet2.ColumnWidths.Add(30.0)
-        workbookSheet2.ColumnWidths.Add(42.0)
-        workbookSheet2.ColumnWidths.Add(18.0)
-        workbookSheet2.ColumnWidths.Add(12.0)
-        workbookSheet2.ColumnWidths.Add(10.0)
+        termsSheet.Rows.Add(TranslateTermTemplateService.CreateRow("中文", "英文", "分类", "优先级", "启用"))
+        termsSheet.ColumnWidths.Add(30.0)
+        termsSheet.ColumnWidths.Add(42.0)
+        termsSheet.ColumnWidths.Add(18.0)
+        termsSheet.ColumnWidths.Add(12.0)
+        termsSheet.ColumnWidths.Add(10.0)
 
         For Each item As TranslateTerm In TranslateTermStore.LoadChineseEnglishPairs()
             ' Priority is written in invariant culture and enabled as 是/否. This way the parsing in
             ' ImportTemplate reads exported rows back unchanged.
-            workbookSheet2.Rows.Add(TranslateTermTemplateService.CreateRow(item.SourceText, item.TargetText, item.Category, item.Priority.ToString(CultureInfo.InvariantCulture), If(item.IsEnabled, "是", "否")))
+            termsSheet.Rows.Add(TranslateTermTemplateService.CreateRow(item.SourceText, item.TargetText, item.Category, item.Priority.ToString(CultureInfo.InvariantCulture), If(item.IsEnabled, "是", "否")))
         Next
 
-        OpenXmlWorkbookTableHelper.ExportWorkbook(savePath, New OpenXmlWorkbookTableHelper.WorkbookSheet() {workbookSheet, workbookSheet2})
+        OpenXmlWorkbookTableHelper.ExportWorkbook(savePath, New OpenXmlWorkbookTableHelper.WorkbookSheet() {instructionsSheet, termsSheet})
     End Sub
 
     ''' <summary>
@@ -70,7 +70,7 @@ Public NotInheritable Class TranslateTermTemplateService
         ' Columns are found by title, so their order may change and unknown columns are ignored.
         Dim columnIndexMap = TranslateTermTemplateService.BuildHeaderMap(table(headerRow))
         ' Keyed by Chinese text ignoring case, so a later duplicate row replaces an earlier one.
-        Dim term As Dictionary(Of String, TranslateTerm) = New Dictionary(Of String, TranslateTerm)(StringComparer.OrdinalIgnoreCase)
+        Dim termsByChinese As Dictionary(Of String, TranslateTerm) = New Dictionary(Of String, TranslateTerm)(StringComparer.OrdinalIgnoreCase)
 
         For i = headerRow + 1 To table.Count - 1
             Dim row = table(i)
@@ -86,33 +86,33 @@ Public NotInheritable Class TranslateTermTemplateService
                     Throw New InvalidOperationException("第 " & (i + 1).ToString() & " 行未填写英文术语。")
                 End If
 
-                Dim num As Integer = 100
-                Dim text As String = TranslateTermTemplateService.GetCell(row, columnIndexMap, "priority").Trim()
+                Dim priority As Integer = 100
+                Dim priorityText As String = TranslateTermTemplateService.GetCell(row, columnIndexMap, "priority").Trim()
                 ' NumberStyles.Integer allows no thousands separator or decimal point, so "1,000"
                 ' or "50.0" is rejected. A blank cell keeps 100.
-                If text.Length > 0 AndAlso (Not Integer.TryParse(text, NumberStyles.Integer, invariantCulture, num) OrElse num < 1 OrElse num > 1000) Then
+                If priorityText.Length > 0 AndAlso (Not Integer.TryParse(priorityText, NumberStyles.Integer, invariantCulture, priority) OrElse priority < 1 OrElse priority > 1000) Then
                     Throw New InvalidOperationException("第 " & (i + 1).ToString() & " 行优先级无效，请填写 1-1000 的整数。")
                 End If
 
                 Dim isEnabled As Boolean = TranslateTermTemplateService.ParseEnabled(TranslateTermTemplateService.GetCell(row, columnIndexMap, "enabled"), i + 1)
-                term(chineseText) = New TranslateTerm With {
+                termsByChinese(chineseText) = New TranslateTerm With {
                     .SourceText = chineseText,
                     .TargetText = englishText,
                     .SourceLanguage = "zh",
                     .TargetLanguage = "en",
                     .Category = TranslateTermTemplateService.GetCell(row, columnIndexMap, "category").Trim(),
-                    .Priority = num,
+                    .Priority = priority,
                     .IsEnabled = isEnabled
                 }
             End If
         Next i
 
         ' A sheet with only a header or blank rows throws instead of importing an empty list.
-        If term.Count = 0 Then
+        If termsByChinese.Count = 0 Then
             Throw New InvalidOperationException("词库模板中没有可导入的术语。")
         End If
 
-        Return TranslateTermStore.ImportChineseEnglishPairs(term.Values.ToList())
+        Return TranslateTermStore.ImportChineseEnglishPairs(termsByChinese.Values.ToList())
     End Function
 
     Private Shared Function FindHeaderRow(table As List(Of List(Of String))) As Integer
@@ -203,12 +203,12 @@ Public NotInheritable Class TranslateTermTemplateService
             Return ""
         End If
 
-        Dim num As Integer = map(key)
-        If num < 0 OrElse num >= row.Count Then
+        Dim columnIndex As Integer = map(key)
+        If columnIndex < 0 OrElse columnIndex >= row.Count Then
             Return ""
         End If
 
-        Return If(row(num), "")
+        Return If(row(columnIndex), "")
     End Function
 
     Private Shared Function CreateRow(ParamArray values As String()) As List(Of String)

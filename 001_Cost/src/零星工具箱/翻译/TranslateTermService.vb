@@ -42,27 +42,27 @@ Public NotInheritable Class TranslateTermService
             Return result
         End If
 
-        Dim stringSet As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim seenSources As HashSet(Of String) = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-        For Each item1 As TranslateTerm In terms
-            If item1 Is Nothing OrElse String.IsNullOrWhiteSpace(item1.SourceText) OrElse String.IsNullOrWhiteSpace(item1.TargetText) Then
+        For Each term As TranslateTerm In terms
+            If term Is Nothing OrElse String.IsNullOrWhiteSpace(term.SourceText) OrElse String.IsNullOrWhiteSpace(term.TargetText) Then
                 Continue For
             End If
 
-            For Each item2 As TranslateSelectionItem In items
-                If item2 Is Nothing OrElse String.IsNullOrWhiteSpace(item2.Text) OrElse item2.Text.IndexOf(item1.SourceText, StringComparison.OrdinalIgnoreCase) < 0 Then
+            For Each item As TranslateSelectionItem In items
+                If item Is Nothing OrElse String.IsNullOrWhiteSpace(item.Text) OrElse item.Text.IndexOf(term.SourceText, StringComparison.OrdinalIgnoreCase) < 0 Then
                     Continue For
                 End If
 
-                Dim key As String = item1.SourceText.Trim()
+                Dim key As String = term.SourceText.Trim()
                 ' The match uses the untrimmed source, but duplicates are found by the trimmed
                 ' source. A later term with the same trimmed source is dropped, so the earlier one
                 ' wins.
-                If Not stringSet.Add(key) Then
+                If Not seenSources.Add(key) Then
                     Exit For
                 End If
 
-                result.Add(item1)
+                result.Add(term)
                 If result.Count >= maxTerms Then
                     Return result
                 End If
@@ -102,17 +102,17 @@ Public NotInheritable Class TranslateTermService
             Return ""
         Else
             Dim chars As List(Of Char) = New List(Of Char)()
-            Dim str As String = value.Trim()
+            Dim trimmed As String = value.Trim()
 
-            For i = 0 To str.Length - 1
-                Dim obj As Char = str(i)
+            For i = 0 To trimmed.Length - 1
+                Dim ch As Char = trimmed(i)
 
-                If Not Char.IsWhiteSpace(obj) Then
-                    Select Case obj
+                If Not Char.IsWhiteSpace(ch) Then
+                    Select Case ch
                         Case "."c, "("c, ")"c, ","c, "、"c, "，"c, "（"c, "）"c, "。"c, ";"c, "；"c, ":"c, "："c
 
                         Case Else
-                            chars.Add(obj)
+                            chars.Add(ch)
                     End Select
                 End If
             Next

@@ -71,8 +71,8 @@ Namespace 零星工具箱.批量处理.Shared
                 Dim scanCount As Long = 0
                 If bounds IsNot Nothing Then
                     scanCount = If(mode = BatchDeleteEmptyMode.Rows,
-                        CType((CLng(bounds.EndRow) - CLng(bounds.StartRow) + 1), Long),
-                        CType((CLng(bounds.EndColumn) - CLng(bounds.StartColumn) + 1), Long))
+                        CLng(bounds.EndRow) - CLng(bounds.StartRow) + 1,
+                        CLng(bounds.EndColumn) - CLng(bounds.StartColumn) + 1)
                 End If
 
                 If scanCount <= 0 Then

@@ -149,7 +149,7 @@ Namespace 零星工具箱.美化表格
             ' 10 - 4 = 395.5 pt, and × 0.98 that is 387.59 pt. A required 800 pt then needs
             ' ceil(2.064) = 3 rows.
             Dim reservedDeltaPoints As Double = If(useMaximumHeightLimit, 0, Math.Min(30, Math.Max(0, safeDelta)))
-            Dim singleRowHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, MaximumExcelRowHeightPoints - reservedDeltaPoints - 4)
+            Dim singleRowHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, MaximumExcelRowHeightPoints - reservedDeltaPoints - CellVerticalPaddingPoints)
             Dim singleRowSafeHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, singleRowHeightPoints * 0.98)
             If singleRowSafeHeightPoints <= 0 Then
                 Return 1
@@ -281,7 +281,7 @@ Namespace 零星工具箱.美化表格
                     Using textFont As System.Drawing.Font = CreateFontFromCell(cell)
                         ' The 12 pt padding matches the required-height measurement, so splitting
                         ' and row sizing see the same width.
-                        Dim availableWidthPixels As Integer = GetAvailableCellTextWidthPixels(cell, measureGraphics, 12)
+                        Dim availableWidthPixels As Integer = GetAvailableCellTextWidthPixels(cell, measureGraphics, PrintSafeCellHorizontalPaddingPoints)
                         Dim availableHeightPixels As Integer
                         If useMaximumHeightLimit Then
                             availableHeightPixels = GetMaximumTextHeightPixels(measureGraphics)
@@ -436,7 +436,7 @@ Namespace 零星工具箱.美化表格
 
             ' A fixed 6 pt padding. The result keeps at least 4 pt of width. Indent takes 3 pt per
             ' level.
-            availableWidthPoints = Math.Max(4, availableWidthPoints - 6)
+            availableWidthPoints = Math.Max(4, availableWidthPoints - CellHorizontalPaddingPoints)
 
             Return Math.Max(1, CInt(Math.Floor(availableWidthPoints * graphics.DpiX / 72.0)))
         End Function
@@ -473,7 +473,7 @@ Namespace 零星工具箱.美化表格
             ' DPI. A very large safeDelta makes the line height negative, and the 36 pt floor then
             ' applies.
             Dim reservedDeltaPoints As Double = Math.Max(0, safeDelta)
-            Dim safeLineHeightPoints As Double = MaximumExcelRowHeightPoints - reservedDeltaPoints - 4
+            Dim safeLineHeightPoints As Double = MaximumExcelRowHeightPoints - reservedDeltaPoints - CellVerticalPaddingPoints
             Dim safeTextHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, safeLineHeightPoints * SafeCellFillRatio)
             Return Math.Max(1, CInt(Math.Floor(safeTextHeightPoints * graphics.DpiY / 72.0)))
         End Function
@@ -484,7 +484,7 @@ Namespace 零星工具箱.美化表格
 
             ' No reserve and no fill ratio: 405.5 pt, or 540 px at 96 DPI. This is used when the
             ' caller asks for the full Excel row limit.
-            Dim maximumTextHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, MaximumExcelRowHeightPoints - 4)
+            Dim maximumTextHeightPoints As Double = Math.Max(MinimumSafeTextHeightPoints, MaximumExcelRowHeightPoints - CellVerticalPaddingPoints)
             Return Math.Max(1, CInt(Math.Floor(maximumTextHeightPoints * graphics.DpiY / 72.0)))
         End Function
         ''' <summary>
@@ -495,7 +495,7 @@ Namespace 零星工具箱.美化表格
         ''' </summary>
         Private Shared Function GetPrintSafeHeightMultiplier(ByVal cell As Range, ByVal textFont As System.Drawing.Font, ByVal measuredHeightPixels As Integer, ByVal graphics As Graphics) As Double
             If cell Is Nothing OrElse textFont Is Nothing OrElse graphics Is Nothing OrElse measuredHeightPixels <= 0 Then
-                Return 1.06
+                Return PrintSafeBaseHeightMultiplier
             End If
 
             Dim columnWidthPoints As Double = GetEffectiveCellWidthPoints(cell)
@@ -503,7 +503,7 @@ Namespace 零星工具箱.美化表格
             ' Measured pixels divided by the font's line height. This gives a rough count of
             ' wrapped lines.
             Dim estimatedLineCount As Double = Math.Max(1, measuredHeightPixels / lineHeightPoints)
-            Dim multiplier As Double = 1.06
+            Dim multiplier As Double = PrintSafeBaseHeightMultiplier
 
             If columnWidthPoints > 0 AndAlso columnWidthPoints < PrintSafeMediumColumnWidthPoints Then
                 ' Widths below 70 pt are clamped to 70, so this term peaks at 1 for every narrow
@@ -524,7 +524,7 @@ Namespace 零星工具箱.美化表格
                 multiplier += 0.08
             End If
 
-            Return Math.Max(1.06, Math.Min(PrintSafeMaximumHeightMultiplier, multiplier))
+            Return Math.Max(PrintSafeBaseHeightMultiplier, Math.Min(PrintSafeMaximumHeightMultiplier, multiplier))
         End Function
         Private Shared Function GetPrintSafeTextHeightLimitPixels(ByVal cell As Range, ByVal textFont As System.Drawing.Font, ByVal measuredHeightPixels As Integer, ByVal graphics As Graphics, ByVal safeDelta As Double) As Integer
             If cell Is Nothing OrElse textFont Is Nothing OrElse graphics Is Nothing OrElse measuredHeightPixels <= 0 Then
@@ -540,7 +540,7 @@ Namespace 零星工具箱.美化表格
             ' that takes a cell, so a prefix that fits this limit also fits the row after
             ' compensation. Keep the two in step. Example: safeDelta 10 leaves 409.5 - 10 - 14 =
             ' 385.5 pt; with multiplier 1.2 that is 321.25 pt, or 428 px at 96 DPI.
-            Dim allowedHeightPoints As Double = MaximumExcelRowHeightPoints - Math.Max(0, safeDelta) - 8 - 6
+            Dim allowedHeightPoints As Double = MaximumExcelRowHeightPoints - Math.Max(0, safeDelta) - PrintSafeCellVerticalPaddingPoints - PrintSafeMinimumExtraHeightPoints
             ' Once safeDelta reaches 359.5 the allowance is at or below 36 pt. Zero is returned,
             ' and TryCreateTextSplit then skips this cap.
             If allowedHeightPoints <= MinimumSafeTextHeightPoints Then
@@ -561,7 +561,7 @@ Namespace 零星工具箱.美化表格
             End If
 
             Using textFont As System.Drawing.Font = CreateFontFromCell(cell)
-                Dim availableWidthPixels As Integer = GetAvailableCellTextWidthPixels(cell, graphics, 12)
+                Dim availableWidthPixels As Integer = GetAvailableCellTextWidthPixels(cell, graphics, PrintSafeCellHorizontalPaddingPoints)
                 If availableWidthPixels <= 1 Then
                     Return 0
                 End If
@@ -576,7 +576,7 @@ Namespace 零星工具箱.美化表格
                 Dim wrappedHeightPoints As Double = wrappedHeightPixels * 72.0 / graphics.DpiY
                 Dim safetyMultiplier As Double = GetPrintSafeHeightMultiplier(cell, textFont, wrappedHeightPixels, graphics)
                 ' Even a single short line reserves at least 36 pt.
-                Return Math.Max(MinimumSafeTextHeightPoints, wrappedHeightPoints * safetyMultiplier + 8 + 6)
+                Return Math.Max(MinimumSafeTextHeightPoints, wrappedHeightPoints * safetyMultiplier + PrintSafeCellVerticalPaddingPoints + PrintSafeMinimumExtraHeightPoints)
             End Using
         End Function
         Private Shared Function GetPrintSafeRequiredRowHeightPoints(ByVal ws As Worksheet, ByVal rowIndex As Integer, ByVal dataColumns As IList(Of Integer), ByVal graphics As Graphics) As Double

@@ -301,7 +301,7 @@ Namespace 零星工具箱.美化表格
                  ' The fixed 12 + 8 points plus the per-line slack are added after the multiplier.
                  ' Example at 96 DPI: 128 px gives 96 pt and 8 lines; multiplier 1.098 and slack
                  ' 3.6 give about 129 pt.
-                 Dim candidateRequiredHeight As Double = baseRequiredHeight * safetyMultiplier + 12.0 + 8.0 + rowHitSlack
+                 Dim candidateRequiredHeight As Double = baseRequiredHeight * safetyMultiplier + PrintVisibleVerticalPaddingPoints + PrintVisibleMinimumExtraHeightPoints + rowHitSlack
 
                  ' 行高的主判在 普通行合并原文，这个阶段只估不改；但估得太宽松会让无需处理的行被提前进入合并链。这里只补充读到最终文本的紧凑上界：覆盖列宽里会左右缩小的槽标题/空格内容长度，不把“多字体乱了”的整行直接放进来。
                  Dim compactRequiredHeight As Double = GetPrintVisibleCompactRequiredHeightPoints(normalizedText, textFont, availableWidth, graphics)
@@ -452,7 +452,7 @@ Namespace 零星工具箱.美化表格
                      stringFormat.Trimming = StringTrimming.None
                      ' The huge height keeps the result from clipping, while the width bound
                      ' forces wrapping.
-                     Dim measuredSize As SizeF = graphics.MeasureString(text, textFont, New SizeF(CSng(Math.Max(1, availableWidthPixels)), 200000.0F), stringFormat)
+                     Dim measuredSize As SizeF = graphics.MeasureString(text, textFont, New SizeF(CSng(Math.Max(1, availableWidthPixels)), MaximumTextMeasureHeightPixels), stringFormat)
                      Return Math.Max(0, CInt(Math.Ceiling(measuredSize.Height)))
                  End Using
              Catch
@@ -501,9 +501,9 @@ Namespace 零星工具箱.美化表格
 
              Try
                  ' An extra 6% is added for leading.
-                 Return Math.Max(CDbl(textFont.Height), CDbl(textFont.GetHeight(graphics))) * 1.06
+                 Return Math.Max(CDbl(textFont.Height), CDbl(textFont.GetHeight(graphics))) * PrintVisibleLineHeightMultiplier
              Catch
-                 Return Math.Max(12.0, CDbl(textFont.Height)) * 1.06
+                 Return Math.Max(12.0, CDbl(textFont.Height)) * PrintVisibleLineHeightMultiplier
              End Try
          End Function
 

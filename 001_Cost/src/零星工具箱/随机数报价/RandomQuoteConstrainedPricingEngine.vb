@@ -48,7 +48,7 @@ Public Class RandomQuoteConstrainedPricingEngine
             ' True means the group ended with no inversion, not that a row changed.
             corrected = ApplyMonotonicCorrection(groupRows, generated, rate)
             If corrected Then Exit For
-            rate = Math.Max(0.002D, rate * 0.85D)
+            rate = Math.Max(MinimumRate, rate * 0.85D)
         Next
 
         If Not corrected Then
@@ -57,7 +57,7 @@ Public Class RandomQuoteConstrainedPricingEngine
             ' emitted whatever the final check returns.
             generated = CreateConservativeRows(groupRows, supplierIndex)
             ApplySameItemConsistency(groupRows, generated)
-            ApplyMonotonicCorrection(groupRows, generated, 0.002D)
+            ApplyMonotonicCorrection(groupRows, generated, MinimumRate)
         End If
 
         For Each row In generated

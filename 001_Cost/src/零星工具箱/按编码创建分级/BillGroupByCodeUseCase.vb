@@ -47,16 +47,16 @@ Public NotInheritable Class BillGroupByCodeUseCase
 
                 If cleanDialog IsNot Nothing Then
                     Try
-                    Dim clr As Windows.Forms.DialogResult = Windows.Forms.DialogResult.Cancel
+                    Dim cleanDialogResult As Windows.Forms.DialogResult = Windows.Forms.DialogResult.Cancel
                     Try
-                        clr = cleanDialog.ShowDialog()
+                        cleanDialogResult = cleanDialog.ShowDialog()
                     Catch
-                        clr = Windows.Forms.DialogResult.Cancel
+                        cleanDialogResult = Windows.Forms.DialogResult.Cancel
                     End Try
 
                     ' If the cleaning dialog is cancelled or fails to open, the method still
                     ' continues to the scan, just without cleaning.
-                    If clr = Windows.Forms.DialogResult.OK Then
+                    If cleanDialogResult = Windows.Forms.DialogResult.OK Then
                         ' An invalid column selection stops the whole command before any progress
                         ' dialog has been created.
                         If Not cleanDialog.TryCommitSelections(False) Then
@@ -376,13 +376,13 @@ Public NotInheritable Class BillGroupByCodeUseCase
             AddInExecutionGuard.Pulse()
 
             ' 8. 创建分级
-            Dim oldSU As Boolean = True
-            Dim oldEE As Boolean = True
+            Dim oldScreenUpdating As Boolean = True
+            Dim oldEnableEvents As Boolean = True
             Dim oldCalc As Excel.XlCalculation = Excel.XlCalculation.xlCalculationAutomatic
 
             Try
-                Try : oldSU = app.ScreenUpdating : Catch : End Try
-                Try : oldEE = app.EnableEvents : Catch : End Try
+                Try : oldScreenUpdating = app.ScreenUpdating : Catch : End Try
+                Try : oldEnableEvents = app.EnableEvents : Catch : End Try
                 Try : oldCalc = app.Calculation : Catch : End Try
 
                 Try : app.ScreenUpdating = False : Catch : End Try
@@ -434,8 +434,8 @@ Public NotInheritable Class BillGroupByCodeUseCase
             Finally
                 ' The settings are restored even if grouping throws, so Excel is not left with
                 ' screen updating, events or automatic calculation off.
-                Try : app.ScreenUpdating = oldSU : Catch : End Try
-                Try : app.EnableEvents = oldEE : Catch : End Try
+                Try : app.ScreenUpdating = oldScreenUpdating : Catch : End Try
+                Try : app.EnableEvents = oldEnableEvents : Catch : End Try
                 Try : app.Calculation = oldCalc : Catch : End Try
             End Try
 
@@ -583,8 +583,8 @@ Public NotInheritable Class BillGroupByCodeUseCase
                 Finally
                     ' These restore the values saved before grouping, because this block turned
                     ' the same settings off again.
-                    Try : app.ScreenUpdating = oldSU : Catch : End Try
-                    Try : app.EnableEvents = oldEE : Catch : End Try
+                    Try : app.ScreenUpdating = oldScreenUpdating : Catch : End Try
+                    Try : app.EnableEvents = oldEnableEvents : Catch : End Try
                     Try : app.Calculation = oldCalc : Catch : End Try
                 End Try
             End If

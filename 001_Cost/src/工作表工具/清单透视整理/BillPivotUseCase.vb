@@ -145,7 +145,7 @@ Namespace 工作表工具.清单透视整理
                 End If
 
                 Dim rowCount As Integer = 0, colCount As Integer = 0
-                Dim throwValues As Object(,) = Nothing, throwFormulas As Object(,) = Nothing
+                Dim selectionValues As Object(,) = Nothing, selectionFormulas As Object(,) = Nothing
                 Try
                     rowCount = sel.Rows.Count
                     colCount = sel.Columns.Count
@@ -206,21 +206,21 @@ Namespace 工作表工具.清单透视整理
                     ' matching the 1-based layout of multi-cell reads.
                     If rowCount = 1 AndAlso colCount = 1 Then
                         Dim cellVal As Object = sel.Value2
-                        throwValues = New Object(1, 1) {}
-                        throwValues(1, 1) = cellVal
-                        throwFormulas = New Object(1, 1) {}
-                        throwFormulas(1, 1) = CType(sel.FormulaR1C1, Object)
+                        selectionValues = New Object(1, 1) {}
+                        selectionValues(1, 1) = cellVal
+                        selectionFormulas = New Object(1, 1) {}
+                        selectionFormulas(1, 1) = CType(sel.FormulaR1C1, Object)
                     Else
                         ' TryCast yields Nothing if Value2 is not a 2-D array. That case is
                         ' reported as unreadable below.
-                        throwValues = TryCast(sel.Value2, Object(,))
-                        throwFormulas = TryCast(CType(sel.FormulaR1C1, Object), Object(,))
+                        selectionValues = TryCast(sel.Value2, Object(,))
+                        selectionFormulas = TryCast(CType(sel.FormulaR1C1, Object), Object(,))
                     End If
                 Catch
-                    throwValues = Nothing
-                    throwFormulas = Nothing
+                    selectionValues = Nothing
+                    selectionFormulas = Nothing
                 End Try
-                If throwValues Is Nothing Then
+                If selectionValues Is Nothing Then
                     Try
                         If prog IsNot Nothing Then prog.Close()
                     Catch
@@ -231,7 +231,7 @@ Namespace 工作表工具.清单透视整理
                 End If
                 ' A blank array of the same 1-based shape keeps later formula indexing valid when
                 ' FormulaR1C1 could not be read as an array.
-                If throwFormulas Is Nothing Then throwFormulas = New Object(rowCount, colCount) {}
+                If selectionFormulas Is Nothing Then selectionFormulas = New Object(rowCount, colCount) {}
 
                 ' ---- 标题行（1-based，第一维行号，第二维列号）----
                 prog.UpdateStatus("正在分析列标题...", 12)
@@ -245,7 +245,7 @@ Namespace 工作表工具.清单透视整理
                 If startRowIndex > 1 Then
                     For c As Integer = 1 To colCount
                         Try
-                            Dim hdr As Object = throwValues(1, c)
+                            Dim hdr As Object = selectionValues(1, c)
                             cellHeaders(c) = If(hdr Is Nothing, "", hdr.ToString().Trim())
                         Catch
                             cellHeaders(c) = ""
@@ -258,17 +258,17 @@ Namespace 工作表工具.清单透视整理
                 Application.DoEvents()
                 AddInExecutionGuard.Pulse()
 
-                Dim rowValue As Boolean = False
-                Dim dataCheckColsW As List(Of Integer) = BuildDataCheckColumns(pivotCols, quantityCols, categoryCol, sectionCol, areaCol)
+                Dim rowHasData As Boolean = False
+                Dim dataCheckCols As List(Of Integer) = BuildDataCheckColumns(pivotCols, quantityCols, categoryCol, sectionCol, areaCol)
                 Dim dataRows As New List(Of Integer)
                 ' Rows above startRowIndex are never kept. A row is kept if any column from
                 ' BuildDataCheckColumns holds a non-blank value.
                 For r As Integer = startRowIndex To rowCount
-                    rowValue = False
-                    For Each c As Integer In dataCheckColsW
-                        If throwValues(r, c) IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(throwValues(r, c).ToString()) Then rowValue = True : Exit For
+                    rowHasData = False
+                    For Each c As Integer In dataCheckCols
+                        If selectionValues(r, c) IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(selectionValues(r, c).ToString()) Then rowHasData = True : Exit For
                     Next
-                    If rowValue Then dataRows.Add(r)
+                    If rowHasData Then dataRows.Add(r)
                 Next
                 If dataRows.Count = 0 Then
                     Try
@@ -293,12 +293,12 @@ Namespace 工作表工具.清单透视整理
                     For i As Integer = 0 To dataRows.Count - 1
                         Dim srcRow As Integer = dataRows(i)
                         For c As Integer = 1 To colCount
-                            filteredVals(i + 1, c) = throwValues(srcRow, c)
-                            filteredForms(i + 1, c) = throwFormulas(srcRow, c)
+                            filteredVals(i + 1, c) = selectionValues(srcRow, c)
+                            filteredForms(i + 1, c) = selectionFormulas(srcRow, c)
                         Next
                     Next
-                    throwValues = filteredVals
-                    throwFormulas = filteredForms
+                    selectionValues = filteredVals
+                    selectionFormulas = filteredForms
                     rowCount = dataRows.Count
                 End If
 
@@ -311,7 +311,7 @@ Namespace 工作表工具.清单透视整理
                 End Try
                 prog = Nothing
 
-                Using previewDialog As New BillPivotPreviewDialog(throwValues, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, cellHeaders, areaCol)
+                Using previewDialog As New BillPivotPreviewDialog(selectionValues, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, cellHeaders, areaCol)
                 Dim parentDialog As BillPivotWinFormsDialog = _currentDialog
                 Dim previewOwner As IWin32Window = Nothing
                 If parentDialog IsNot Nothing AndAlso Not parentDialog.IsDisposed Then
@@ -338,9 +338,9 @@ Namespace 工作表工具.清单透视整理
                 ' The formula array is rebuilt from previewDialog.SourceRows so it lines up row
                 ' for row with previewDialog.Values. Values and RowCount then replace the filtered
                 ' data, so the later steps work only on what the preview returned.
-                throwFormulas = RebuildPreviewFormulas(throwFormulas, previewDialog.SourceRows, colCount)
+                selectionFormulas = RebuildPreviewFormulas(selectionFormulas, previewDialog.SourceRows, colCount)
 
-                throwValues = previewDialog.Values
+                selectionValues = previewDialog.Values
                 rowCount = previewDialog.RowCount
 
                 prog = New PivotProgressDialog()
@@ -353,7 +353,7 @@ Namespace 工作表工具.清单透视整理
                 ' The flag is cleared before the hierarchy step. If it is True after the call, the
                 ' flow stops here: the main dialog stays open and the lock question is not asked.
                 _pivotFlowReturned = False
-                ApplyPivotWithHierarchy(app, sel, throwValues, throwFormulas, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, previewDialog.RowTypes, cellHeaders, prog, previewDialog.OutputColumns, areaCol, previewDialog.HierarchyDisplayTargetColumn)
+                ApplyPivotWithHierarchy(app, sel, selectionValues, selectionFormulas, rowCount, colCount, pivotCols, quantityCols, categoryCol, sectionCol, previewDialog.RowTypes, cellHeaders, prog, previewDialog.OutputColumns, areaCol, previewDialog.HierarchyDisplayTargetColumn)
                 If _pivotFlowReturned Then
                     If prog IsNot Nothing Then prog.Close()
                     prog = Nothing

@@ -692,7 +692,7 @@ Namespace 工作表工具.清单透视整理
             If writeChoice = DialogResult.Yes Then
                 ' The outline is applied to whatever sheet is active after writing. Both write
                 ' paths depend on that being the written sheet.
-                Dim costAppliedSheet = TryCast(CType(app, Excel.Application).ActiveSheet, Excel.Worksheet)
+                Dim costAppliedSheet = TryCast(app.ActiveSheet, Excel.Worksheet)
                 If costAppliedSheet IsNot Nothing Then
                     progressForm.UpdateStatus("正在设置分部工程分组格式...", 92)
                     AddInExecutionGuard.Pulse()
@@ -754,7 +754,7 @@ Namespace 工作表工具.清单透视整理
                                 afterDirectSegmentQty, afterDirectSegments, progressForm, afterHeaderRows, afterHeaderGroups)
 
                 ' 设置分部工程分组格式
-                Dim afterAppliedSheet = TryCast(CType(app, Excel.Application).ActiveSheet, Excel.Worksheet)
+                Dim afterAppliedSheet = TryCast(app.ActiveSheet, Excel.Worksheet)
                 If afterAppliedSheet IsNot Nothing Then
                     progressForm.UpdateStatus("正在设置分部工程分组格式...", 92)
                     AddInExecutionGuard.Pulse()

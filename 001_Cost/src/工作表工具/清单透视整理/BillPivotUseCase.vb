@@ -209,12 +209,12 @@ Namespace 工作表工具.清单透视整理
                         selectionValues = New Object(1, 1) {}
                         selectionValues(1, 1) = cellVal
                         selectionFormulas = New Object(1, 1) {}
-                        selectionFormulas(1, 1) = CType(sel.FormulaR1C1, Object)
+                        selectionFormulas(1, 1) = sel.FormulaR1C1
                     Else
                         ' TryCast yields Nothing if Value2 is not a 2-D array. That case is
                         ' reported as unreadable below.
                         selectionValues = TryCast(sel.Value2, Object(,))
-                        selectionFormulas = TryCast(CType(sel.FormulaR1C1, Object), Object(,))
+                        selectionFormulas = TryCast(sel.FormulaR1C1, Object(,))
                     End If
                 Catch
                     selectionValues = Nothing

@@ -277,11 +277,11 @@ Partial Public Class BillPivotUseCase
             ' Same-row R1C1 references to every quantity column, for example "=RC5+RC6+RC7" for
             ' three columns starting at column 5. The list is never empty, because at least one
             ' quantity column is always required.
-            Dim quantireColRefs As New List(Of String)
+            Dim quantityColRefs As New List(Of String)
             For i = 0 To requiredQuantityColumns - 1
-                quantireColRefs.Add("RC" & (amountColumn + i).ToString())
+                quantityColRefs.Add("RC" & (amountColumn + i).ToString())
             Next
-            Dim sumFormula = "=" & String.Join("+", quantireColRefs)
+            Dim sumFormula = "=" & String.Join("+", quantityColRefs)
             Try
                 Dim totalRange = newSheet.Range(
                     newSheet.Cells(5, quantityStartColumn),

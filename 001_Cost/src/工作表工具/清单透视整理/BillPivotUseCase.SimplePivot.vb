@@ -280,8 +280,8 @@ Namespace 工作表工具.清单透视整理
                     sortedKeys.Add(key)
                     ' 记录第一行的值
                     Dim firstRowVals(colCount - 1) As Object
-                    For jDx As Integer = 1 To colCount
-                        firstRowVals(jDx - 1) = values(i, jDx)
+                    For j As Integer = 1 To colCount
+                        firstRowVals(j - 1) = values(i, j)
                     Next
                     groupFirstSourceRows(key) = firstRowVals
                     Dim sectionValues As New Dictionary(Of Integer, Double)()

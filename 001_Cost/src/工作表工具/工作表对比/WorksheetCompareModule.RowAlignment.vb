@@ -493,14 +493,14 @@ Partial Public Class WorksheetCompareModule
                 modifiedCandidates.Sort(AddressOf CompareModifiedRowCandidates)
             End If
 
-            Dim usedU As New HashSet(Of Integer)()
-            Dim usedN As New HashSet(Of Integer)()
+            Dim pairedOldPositions As New HashSet(Of Integer)()
+            Dim pairedNewPositions As New HashSet(Of Integer)()
 
             For Each t In modifiedCandidates
                 ' Same one-to-one rule: the first candidate in sorted order wins.
-                If usedU.Contains(t.Item1) OrElse usedN.Contains(t.Item2) Then Continue For
-                usedU.Add(t.Item1)
-                usedN.Add(t.Item2)
+                If pairedOldPositions.Contains(t.Item1) OrElse pairedNewPositions.Contains(t.Item2) Then Continue For
+                pairedOldPositions.Add(t.Item1)
+                pairedNewPositions.Add(t.Item2)
 
                 Dim oldRow = unmatchedOldRows(t.Item1)
                 Dim newRow = unmatchedNewRows(t.Item2)
@@ -523,7 +523,7 @@ Partial Public Class WorksheetCompareModule
             ' 更新 unmatchedOldRows/unmatchedNewRows：移除已被配对的行
             Dim remainingOld As New List(Of Integer)()
             For oi As Integer = 0 To unmatchedOldRows.Count - 1
-                If Not usedU.Contains(oi) Then
+                If Not pairedOldPositions.Contains(oi) Then
                     remainingOld.Add(unmatchedOldRows(oi))
                 End If
             Next
@@ -531,7 +531,7 @@ Partial Public Class WorksheetCompareModule
 
             Dim remainingNew As New List(Of Integer)()
             For ni As Integer = 0 To unmatchedNewRows.Count - 1
-                If Not usedN.Contains(ni) Then
+                If Not pairedNewPositions.Contains(ni) Then
                     remainingNew.Add(unmatchedNewRows(ni))
                 End If
             Next

@@ -431,16 +431,16 @@ Namespace 工作表工具.工作表对比
         Private Shared Function HasPriceCompareHelperColumns(ws As Worksheet, headerRow As Long, priceColAbsolute As Integer) As Boolean
             If ws Is Nothing OrElse headerRow <= 0 OrElse priceColAbsolute <= 0 Then Return False
             Try
-                Dim old1 As String = ""
-                Dim old2 As String = ""
+                Dim oldPriceHeaderText As String = ""
+                Dim deltaHeaderText As String = ""
                 ' A blank or unreadable header becomes an empty string, so detection returns False
                 ' instead of failing.
-                Try : old1 = ToSingleLine(CStr(ws.Cells(headerRow, priceColAbsolute + 1).Value2)) : Catch : old1 = "" : End Try
-                Try : old2 = ToSingleLine(CStr(ws.Cells(headerRow, priceColAbsolute + 2).Value2)) : Catch : old2 = "" : End Try
+                Try : oldPriceHeaderText = ToSingleLine(CStr(ws.Cells(headerRow, priceColAbsolute + 1).Value2)) : Catch : oldPriceHeaderText = "" : End Try
+                Try : deltaHeaderText = ToSingleLine(CStr(ws.Cells(headerRow, priceColAbsolute + 2).Value2)) : Catch : deltaHeaderText = "" : End Try
                 ' Headers are compared ignoring case after being reduced to one line. Changing the
                 ' constants stops detection on sheets that were already marked.
-                Return String.Equals(old1, PriceCompareOldPriceHeader, StringComparison.OrdinalIgnoreCase) AndAlso
-                       String.Equals(old2, PriceCompareDeltaHeader, StringComparison.OrdinalIgnoreCase)
+                Return String.Equals(oldPriceHeaderText, PriceCompareOldPriceHeader, StringComparison.OrdinalIgnoreCase) AndAlso
+                       String.Equals(deltaHeaderText, PriceCompareDeltaHeader, StringComparison.OrdinalIgnoreCase)
             Catch
                 Return False
             End Try

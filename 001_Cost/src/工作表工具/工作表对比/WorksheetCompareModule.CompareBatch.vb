@@ -19,7 +19,7 @@ Partial Public Class WorksheetCompareModule
         Dim tempWbNames As New List(Of String)()
         Dim newWb As Workbook = Nothing
         Dim newWin As Window = Nothing
-        Dim compareTaskbatch As New List(Of CompareResultData)()
+        Dim batchResults As New List(Of CompareResultData)()
         Dim skippedMessages As New List(Of String)()
         Try
             If app Is Nothing Then Return
@@ -199,7 +199,7 @@ Partial Public Class WorksheetCompareModule
                     If outputToNewSheet AndAlso newWb IsNot Nothing Then
                         OutputSideBySideReport(app, progressForm, oldSheetName, newSheetName,
                                    oldData, newData, CInt(oldLastRow), CInt(oldLastCol), CInt(newLastRow), CInt(newLastCol),
-                                   rowAlign, colAlign, itemOpts, newWb, String.Format("对比结果表{0}", i + 1), False, compareTaskbatch)
+                                   rowAlign, colAlign, itemOpts, newWb, String.Format("对比结果表{0}", i + 1), False, batchResults)
                     End If
                     If highlightInPlace Then
                         ' Differences are marked on the new sheet only. Its header row and start
@@ -274,8 +274,8 @@ Partial Public Class WorksheetCompareModule
                 Catch
                 End Try
             End If
-            If compareTaskbatch.Count > 0 Then
-                ShowCompareTaskPaneBatch(app, compareTaskbatch)
+            If batchResults.Count > 0 Then
+                ShowCompareTaskPaneBatch(app, batchResults)
             End If
             ' The task pane and the result page are shown only after the report workbook is
             ' visible and active.

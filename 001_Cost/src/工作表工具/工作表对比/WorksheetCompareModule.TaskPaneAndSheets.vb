@@ -173,8 +173,7 @@ Partial Public Class WorksheetCompareModule
             ByVal data As Object(,),
             ByVal colCount As Integer,
             ByVal sheetLabel As String) As String
-        Dim result As String = ""
-        Return result
+        Return ""
     End Function
 
 #End Region
@@ -571,8 +570,7 @@ Partial Public Class WorksheetCompareModule
         Try
             ' A direct lookup by name is tried first. A missing name throws and falls through to
             ' the scan below.
-            Dim wsByName As Worksheet = TryCast(wb.Worksheets(sheetName), Worksheet)
-            Return wsByName
+            Return TryCast(wb.Worksheets(sheetName), Worksheet)
         Catch
         End Try
 

@@ -525,23 +525,23 @@ Namespace 工作表工具.一键提量
             If sourceUnits.Count = 0 Then
                 unitPrePivotSums.Add(mergedResult.PrePivotSum)
             Else
-                For Each uNm In sourceUnits
+                For Each unitKey In sourceUnits
                     unitPrePivotSums.Add(
-                        If(mergedResult.UnitPrePivotSums.ContainsKey(uNm),
-                           mergedResult.UnitPrePivotSums(uNm), 0.0))
+                        If(mergedResult.UnitPrePivotSums.ContainsKey(unitKey),
+                           mergedResult.UnitPrePivotSums(unitKey), 0.0))
                 Next
             End If
 
-            Dim unitNmDisplay As New List(Of String)()
+            Dim unitNameDisplay As New List(Of String)()
             Dim unitParentDisplay As New List(Of String)()
             Dim hasAnyParent As Boolean = False
-            For Each uNm In sourceUnits
+            For Each unitKey In sourceUnits
                 ' Column titles show only the unit part of the key, and an empty unit shows as
                 ' "(空)". The area part is collected separately for the parent header row.
-                unitNmDisplay.Add(If(String.IsNullOrWhiteSpace(GetCategoryKeyUnit(uNm)), "(空)", GetCategoryKeyUnit(uNm)))
-                Dim areaNm As String = GetCategoryKeyArea(uNm)
-                unitParentDisplay.Add(areaNm)
-                If Not String.IsNullOrWhiteSpace(areaNm) Then hasAnyParent = True
+                unitNameDisplay.Add(If(String.IsNullOrWhiteSpace(GetCategoryKeyUnit(unitKey)), "(空)", GetCategoryKeyUnit(unitKey)))
+                Dim areaName As String = GetCategoryKeyArea(unitKey)
+                unitParentDisplay.Add(areaName)
+                If Not String.IsNullOrWhiteSpace(areaName) Then hasAnyParent = True
             Next
 
             Dim coreHeaders As New List(Of String) From {"项目编码", "项目名称", "项目特征", "单位"}
@@ -552,7 +552,7 @@ Namespace 工作表工具.一键提量
                 dataValues,
                 dataRows.Count,
                 4 + pivotColCount,
-                unitNmDisplay,
+                unitNameDisplay,
                 unitPrePivotSums,
                 progressDialog,
                 True,

@@ -25,14 +25,14 @@ Namespace 工作表工具.清单透视整理
                 ' TopMost keeps the prompt above the Excel window, which could otherwise hide it.
                 dlg.TopMost = True
 
-                Dim labelPerson As New Label() With {
+                Dim promptLabel As New Label() With {
                     .Text = "请输入专业名称",
                     .Location = New Point(16, 14),
                     .Size = New Size(300, 22),
                     .Font = New Font("Microsoft YaHei UI", 9.5F, FontStyle.Bold, GraphicsUnit.Point),
                     .ForeColor = Color.FromArgb(35, 35, 35)
                 }
-                dlg.Controls.Add(labelPerson)
+                dlg.Controls.Add(promptLabel)
 
                 ' The box starts out holding gray sample text. The Enter and Leave handlers remove
                 ' it and put it back, and the OK check above depends on that gray color.

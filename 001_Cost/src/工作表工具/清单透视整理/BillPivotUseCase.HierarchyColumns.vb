@@ -767,17 +767,17 @@ Namespace 工作表工具.清单透视整理
             ' Keeps the 100% status on screen briefly before the dialog is hidden.
             System.Threading.Thread.Sleep(300)
 
-            Dim sectionCount2 = 0
+            Dim sectionCount = 0
             For Each secInfo In sectionList
                 ' Only real sections are counted. The virtual section has SectionRow -1.
                 If secInfo.SectionRow >= 0 Then
-                    sectionCount2 += 1
+                    sectionCount += 1
                 End If
             Next
 
             Dim writeDest As String = If(writeChoice = DialogResult.Yes, "成本模板", "新工作表")
             Dim msg As String = $"同类项合并完成（层级模式），结果已写入{writeDest}。" & vbCrLf &
-                   $"分部工程节数：{sectionCount2}" & vbCrLf &
+                   $"分部工程节数：{sectionCount}" & vbCrLf &
                    $"合并后分项行数：{totalItems}" & vbCrLf &
                    $"合并前工程量合计：{FormatQuantity(totalBefore)}" & vbCrLf &
                    $"合并后工程量合计：{FormatQuantity(afterTotalQty)}"

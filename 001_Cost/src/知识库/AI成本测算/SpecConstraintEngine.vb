@@ -8,7 +8,7 @@ Imports Cost.知识库.AI成本测算.Tools
 Namespace 知识库.AI成本测算
 
     ''' <summary>
-    ''' Phase A · 规格约束匹配引擎。
+    ''' 规格约束匹配引擎。
     ''' 把两端规格拆成结构化语义对象：清单规格(BillSpecValues)与候选规格(SpecConstraint)，
     ''' 再由 Evaluate 做三态判定（satisfied / violated / unknown）。
     ''' </summary>
@@ -45,7 +45,7 @@ Namespace 知识库.AI成本测算
             Public Property Explain As String = ""
 
             ''' <summary>
-            ''' Phase B：通用派生参数字典，键与各标准 constraint key 对齐，
+            ''' 通用派生参数字典，键与各标准 constraint key 对齐，
             ''' 当前主要承载 "airflow"（m³/h）。可按需扩展其它 key。
             ''' </summary>
             Public ReadOnly Property Params As Dictionary(Of String, Double) =
@@ -141,7 +141,7 @@ Namespace 知识库.AI成本测算
         ''' HvacCrossSection: 500*320 → 周长=1640，截面积=160000；消声器100*80*1000 → 宽100/高80/厚1000。
         ''' </summary>
         ''' <summary>
-        ''' Phase B增强：同时识别规格文本中的风量声明（送风量/排风量/风量 等标签或单位词），
+        ''' 同时识别规格文本中的风量声明（送风量/排风量/风量 等标签或单位词），
         ''' 沉淀为 <c>Params("airflow")</c>（m³/h）。
         ''' </summary>
         Public Shared Function ParseBillSpec(specText As String, context As SpecContextKind) _
@@ -154,7 +154,7 @@ Namespace 知识库.AI成本测算
 
             Dim text = specText.Trim().ToLowerInvariant()
 
-            ' —— Phase B：先抓通用风量声明，与 context 无关 ——
+            ' —— 先抓通用风量声明，与 context 无关 ——
             Dim airflow = ExtractAirflow(text)
             If airflow.HasValue Then
                 result.Params("airflow") = airflow.Value
@@ -253,7 +253,7 @@ Namespace 知识库.AI成本测算
                 Return result
             End If
 
-            ' Phase B：如果只识别到风量但没有主尺寸，也算解析成功（至少能用风量排序）
+            ' 如果只识别到风量但没有主尺寸，也算解析成功（至少能用风量排序）
             If result.IsParsed AndAlso String.IsNullOrEmpty(result.Explain) AndAlso airflow.HasValue Then
                 result.Explain = $"风量={airflow.Value.ToString("0.##")} m³/h"
             End If
@@ -262,7 +262,7 @@ Namespace 知识库.AI成本测算
         End Function
 
         ''' <summary>
-        ''' Phase B：从文本中提取"送风量/排风量/风量/新风量/处理风量"等标签 + 数字 + 单位。
+        ''' 从文本中提取"送风量/排风量/风量/新风量/处理风量"等标签 + 数字 + 单位。
         ''' 支持单位：m³/h, m3/h, cmh, m³/min, m3/min, l/s。统一归一到 m³/h。
         ''' </summary>
         Private Shared Function ExtractAirflow(text As String) As Double?
@@ -302,7 +302,7 @@ Namespace 知识库.AI成本测算
 
             Dim raw = specText.Trim()
 
-            ' —— Phase D：通配规格（"各种规格"/"通用"/"不限"等）识别为 Wildcard ——
+            ' —— 通配规格（"各种规格"/"通用"/"不限"等）识别为 Wildcard ——
             '     用途：候选规格写"各种规格"时，任何清单规格都应判为 satisfied（满足约束）。
             '     注意：该识别只针对候选侧 CandidateSpec；清单侧 BillSpecValues 的通配概念已由 IsParsed=False 隐含处理。
             If IsWildcardSpec(raw) Then
@@ -484,7 +484,7 @@ Namespace 知识库.AI成本测算
             Dim r As New EvaluationResult()
             If c Is Nothing OrElse Not c.IsParsed Then Return r
 
-            ' Phase D · 通配规格：任何清单规格均视为满足
+            ' 通配规格：任何清单规格均视为满足
             If c.IsWildcard Then
                 r.Verdict = "satisfied"
                 r.Detail = "候选规格为『" & c.Raw & "』，对任何清单规格均适用"
@@ -675,7 +675,7 @@ Namespace 知识库.AI成本测算
                 Case "width" : Return bill.Width
                 Case "height" : Return bill.Height
                 Case Else
-                    ' Phase B：通用派生参数（当前承载 airflow），直接从 Params 按 key 取值
+                    ' 通用派生参数（当前承载 airflow），直接从 Params 按 key 取值
                     Dim v As Double
                     ' Fallback for keys without a dedicated property, currently airflow. The key
                     ' must equal the Params key exactly, because Params uses an ordinal comparer.
@@ -761,7 +761,7 @@ Namespace 知识库.AI成本测算
             Dim ctx = InferContext("70℃防火阀", "")
             AppendCase(sb, "InferContext('70℃防火阀')==HvacCrossSection", ctx = SpecContextKind.HvacCrossSection, ctx.ToString(), pass, fail)
 
-            ' 7~9: Phase B · 多层规格里的风量声明（排风机箱 5260m3/h）
+            ' 7~9: 多层规格里的风量声明（排风机箱 5260m3/h）
             Dim bP = ParseBillSpec("1.名称:中效(F8)排风机箱 3.规格:风量:5260m3/h,静压:650Pa,使用工况下功率:3kw", SpecContextKind.Unknown)
             Dim rP1 = Evaluate(bP, ParseConstraint("风量4500-7000m³/h(含7000m³/h)"))
             AppendCase(sb, "排风机箱 风量=5260 vs 风量4500-7000m³/h(含7000)", rP1.IsSatisfied, rP1.Detail, pass, fail)

@@ -14,7 +14,7 @@ Namespace 知识库.AI成本测算
 
         ' 向量化函数：只吃预处理阶段得到的【定额候选项】。
         ' 候选项本质上是一个数据行（DataRow），运行时按开关拼出一段文本。
-        ' 节点路径（主任务备注1）是固定元数据，ImportKnowledgeSources() 已经写进 候选项.NodePath。
+        ' 节点路径是固定元数据，ImportKnowledgeSources() 已经写进 候选项.NodePath。
         Public Const NodePathFieldKey As String = "【系统】节点路径"
 
         Private Sub New()

@@ -799,7 +799,7 @@ Partial Public Class CadQuantityExtractModule
 
         Dim pts As New List(Of Double())       ' 收集所有点坐标
         Dim lastPt As Object = Nothing
-        Dim previewLaser As Object = Nothing
+        Dim previewPolyline As Object = Nothing
 
         ' 第一步：逐点左键取点
         Do
@@ -821,24 +821,24 @@ Partial Public Class CadQuantityExtractModule
                 ' 画预览线
                 If pts.Count >= 2 Then
                     Try
-                        If previewLaser IsNot Nothing Then
+                        If previewPolyline IsNot Nothing Then
                             ' The preview is rebuilt from all points on every click, so only one
                             ' preview entity exists at a time.
-                            previewLaser.Delete()
-                            previewLaser = Nothing
+                            previewPolyline.Delete()
+                            previewPolyline = Nothing
                         End If
                         ' The lightweight polyline takes a flat x,y array, and Z is dropped. E.g.
                         ' 3 points give an upper bound of 5, which is 6 values.
-                        Dim npv As Integer = pts.Count * 2 - 1
-                        Dim edlines(npv) As Double
-                        For dl As Integer = 0 To pts.Count - 1
-                            edlines(dl * 2) = pts(dl)(0)
-                            edlines(dl * 2 + 1) = pts(dl)(1)
+                        Dim lastIndex As Integer = pts.Count * 2 - 1
+                        Dim xyValues(lastIndex) As Double
+                        For pointIndex As Integer = 0 To pts.Count - 1
+                            xyValues(pointIndex * 2) = pts(pointIndex)(0)
+                            xyValues(pointIndex * 2 + 1) = pts(pointIndex)(1)
                         Next
-                        previewLaser = modelSpace.AddLightWeightPolyline(edlines)
-                        previewLaser.Color = 1
-                        If isArea Then previewLaser.Closed = True
-                        previewLaser.Update()
+                        previewPolyline = modelSpace.AddLightWeightPolyline(xyValues)
+                        previewPolyline.Color = 1
+                        If isArea Then previewPolyline.Closed = True
+                        previewPolyline.Update()
                     Catch
                     End Try
                 End If
@@ -854,21 +854,21 @@ Partial Public Class CadQuantityExtractModule
         ' leaves nothing in the drawing.
         If pts.Count < 2 Then
             ' 删除预览实体
-            If previewLaser IsNot Nothing Then
-                Try : previewLaser.Delete() : Catch : End Try
+            If previewPolyline IsNot Nothing Then
+                Try : previewPolyline.Delete() : Catch : End Try
             End If
             Throw New Exception("至少需要2个点才能创建测量线。")
         End If
 
         If isArea AndAlso pts.Count < 3 Then
-            If previewLaser IsNot Nothing Then
-                Try : previewLaser.Delete() : Catch : End Try
+            If previewPolyline IsNot Nothing Then
+                Try : previewPolyline.Delete() : Catch : End Try
             End If
             Throw New Exception("面积测量至少需要3个点才能构成封闭图形。")
         End If
 
         ' 第二步：将预览实体作为正式测量实体
-        Dim pline As Object = previewLaser
+        Dim pline As Object = previewPolyline
         Try
             ' 设置封闭属性
             If isArea Then pline.Closed = True

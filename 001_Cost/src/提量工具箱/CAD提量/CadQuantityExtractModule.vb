@@ -882,15 +882,15 @@ Partial Public Class CadQuantityExtractModule
         End Try
 
         ' 第三步：读取多段线的面积/长度（失败时稍等重试）
-        Dim pArea As Double = 0
+        Dim measuredValue As Double = 0
         ' The value is read up to three times, 200 ms apart. If every read fails, the value stays
         ' 0.
         For attempt = 0 To 2
             Try
                 If isArea Then
-                    pArea = CDbl(pline.Area)
+                    measuredValue = CDbl(pline.Area)
                 Else
-                    pArea = CDbl(pline.Length)
+                    measuredValue = CDbl(pline.Length)
                 End If
                 Exit For
             Catch
@@ -902,7 +902,7 @@ Partial Public Class CadQuantityExtractModule
         If ScaleFactor <> 1.0 Then
             ' E.g. scale 0.5 on an area of 400 gives 100. No metre conversion is applied in this
             ' mode, so the value is in drawing units times the scale.
-            If isArea Then pArea *= (ScaleFactor * ScaleFactor) Else pArea *= ScaleFactor
+            If isArea Then measuredValue *= (ScaleFactor * ScaleFactor) Else measuredValue *= ScaleFactor
         End If
 
         ' 第四步：构建提取结果
@@ -916,16 +916,16 @@ Partial Public Class CadQuantityExtractModule
         LastEntityInfo = $"描绘{typeName} ({pts.Count}个点)"
 
         Try
-            util.Prompt($"{vbCrLf}  → 描绘完成，{typeName}={pArea:0.00}")
+            util.Prompt($"{vbCrLf}  → 描绘完成，{typeName}={measuredValue:0.00}")
         Catch
         End Try
 
         Dim drawResult As New ExtractResult() With {
-            .Values = New List(Of Double) From {pArea},
+            .Values = New List(Of Double) From {measuredValue},
             .EntityCount = 1,
             .EntityHandles = New List(Of String) From {plHandle},
             .DwgFilePath = dwgPath,
-            .Details = $"描绘测量 ({pts.Count}个点){vbCrLf}  {typeName} = {pArea:0.00}" & If(isArea, " mm²", " mm")
+            .Details = $"描绘测量 ({pts.Count}个点){vbCrLf}  {typeName} = {measuredValue:0.00}" & If(isArea, " mm²", " mm")
         }
 
         ' 返回 ExtractResult

@@ -5,7 +5,7 @@ Imports ClosedXML.Excel
 
 Namespace Microsoft.Office.Interop.Excel
 
-    ' The members of Excel's Worksheet object (the PIA's _Worksheet). No Activate event (see the gap list).
+    ' The members of Excel's Worksheet object (the PIA's _Worksheet). No Activate event.
     Public MustInherit Class _Worksheet
         Friend ReadOnly Book As Workbook
         Friend Xl As IXLWorksheet

@@ -32,19 +32,19 @@ Namespace AutoCadStandIn
                 Next
 
                 If String.Equals(kind, "PICK", StringComparison.OrdinalIgnoreCase) Then
-                    picks.Enqueue(ParsePoints(Get1(values, "pts"))(0))
+                    picks.Enqueue(ParsePoints(ValueOf(values, "pts"))(0))
                     Continue For
                 End If
 
                 Dim ent As New AcadEntity() With {
                     .ObjectName = kind,
-                    .Handle = If(Get1(values, "handle"), doc.NewHandle()),
-                    .Layer = If(Get1(values, "layer"), "0"),
-                    .Closed = Get1(values, "closed") = "1",
-                    .TextString = If(Get1(values, "text"), ""),
-                    .TextOverride = If(Get1(values, "override"), ""),
-                    .Name = If(Get1(values, "name"), ""),
-                    .EffectiveName = If(Get1(values, "name"), "")
+                    .Handle = If(ValueOf(values, "handle"), doc.NewHandle()),
+                    .Layer = If(ValueOf(values, "layer"), "0"),
+                    .Closed = ValueOf(values, "closed") = "1",
+                    .TextString = If(ValueOf(values, "text"), ""),
+                    .TextOverride = If(ValueOf(values, "override"), ""),
+                    .Name = If(ValueOf(values, "name"), ""),
+                    .EffectiveName = If(ValueOf(values, "name"), "")
                 }
                 If values.ContainsKey("pts") Then ent.Points = ParsePoints(values("pts"))
                 If values.ContainsKey("center") Then ent.Points = ParsePoints(values("center"))
@@ -60,7 +60,7 @@ Namespace AutoCadStandIn
                     Next
                 End If
 
-                Dim blockName = Get1(values, "block")
+                Dim blockName = ValueOf(values, "block")
                 If String.IsNullOrEmpty(blockName) Then
                     modelSpace.Add(ent)
                 Else
@@ -69,7 +69,7 @@ Namespace AutoCadStandIn
             Next
         End Sub
 
-        Private Shared Function Get1(values As Dictionary(Of String, String), key As String) As String
+        Private Shared Function ValueOf(values As Dictionary(Of String, String), key As String) As String
             Dim v As String = Nothing
             Return If(values.TryGetValue(key, v), v, Nothing)
         End Function

@@ -18,15 +18,15 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Sub New(book As Workbook, xl As IXLWorksheet)
             Me.Book = book
             Me.Xl = xl
-            Dim me2 = DirectCast(Me, Worksheet)
+            Dim thisSheet = DirectCast(Me, Worksheet)
             Try
                 Dim first = xl.SelectedRanges.FirstOrDefault()
-                If first IsNot Nothing Then Sel = New Range(me2, XlArea.Of(first.RangeAddress))
-                If xl.ActiveCell IsNot Nothing Then ActiveCellRange = New Range(me2, New XlArea(xl.ActiveCell.Address.RowNumber, xl.ActiveCell.Address.ColumnNumber))
+                If first IsNot Nothing Then Sel = New Range(thisSheet, XlArea.Of(first.RangeAddress))
+                If xl.ActiveCell IsNot Nothing Then ActiveCellRange = New Range(thisSheet, New XlArea(xl.ActiveCell.Address.RowNumber, xl.ActiveCell.Address.ColumnNumber))
             Catch
             End Try
-            If Sel Is Nothing Then Sel = New Range(me2, New XlArea(1, 1))
-            If ActiveCellRange Is Nothing Then ActiveCellRange = New Range(me2, Sel.Areas1(0).TopLeft)
+            If Sel Is Nothing Then Sel = New Range(thisSheet, New XlArea(1, 1))
+            If ActiveCellRange Is Nothing Then ActiveCellRange = New Range(thisSheet, Sel.Areas1(0).TopLeft)
         End Sub
 
         Friend ReadOnly Property SelectionRange As Range
@@ -96,11 +96,11 @@ Namespace Microsoft.Office.Interop.Excel
         ' Cell1: an address ("A1", "A1:F1", "A:A", "3:5", "A1:B2,D4", a defined name) or a Range; Cell2: the other corner.
         Public ReadOnly Property Range(Cell1 As Object, Optional Cell2 As Object = Nothing) As Range
             Get
-                Dim me2 = DirectCast(Me, Worksheet)
-                Dim first = If(TypeOf Cell1 Is Range, DirectCast(Cell1, Range), New Range(me2, XlUtil.ParseAddress(me2, CStr(Cell1))))
+                Dim thisSheet = DirectCast(Me, Worksheet)
+                Dim first = If(TypeOf Cell1 Is Range, DirectCast(Cell1, Range), New Range(thisSheet, XlUtil.ParseAddress(thisSheet, CStr(Cell1))))
                 If Not XlUtil.Given(Cell2) Then Return first
-                Dim second = If(TypeOf Cell2 Is Range, DirectCast(Cell2, Range), New Range(me2, XlUtil.ParseAddress(me2, CStr(Cell2))))
-                Return New Range(me2, first.Areas1(0).Union(second.Areas1(0)))
+                Dim second = If(TypeOf Cell2 Is Range, DirectCast(Cell2, Range), New Range(thisSheet, XlUtil.ParseAddress(thisSheet, CStr(Cell2))))
+                Return New Range(thisSheet, first.Areas1(0).Union(second.Areas1(0)))
             End Get
         End Property
 
@@ -202,12 +202,12 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' Makes this the active sheet (and its workbook the active workbook); raises SheetActivate.
         Public Sub Activate()
-            Dim me2 = DirectCast(Me, Worksheet)
+            Dim thisSheet = DirectCast(Me, Worksheet)
             Book.Activate()
-            If Book.ActiveWs Is me2 Then Return
+            If Book.ActiveWs Is thisSheet Then Return
             If Visible <> XlSheetVisibility.xlSheetVisible Then Throw XlUtil.Failure("Activate method of Worksheet class failed")
-            Book.ActiveWs = me2
-            Book.App.OnSheetActivate(me2)
+            Book.ActiveWs = thisSheet
+            Book.App.OnSheetActivate(thisSheet)
         End Sub
 
         ' Copy(): into a new workbook; Copy(Before|After): a copy named "Name (2)" placed there and made active.
@@ -253,13 +253,13 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
 
         Public Sub Delete()
-            Dim me2 = DirectCast(Me, Worksheet)
+            Dim thisSheet = DirectCast(Me, Worksheet)
             If Book.Xl.Worksheets.Where(Function(s) s.Visibility = XLWorksheetVisibility.Visible).Count() <= 1 AndAlso Xl.Visibility = XLWorksheetVisibility.Visible Then
                 Throw XlUtil.Failure("A workbook must contain at least one visible worksheet.")
             End If
-            Book.App.OnSheetBeforeDelete(me2)
+            Book.App.OnSheetBeforeDelete(thisSheet)
             Dim position = Xl.Position
-            Dim wasActive = Book.ActiveWs Is me2
+            Dim wasActive = Book.ActiveWs Is thisSheet
             Book.SheetMap.Remove(Xl)
             Xl.Delete()
             Book.Saved = False

@@ -306,7 +306,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' The cell and side whose style answers a read.
         Private Function ReadSide() As KeyValuePair(Of IXLBorder, Integer)
-            Dim a = _range.Areas1(0)
+            Dim a = _range.AreaList(0)
             Dim cell = _range.CellAt(a.R1, a.C1)
             Select Case _index
                 Case XlBordersIndex.xlEdgeBottom : cell = _range.CellAt(a.R2, a.C1)
@@ -346,7 +346,7 @@ Namespace Microsoft.Office.Interop.Excel
         ' Writes a side style (and colour) on the cells that carry this edge.
         Private Sub Write(style As XLBorderStyleValues, color As XLColor)
             Dim ws = _range.Ws
-            For Each a In _range.Areas1
+            For Each a In _range.AreaList
                 Dim targets As New List(Of KeyValuePair(Of XlArea, Integer))
                 Select Case _index
                     Case XlBordersIndex.xlEdgeLeft : targets.Add(Side(New XlArea(a.R1, a.C1, a.R2, a.C1), 7))

@@ -10,7 +10,7 @@ Namespace Microsoft.Office.Interop.Excel
         Implements IEnumerable
 
         Friend ReadOnly Ws As Worksheet
-        Friend ReadOnly Areas1 As List(Of XlArea)
+        Friend ReadOnly AreaList As List(Of XlArea)
         Friend ReadOnly Kind As RangeKind
 
         Friend Sub New(sheet As Worksheet, area As XlArea, Optional kind As RangeKind = RangeKind.Cells)
@@ -19,13 +19,13 @@ Namespace Microsoft.Office.Interop.Excel
 
         Friend Sub New(sheet As Worksheet, blocks As List(Of XlArea), Optional kind As RangeKind = RangeKind.Cells)
             Ws = sheet
-            Areas1 = blocks
+            AreaList = blocks
             Me.Kind = kind
         End Sub
 
         Private ReadOnly Property A As XlArea
             Get
-                Return Areas1(0)
+                Return AreaList(0)
             End Get
         End Property
 
@@ -58,7 +58,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Property
 
         Friend Sub SetStyle(action As Action(Of IXLStyle))
-            For Each b In Areas1
+            For Each b In AreaList
                 action(StyleOf(b))
             Next
             Ws.Book.Saved = False
@@ -66,7 +66,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' Cells, rows or columns one by one, as For Each gives them.
         Private Iterator Function Parts() As IEnumerable(Of Range)
-            For Each b In Areas1
+            For Each b In AreaList
                 Select Case Kind
                     Case RangeKind.Rows
                         For r = b.R1 To b.R2
@@ -91,7 +91,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Private Function CellCount() As Long
-            Return Areas1.Sum(Function(b) CLng(b.RowCount) * b.ColumnCount)
+            Return AreaList.Sum(Function(b) CLng(b.RowCount) * b.ColumnCount)
         End Function
 
         ' ---- addressing ----
@@ -136,7 +136,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Cells As Range
             Get
-                Return New Range(Ws, Areas1)
+                Return New Range(Ws, AreaList)
             End Get
         End Property
 
@@ -154,13 +154,13 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property EntireRow As Range
             Get
-                Return New Range(Ws, Areas1.Select(Function(b) New XlArea(b.R1, 1, b.R2, XlArea.MaxColumns)).ToList(), RangeKind.Rows)
+                Return New Range(Ws, AreaList.Select(Function(b) New XlArea(b.R1, 1, b.R2, XlArea.MaxColumns)).ToList(), RangeKind.Rows)
             End Get
         End Property
 
         Public ReadOnly Property EntireColumn As Range
             Get
-                Return New Range(Ws, Areas1.Select(Function(b) New XlArea(1, b.C1, XlArea.MaxRows, b.C2)).ToList(), RangeKind.Columns)
+                Return New Range(Ws, AreaList.Select(Function(b) New XlArea(1, b.C1, XlArea.MaxRows, b.C2)).ToList(), RangeKind.Columns)
             End Get
         End Property
 
@@ -198,8 +198,8 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property Count As Integer
             Get
                 Select Case Kind
-                    Case RangeKind.Rows : Return Areas1.Sum(Function(b) b.RowCount)
-                    Case RangeKind.Columns : Return Areas1.Sum(Function(b) b.ColumnCount)
+                    Case RangeKind.Rows : Return AreaList.Sum(Function(b) b.RowCount)
+                    Case RangeKind.Columns : Return AreaList.Sum(Function(b) b.ColumnCount)
                     Case Else : Return CInt(CellCount())
                 End Select
             End Get
@@ -208,8 +208,8 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property CountLarge As Object
             Get
                 Select Case Kind
-                    Case RangeKind.Rows : Return CLng(Areas1.Sum(Function(b) b.RowCount))
-                    Case RangeKind.Columns : Return CLng(Areas1.Sum(Function(b) b.ColumnCount))
+                    Case RangeKind.Rows : Return CLng(AreaList.Sum(Function(b) b.RowCount))
+                    Case RangeKind.Columns : Return CLng(AreaList.Sum(Function(b) b.ColumnCount))
                     Case Else : Return CellCount()
                 End Select
             End Get
@@ -218,7 +218,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function Offset(Optional RowOffset As Object = Nothing, Optional ColumnOffset As Object = Nothing) As Range
             Dim dr = If(XlUtil.Given(RowOffset), CInt(RowOffset), 0)
             Dim dc = If(XlUtil.Given(ColumnOffset), CInt(ColumnOffset), 0)
-            Return New Range(Ws, Areas1.Select(Function(b) New XlArea(b.R1 + dr, b.C1 + dc, b.R2 + dr, b.C2 + dc)).ToList(), Kind)
+            Return New Range(Ws, AreaList.Select(Function(b) New XlArea(b.R1 + dr, b.C1 + dc, b.R2 + dr, b.C2 + dc)).ToList(), Kind)
         End Function
 
         Public Function Resize(Optional RowSize As Object = Nothing, Optional ColumnSize As Object = Nothing) As Range
@@ -230,8 +230,8 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Function IntersectWith(other As Range) As Range
             If other.Ws IsNot Ws Then Throw XlUtil.Failure("Method 'Intersect' of object '_Application' failed")
             Dim result As New List(Of XlArea)
-            For Each b In Areas1
-                For Each o In other.Areas1
+            For Each b In AreaList
+                For Each o In other.AreaList
                     Dim i = b.Intersect(o)
                     If i.HasValue Then result.Add(i.Value)
                 Next
@@ -246,7 +246,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim rowAbs = Not XlUtil.Given(RowAbsolute) OrElse CBool(RowAbsolute)
                 Dim colAbs = Not XlUtil.Given(ColumnAbsolute) OrElse CBool(ColumnAbsolute)
                 Dim baseCell = TryCast(RelativeTo, Range)
-                Dim text = String.Join(",", Areas1.Select(Function(b) If(ReferenceStyle = XlReferenceStyle.xlR1C1,
+                Dim text = String.Join(",", AreaList.Select(Function(b) If(ReferenceStyle = XlReferenceStyle.xlR1C1,
                     XlUtil.AreaAddressR1C1(b, rowAbs, colAbs, If(baseCell Is Nothing, 1, baseCell.Row), If(baseCell Is Nothing, 1, baseCell.Column)),
                     XlUtil.AreaAddress(b, rowAbs, colAbs))))
                 If XlUtil.Given(External) AndAlso CBool(External) Then
@@ -324,11 +324,11 @@ Namespace Microsoft.Office.Interop.Excel
                     Next
                 Next
             ElseIf value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value).Length = 0) Then
-                For Each b In Areas1
+                For Each b In AreaList
                     XlRange(b).Clear(XLClearOptions.Contents)
                 Next
             Else
-                For Each b In Areas1
+                For Each b In AreaList
                     For r = b.R1 To b.R2
                         For c = b.C1 To b.C2
                             put(XlCell(r, c), value)
@@ -393,7 +393,7 @@ Namespace Microsoft.Office.Interop.Excel
                         XlUtil.PutValue(cell, v)
                     End If
                 End Sub
-            If s Is Nothing OrElse s.Length < 2 OrElse s(0) <> "="c OrElse (A.RowCount = 1 AndAlso A.ColumnCount = 1 AndAlso Areas1.Count = 1) Then
+            If s Is Nothing OrElse s.Length < 2 OrElse s(0) <> "="c OrElse (A.RowCount = 1 AndAlso A.ColumnCount = 1 AndAlso AreaList.Count = 1) Then
                 WriteValues(value, put)
                 Return
             End If
@@ -439,7 +439,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property HasFormula As Object
             Get
                 Dim total = CellCount()
-                Dim withFormula = Areas1.Sum(Function(b) CLng(XlRange(b).CellsUsed(XLCellsUsedOptions.Contents).Count(Function(c) c.HasFormula)))
+                Dim withFormula = AreaList.Sum(Function(b) CLng(XlRange(b).CellsUsed(XLCellsUsedOptions.Contents).Count(Function(c) c.HasFormula)))
                 If withFormula = 0 Then Return False
                 If withFormula = total Then Return True
                 Return DBNull.Value
@@ -642,7 +642,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Ws.Xl.Row(A.R1).Height
             End Get
             Set(value As Object)
-                For Each b In Areas1
+                For Each b In AreaList
                     If b.EntireColumns Then Ws.Xl.RowHeight = CDbl(value)
                     Dim last = If(b.EntireColumns, Math.Max(b.R1, LastUsedRow()), b.R2)
                     Ws.Xl.Rows(b.R1, last).Height = CDbl(value)
@@ -656,7 +656,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return Ws.Xl.Column(A.C1).Width
             End Get
             Set(value As Object)
-                For Each b In Areas1
+                For Each b In AreaList
                     If b.EntireRows Then Ws.Xl.ColumnWidth = CDbl(value)
                     Dim last = If(b.EntireRows, Math.Max(b.C1, LastUsedColumn()), b.C2)
                     Ws.Xl.Columns(b.C1, last).Width = CDbl(value)
@@ -686,7 +686,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return If(ByColumns, Ws.Xl.Column(A.C1).IsHidden, Ws.Xl.Row(A.R1).IsHidden)
             End Get
             Set(value As Object)
-                For Each b In Areas1
+                For Each b In AreaList
                     If ByColumns Then
                         If CBool(value) Then Ws.Xl.Columns(b.C1, b.C2).Hide() Else Ws.Xl.Columns(b.C1, b.C2).Unhide()
                     Else
@@ -702,7 +702,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Return If(ByColumns, Ws.Xl.Column(A.C1).OutlineLevel, Ws.Xl.Row(A.R1).OutlineLevel) + 1
             End Get
             Set(value As Object)
-                For Each b In Areas1
+                For Each b In AreaList
                     If ByColumns Then
                         For Each xlCol In Ws.Xl.Columns(b.C1, b.C2) : xlCol.OutlineLevel = CInt(value) - 1 : Next
                     Else
@@ -723,7 +723,7 @@ Namespace Microsoft.Office.Interop.Excel
             Get
                 Dim covered As Long = 0
                 For Each m In MergedBlocks()
-                    For Each b In Areas1
+                    For Each b In AreaList
                         Dim i = m.Intersect(b)
                         If i.HasValue Then covered += CLng(i.Value.RowCount) * i.Value.ColumnCount
                     Next
@@ -746,7 +746,7 @@ Namespace Microsoft.Office.Interop.Excel
         ' Merges each block (each row of it when Across); only the top-left value stays, as in Excel.
         Public Sub Merge(Optional Across As Object = Nothing)
             Dim rowsApart = XlUtil.Given(Across) AndAlso CBool(Across)
-            For Each b In Areas1
+            For Each b In AreaList
                 Dim pieces = If(rowsApart, Enumerable.Range(b.R1, b.RowCount).Select(Function(r) New XlArea(r, b.C1, r, b.C2)).ToList(), New List(Of XlArea) From {b})
                 For Each p In pieces
                     If p.RowCount = 1 AndAlso p.ColumnCount = 1 Then Continue For
@@ -764,7 +764,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Sub UnMerge()
             For Each m In MergedBlocks()
-                If Areas1.Any(Function(b) m.Intersect(b).HasValue) Then Ws.Xl.Range(m.R1, m.C1, m.R2, m.C2).Unmerge()
+                If AreaList.Any(Function(b) m.Intersect(b).HasValue) Then Ws.Xl.Range(m.R1, m.C1, m.R2, m.C2).Unmerge()
             Next
             Ws.Book.Saved = False
         End Sub
@@ -775,7 +775,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function [Select]() As Object
             If App.ActiveBook IsNot Ws.Book OrElse Ws.Book.ActiveWs IsNot Ws Then Throw XlUtil.Failure("Select method of Range class failed")
             Dim before = Ws.Sel.Address(True, True)
-            Ws.Sel = New Range(Ws, Areas1.ToList())
+            Ws.Sel = New Range(Ws, AreaList.ToList())
             Ws.ActiveCellRange = New Range(Ws, A.TopLeft)
             If before <> Ws.Sel.Address(True, True) Then App.OnSheetSelectionChange(Ws, Ws.Sel)
             Return True
@@ -785,7 +785,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function ClearContents() As Object
             BeforeWrite()
-            For Each b In Areas1
+            For Each b In AreaList
                 XlRange(b).Clear(XLClearOptions.Contents)
             Next
             AfterWrite()
@@ -794,7 +794,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Clear() As Object
             BeforeWrite()
-            For Each b In Areas1
+            For Each b In AreaList
                 XlRange(b).Clear(XLClearOptions.All)
             Next
             AfterWrite()
@@ -803,7 +803,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ' Column widths / row heights to fit the contents (on whole rows or columns, as in Excel).
         Public Function AutoFit() As Object
-            For Each b In Areas1
+            For Each b In AreaList
                 If ByColumns OrElse (Kind = RangeKind.Cells AndAlso Not b.EntireRows) Then
                     Dim last = If(b.EntireRows, Math.Max(b.C1, LastUsedColumn()), b.C2)
                     Dim rowsLast = If(b.EntireColumns, Math.Max(1, LastUsedRow()), b.R2)
@@ -834,7 +834,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function Delete(Optional Shift As Object = Nothing) As Object
-            For Each b In Areas1.OrderByDescending(Function(x) x.R1).ThenByDescending(Function(x) x.C1).ToList()
+            For Each b In AreaList.OrderByDescending(Function(x) x.R1).ThenByDescending(Function(x) x.C1).ToList()
                 If b.EntireRows Then
                     Ws.Xl.Rows(b.R1, b.R2).Delete()
                 ElseIf b.EntireColumns Then
@@ -851,7 +851,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Function Group(Optional Start As Object = Nothing, Optional [End] As Object = Nothing, Optional By As Object = Nothing,
                               Optional Periods As Object = Nothing) As Object
-            For Each b In Areas1
+            For Each b In AreaList
                 If ByColumns Then Ws.Xl.Columns(b.C1, b.C2).Group() Else Ws.Xl.Rows(b.R1, b.R2).Group()
             Next
             Ws.Book.Saved = False
@@ -859,7 +859,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function Ungroup() As Object
-            For Each b In Areas1
+            For Each b In AreaList
                 If ByColumns Then Ws.Xl.Columns(b.C1, b.C2).Ungroup() Else Ws.Xl.Rows(b.R1, b.R2).Ungroup()
             Next
             Ws.Book.Saved = False
@@ -867,7 +867,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Function
 
         Public Function ClearOutline() As Object
-            For Each b In Areas1
+            For Each b In AreaList
                 Dim lastRow = If(b.EntireColumns, Math.Max(b.R1, LastUsedRow()), b.R2)
                 Dim lastCol = If(b.EntireRows, Math.Max(b.C1, LastUsedColumn()), b.C2)
                 Ws.Xl.Rows(b.R1, lastRow).Ungroup(True)
@@ -932,7 +932,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public Function SpecialCells(Type As XlCellType, Optional Value As Object = Nothing) As Range
             Dim used = Ws.UsedRange.A
             If Type = XlCellType.xlCellTypeLastCell Then Return New Range(Ws, New XlArea(used.R2, used.C2))
-            Dim scope = If(CellCount() = 1, New List(Of XlArea) From {used}, Areas1)
+            Dim scope = If(CellCount() = 1, New List(Of XlArea) From {used}, AreaList)
             Dim found As New List(Of XlArea)
             Select Case Type
                 Case XlCellType.xlCellTypeVisible
@@ -1089,7 +1089,7 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property DirectPrecedents As Range
             Get
                 Dim found As New List(Of XlArea)
-                For Each b In Areas1
+                For Each b In AreaList
                     For Each c In XlRange(b).CellsUsed(XLCellsUsedOptions.Contents).Where(Function(x) x.HasFormula)
                         found.AddRange(FormulaRefs(c.FormulaA1))
                     Next
@@ -1104,7 +1104,7 @@ Namespace Microsoft.Office.Interop.Excel
             Get
                 Dim formulas = Ws.Xl.CellsUsed(XLCellsUsedOptions.Contents).Where(Function(x) x.HasFormula).
                     Select(Function(x) New With {.Cell = New XlArea(x.Address.RowNumber, x.Address.ColumnNumber), .Refs = FormulaRefs(x.FormulaA1)}).ToList()
-                Dim reached As New List(Of XlArea)(Areas1)
+                Dim reached As New List(Of XlArea)(AreaList)
                 Dim found As New List(Of XlArea)
                 Dim grew = True
                 Do While grew
@@ -1152,7 +1152,7 @@ Namespace Microsoft.Office.Interop.Excel
             Dim pattern = "^" & If(Whole, "", ".*") & WildcardPattern(What) & If(Whole, "", ".*") & "$"
             Dim matcher As New Regex(pattern, If(MatchCase, RegexOptions.Singleline, RegexOptions.Singleline Or RegexOptions.IgnoreCase))
             Dim hits As New List(Of IXLCell)
-            For Each b In Scope.Areas1
+            For Each b In Scope.AreaList
                 For Each c In ws.Xl.Range(b.R1, b.C1, b.R2, b.C2).CellsUsed(XLCellsUsedOptions.Contents)
                     Dim text As String
                     If InFormulas AndAlso c.HasFormula Then
@@ -1176,7 +1176,7 @@ Namespace Microsoft.Office.Interop.Excel
             If hits.Count = 0 Then Return Nothing
             Dim key = Function(r As Integer, c As Integer) If(ByColumns, CLng(c) * XlArea.MaxRows + r, CLng(r) * XlArea.MaxColumns + c)
             hits = hits.OrderBy(Function(c) key(c.Address.RowNumber, c.Address.ColumnNumber)).ToList()
-            Dim start = If(after, New Range(ws, Scope.Areas1(0).TopLeft))
+            Dim start = If(after, New Range(ws, Scope.AreaList(0).TopLeft))
             Dim startKey = key(start.Row, start.Column)
             Dim hit As IXLCell
             If backwards Then
@@ -1219,18 +1219,18 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public ReadOnly Property Count As Integer
             Get
-                Return _range.Areas1.Count
+                Return _range.AreaList.Count
             End Get
         End Property
 
         Default Public ReadOnly Property Item(Index As Integer) As Range
             Get
-                Return New Range(_range.Ws, _range.Areas1(Index - 1))
+                Return New Range(_range.Ws, _range.AreaList(Index - 1))
             End Get
         End Property
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _range.Areas1.Select(Function(b) New Range(_range.Ws, b)).ToList().GetEnumerator()
+            Return _range.AreaList.Select(Function(b) New Range(_range.Ws, b)).ToList().GetEnumerator()
         End Function
     End Class
 

@@ -26,7 +26,7 @@ Namespace Microsoft.Office.Interop.Excel
             Catch
             End Try
             If Sel Is Nothing Then Sel = New Range(thisSheet, New XlArea(1, 1))
-            If ActiveCellRange Is Nothing Then ActiveCellRange = New Range(thisSheet, Sel.Areas1(0).TopLeft)
+            If ActiveCellRange Is Nothing Then ActiveCellRange = New Range(thisSheet, Sel.AreaList(0).TopLeft)
         End Sub
 
         Friend ReadOnly Property SelectionRange As Range
@@ -100,7 +100,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Dim first = If(TypeOf Cell1 Is Range, DirectCast(Cell1, Range), New Range(thisSheet, XlUtil.ParseAddress(thisSheet, CStr(Cell1))))
                 If Not XlUtil.Given(Cell2) Then Return first
                 Dim second = If(TypeOf Cell2 Is Range, DirectCast(Cell2, Range), New Range(thisSheet, XlUtil.ParseAddress(thisSheet, CStr(Cell2))))
-                Return New Range(thisSheet, first.Areas1(0).Union(second.Areas1(0)))
+                Return New Range(thisSheet, first.AreaList(0).Union(second.AreaList(0)))
             End Get
         End Property
 

@@ -726,9 +726,9 @@ Friend NotInheritable Class InstallationService
             If key IsNot Nothing Then
                 Dim installedPath = Convert.ToString(key.GetValue("LocationRoot"), CultureInfo.InvariantCulture)
                 If Not String.IsNullOrWhiteSpace(installedPath) Then
-                    Dim visualOfficePath = Path.Combine(installedPath, "office6", "et.exe")
-                    If File.Exists(visualOfficePath) Then
-                        Return visualOfficePath
+                    Dim wpsExecutablePath = Path.Combine(installedPath, "office6", "et.exe")
+                    If File.Exists(wpsExecutablePath) Then
+                        Return wpsExecutablePath
                     End If
                 End If
             End If

@@ -78,15 +78,15 @@ Friend NotInheritable Class OnlineUpdateService
     End Function
 
     Private Shared Sub ValidateManifestUri(value As String)
-        Dim withinUri As Uri = Nothing
-        If Not Uri.TryCreate(value, UriKind.Absolute, withinUri) Then
+        Dim parsedUri As Uri = Nothing
+        If Not Uri.TryCreate(value, UriKind.Absolute, parsedUri) Then
             Throw New InvalidDataException("更新地址无效。")
         End If
         ' Plain HTTP is allowed only when the URL override variable is set and the host is
         ' loopback.
         Dim allowLoopback = Not String.IsNullOrWhiteSpace(Environment.GetEnvironmentVariable("COST_WPS_SETUP_UPDATE_URL")) AndAlso
-                           withinUri.IsLoopback
-        If withinUri.Scheme <> Uri.UriSchemeHttps AndAlso Not allowLoopback Then
+                           parsedUri.IsLoopback
+        If parsedUri.Scheme <> Uri.UriSchemeHttps AndAlso Not allowLoopback Then
             Throw New InvalidDataException("更新地址必须使用安全连接。")
         End If
     End Sub

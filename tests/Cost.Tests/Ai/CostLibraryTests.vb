@@ -133,7 +133,7 @@ Public Class CostLibraryTests
 
             ' 多列写回: 规格 and 单价 go to the same-named columns of the selected row.
             Configure(panel, "风阀库.xlsx", 1, Nothing, Nothing, New Dictionary(Of String, String) From {{"规格", "规格"}, {"单价", "单价"}})
-            CType(sheet.Range("A2"), Excel.Range).Select()
+            sheet.Range("A2").Select()
             DoubleClickRow(panel, grid, 0)
             Assert.Equal("周长≤2200mm", AiHost.Text(sheet, 2, 2))
             Assert.Equal("120", AiHost.Text(sheet, 2, 4))
@@ -145,7 +145,7 @@ Public Class CostLibraryTests
 
             ' 定额模式: a child row is inserted under the selected parent row.
             Configure(panel, "风阀库.xlsx", 2, "工程量", "损耗", New Dictionary(Of String, String) From {{"项目名称", "名称"}, {"单价", "单价"}})
-            CType(sheet.Range("A2"), Excel.Range).Select()
+            sheet.Range("A2").Select()
             DoubleClickRow(panel, grid, 1)
             Assert.Equal("70℃常开防火阀", AiHost.Text(sheet, 3, 1))
             Assert.Equal("180", AiHost.Text(sheet, 3, 4))
@@ -181,7 +181,7 @@ Public Class CostLibraryTests
             panel.ReloadData()
             Assert.True(AiHost.WaitFor(Function() Not AiHost.Field(Of Boolean)(panel, "_toolbarBusy") AndAlso CurrentItems(panel).Count = 1))
             Dim grid = AiHost.Field(Of DataGridView)(panel, "dataGrid")
-            CType(sheet.Range("A2"), Excel.Range).Select()
+            sheet.Range("A2").Select()
             ' As 写回设置 does before it opens: the Excel headers are read first.
             AiHost.Call(panel, "EnsureExcelColumnOptions", True)
             Configure(panel, "风阀库.xlsx", 2, "工程量", "损耗", New Dictionary(Of String, String) From {{"项目名称", "名称"}})

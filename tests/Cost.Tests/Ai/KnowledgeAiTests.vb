@@ -38,13 +38,13 @@ Public Class KnowledgeAiTests
             Assert.Contains("[1]", answer)
 
             ' 写回文本: the answer goes into the selected cell.
-            CType(sheet.Range("B2"), Excel.Range).Select()
+            sheet.Range("B2").Select()
             AiHost.RaiseClick(AiHost.Field(Of Button)(pane, "btnWriteText"))
             Assert.Equal(answer.Replace(vbCrLf, vbLf), AiHost.Text(sheet, 2, 2).Replace(vbCrLf, vbLf))
 
             ' 写回表格: a Markdown table in the answer becomes a block of cells.
             AiHost.Field(Of TextBox)(pane, "txtAnswer").Text = "| 名称 | 单价 |" & vbCrLf & "|---|---|" & vbCrLf & "| 防火阀 | 120 |"
-            CType(sheet.Range("D5"), Excel.Range).Select()
+            sheet.Range("D5").Select()
             AiHost.RaiseClick(AiHost.Field(Of Button)(pane, "btnWriteTable"))
             Assert.Equal("名称", AiHost.Text(sheet, 5, 4))
             Assert.Equal("120", AiHost.Text(sheet, 6, 5))

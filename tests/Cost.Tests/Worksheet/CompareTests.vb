@@ -152,12 +152,12 @@ Public Class CompareTests
         WorksheetHost.App()
         Dim book = WorksheetHost.NewBook("新表", OldRows)
         Dim newSheet = CType(book.Worksheets(1), Excel.Worksheet)
-        CType(newSheet.Range("B2:B3"), Excel.Range).Merge()
+        newSheet.Range("B2:B3").Merge()
 
         Dim opts As New CompareOptions() With {.NewStartCol = 1, .NewEndCol = 4, .NewHeaderRow = 1}
         WorksheetHost.CallShared(ModuleType, "UnmergeMergedRowsInSelectedRange", newSheet, False, opts)
 
-        Assert.False(CBool(CType(newSheet.Range("B2:B3"), Excel.Range).MergeCells))
+        Assert.False(CBool(newSheet.Range("B2:B3").MergeCells))
         Assert.Equal("给水管DN25", CStr(CType(newSheet.Cells(2, 2), Excel.Range).Value2))
         Assert.Null(CType(newSheet.Cells(3, 2), Excel.Range).Value2)
     End Sub

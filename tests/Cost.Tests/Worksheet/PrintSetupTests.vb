@@ -49,10 +49,10 @@ Public Class PrintSetupTests
         Dim normalLeft As Double = 0
         For Each name In {"给排水", "电气"}
             Dim ps = WorksheetHost.Sheet(book, name).PageSetup
-            Assert.Equal("$A$1:$H$42", CStr(ps.PrintArea))
-            Assert.Equal("$1:$2", CStr(ps.PrintTitleRows))
+            Assert.Equal("$A$1:$H$42", ps.PrintArea)
+            Assert.Equal("$1:$2", ps.PrintTitleRows)
             Assert.Equal(Excel.XlPageOrientation.xlLandscape, ps.Orientation)
-            Assert.False(String.IsNullOrWhiteSpace(CStr(ps.CenterFooter)))
+            Assert.False(String.IsNullOrWhiteSpace(ps.CenterFooter))
             Assert.True(ps.LeftMargin < 50)
         Next
         Assert.True(dlg.IsDisposed)

@@ -428,7 +428,7 @@ Friend NotInheritable Class EnvironmentDownloadDialog
         Try
             Await operation(_operationCancellation.Token)
             _activityLabel.Text = "环境安装完成，检测结果已更新"
-        Catch OC As OperationCanceledException
+        Catch ex As OperationCanceledException
             _activityLabel.Text = "环境安装已取消"
         Catch ex As Exception
             _service.RecordSupportError(ex)
